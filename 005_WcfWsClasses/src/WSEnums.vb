@@ -1,0 +1,22 @@
+Imports System.Runtime.Serialization
+
+''' <summary>
+''' Members serialize by name, so renaming one changes the contract.
+''' </summary>
+<DataContract()>
+Public Enum FileType
+    <EnumMember()>
+    PDF = 0
+    <EnumMember()>
+    CSV = 1
+
+End Enum
+
+<DataContract()>
+Public Enum ResponseType
+    <EnumMember()>
+    LIVE = 0
+    <EnumMember()>
+    MAIL = 1
+
+End Enum
