@@ -16,6 +16,7 @@ Public Class General
         Oracle = 4
         AS400 = 6
         FireBird = 7
+        PostGre = 8
         Custom = 999
     End Enum
 
@@ -23,6 +24,9 @@ Public Class General
     Public Enum MessageType
         Errore = 1
         Info = 2
+        Exception = 3
+        ErrorLog = 4
+        OnlyOnDB = 5
     End Enum
 
     'Implementazione proprietà per passaggio Connessione SQL
@@ -174,10 +178,10 @@ Public Class General
 
 
     'Recover AppSetting Configuration
-    Public Function RecoverAppSetting(ByVal name As String, ByVal pagina As String, ByVal sessione As String) As String
+    Public Function RecoverAppSetting(ByVal name As String, ByVal pagina As String, Optional ByVal sessione As String = "") As String
         returnMsg = ""
         Try
-            Dim Conf As New Configuration.AppSettingsReader()
+            Dim Conf As New System.Configuration.AppSettingsReader()
             Dim ConfVal As String = Conf.GetValue(name, GetType(String))
             Return ConfVal
         Catch ex As Exception
@@ -382,7 +386,7 @@ Public Class General
     End Function
 
     'Recupero Dataset
-    Public Function getDataSet(ByVal typeText As CommandType, ByVal SQLPhrase As String, ByVal dsName As String, ByVal pagina As String, ByVal sessione As String, Optional ByVal utente As String = "") As DataSet
+    Public Function getDataSet(ByVal typeText As CommandType, ByVal SQLPhrase As String, ByVal dsName As String, ByVal pagina As String, Optional ByVal sessione As String = "", Optional ByVal utente As String = "") As DataSet
         Dim myDs As New DataSet
         returnMsg = ""
         Try
@@ -418,7 +422,7 @@ Public Class General
     End Function
 
     'Recupero Datatable
-    Public Function getDataTable(ByVal typeText As CommandType, ByVal SQLPhrase As String, ByVal dsName As String, ByVal pagina As String, ByVal sessione As String, Optional ByVal utente As String = "") As DataTable
+    Public Function getDataTable(ByVal typeText As CommandType, ByVal SQLPhrase As String, ByVal dsName As String, ByVal pagina As String, Optional ByVal sessione As String = "", Optional ByVal utente As String = "") As DataTable
         Dim myDs As New DataSet
         returnMsg = ""
         Try
@@ -472,6 +476,31 @@ Public Class General
         Catch ex As Exception
             ScriviLog(MessageType.Errore, "ExecuteSQLCommand", ex.Message.ToString, pagina.ToString, sessione.ToString, SQLPhrase.ToString, Utente)
             returnMsg = "ERR: Function ExecuteSQLCommand:" & ex.Message.ToString & vbCrLf & SQLPhrase.ToString
+            Return False
+        End Try
+    End Function
+
+    'Esegue un comando con i parametri @ legati ai valori, nell'ordine in cui compaiono
+    Public Function InsertUpdateDelete(ByVal typeText As CommandType, ByVal SQLPhrase As String, ByVal sessione As String, ByVal pagina As String, ByVal ParamArray values() As Object) As Boolean
+        returnMsg = ""
+        Try
+            Dim myCmd As DbCommand = getCommand(typeText, SQLPhrase, pagina, sessione)
+            Dim names = System.Text.RegularExpressions.Regex.Matches(SQLPhrase, "@\w+").Cast(Of System.Text.RegularExpressions.Match).Select(Function(m) m.Value).Distinct().ToList()
+            For i As Integer = 0 To names.Count - 1
+                Dim param As DbParameter = myCmd.CreateParameter()
+                param.ParameterName = names(i)
+                param.Value = If(values(i), DBNull.Value)
+                myCmd.Parameters.Add(param)
+            Next
+            myCmd.ExecuteNonQuery()
+            If MustCloseConnection Then
+                myCmd.Connection.Close()
+                myCmd.Connection.Dispose()
+            End If
+            Return True
+        Catch ex As Exception
+            ScriviLog(MessageType.Errore, "InsertUpdateDelete", ex.Message.ToString, pagina.ToString, sessione.ToString, SQLPhrase.ToString)
+            returnMsg = "ERR: Function InsertUpdateDelete:" & ex.Message.ToString & vbCrLf & SQLPhrase.ToString
             Return False
         End Try
     End Function

@@ -130,7 +130,7 @@ Partial Public Class WcfUtility
         End Try
     End Function
     Public Function GetDataDrpSimple(UserSid As String, IdDom As Integer, Ambito As String, Field As String, Lingua As String) As Dictionary(Of String, String)
-        Dim http = WcfUtility.CreateHttpContext(UserSid)
+        Dim http = CreateHttpContext(UserSid)
         Dim dt As DataTable = wsAttributi.getAttributiByAmbito(Ambito, "1,4", False)
         ' GetDataDrp reads UserDom from this session for its domain filter and cache key, so it
         ' must be set before that call.
@@ -295,6 +295,16 @@ Partial Public Class WcfUtility
             ' Only a non-null result is cached, and it is kept for five minutes.
             CacheManager.SetCacheItem("DRPDATA", SessionSt("UserDom").ToString & "_" & idAttr.ToString & "_" & codLingua & "_" & Ambito, New CacheItem(dt, Now.AddMinutes(5)))
         End If
+        Return dt
+    End Function
+
+    'GetDataDrp con i parametri dati, la tabella nominata come il campo (SetDrpTextAndValue la cerca così)
+    Public Function GetTabDataDrp(codice As String, table As String, idAttr As Decimal, autoGen As Integer, inLingua As Integer, codLingua As String, Ambito As String, SessionSt As HttpSessionState, fieldname As String, GridSettings As General.ParamGriglie) As DataTable
+        If GridSettings IsNot Nothing Then Me.GridSettings = GridSettings
+        Dim dt As DataTable = GetDataDrp(codice, table, idAttr, autoGen, inLingua, codLingua, Ambito, SessionSt)
+        If dt Is Nothing Then Return Nothing
+        dt = dt.Copy
+        dt.TableName = fieldname
         Return dt
     End Function
 End Class

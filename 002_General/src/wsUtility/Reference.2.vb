@@ -54,4 +54,64 @@ Namespace wsUtility
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
     Public Delegate Sub getColumnInfoByIDCompletedEventHandler(ByVal sender As Object, ByVal e As getColumnInfoByIDCompletedEventArgs)
 
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getProvincieCompletedEventHandler(ByVal sender As Object, ByVal e As getProvincieCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getLocalitaCompletedEventHandler(ByVal sender As Object, ByVal e As getLocalitaCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getInfoOwnerDomainCompletedEventHandler(ByVal sender As Object, ByVal e As getInfoOwnerDomainCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getIsEstesaCompletedEventHandler(ByVal sender As Object, ByVal e As getIsEstesaCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getKeyFullTextCompletedEventHandler(ByVal sender As Object, ByVal e As getKeyFullTextCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getTipiDatoCompletedEventHandler(ByVal sender As Object, ByVal e As getTipiDatoCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getTipiDatoScalareCompletedEventHandler(ByVal sender As Object, ByVal e As getTipiDatoScalareCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getParTipiDatoCompletedEventHandler(ByVal sender As Object, ByVal e As getParTipiDatoCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getTipoVisuaCompletedEventHandler(ByVal sender As Object, ByVal e As getTipoVisuaCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getHelpInfoForFieldCompletedEventHandler(ByVal sender As Object, ByVal e As getHelpInfoForFieldCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getSingleInfoFieldCompletedEventHandler(ByVal sender As Object, ByVal e As getSingleInfoFieldCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getFieldDetailInfoCompletedEventHandler(ByVal sender As Object, ByVal e As getFieldDetailInfoCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getFieldForSheetByModulesCompletedEventHandler(ByVal sender As Object, ByVal e As getFieldForSheetByModulesCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getFieldForSheetByModulesForFiltersCompletedEventHandler(ByVal sender As Object, ByVal e As getFieldForSheetByModulesForFiltersCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getFieldDetailInfoMAttribCompletedEventHandler(ByVal sender As Object, ByVal e As getFieldDetailInfoMAttribCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getColumnInfoByIdAndTableCompletedEventHandler(ByVal sender As Object, ByVal e As getColumnInfoByIdAndTableCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getSpecialFieldCompletedEventHandler(ByVal sender As Object, ByVal e As getSpecialFieldCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getFieldInfoFromCodiceCampoCompletedEventHandler(ByVal sender As Object, ByVal e As getFieldInfoFromCodiceCampoCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getRelationTableCompletedEventHandler(ByVal sender As Object, ByVal e As getRelationTableCompletedEventArgs)
+
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>
+    Public Delegate Sub getTablesByModuloCompletedEventHandler(ByVal sender As Object, ByVal e As getTablesByModuloCompletedEventArgs)
+
 End Namespace
