@@ -35,7 +35,7 @@ Public Class Griglie
     End Try
   End Function
 
-  Public Function GetDefaultAcl(ByVal UserId As Integer, ByVal Ambito As String, ByVal CartellaFile As String) As Integer
+  Public Function GetDefaultAcl(ByVal UserId As Integer, ByVal Ambito As String, Optional ByVal CartellaFile As String = "") As Integer
     MyUtil.ConnectionString = GridSettings.DataConn
     MyUtil.DataBase = GridSettings.dbTypeData
     Dim dsGriglia As DataSet = getDatiGrigliaByCodAndMenu("myGriglia", Ambito)

@@ -18,5 +18,9 @@ Public Enum ResponseType
     LIVE = 0
     <EnumMember()>
     MAIL = 1
+    ' Further names of the same values used by callers; without EnumMember they stay off the wire.
+    CreateAndDownload = LIVE
+    RPT = LIVE
+    CreateAndSend = MAIL
 
 End Enum

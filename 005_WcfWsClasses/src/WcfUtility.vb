@@ -80,10 +80,8 @@ Partial Public Class WcfUtility
             ' while the cache entry lives 30 minutes.
             Dim ssc As New System.Web.SessionState.HttpSessionStateContainer(sim.CreateSessionID(_httpContext), New System.Web.SessionState.SessionStateItemCollection(), New System.Web.HttpStaticObjectsCollection(), 10, True, System.Web.HttpCookieMode.UseCookies, System.Web.SessionState.SessionStateMode.SQLServer, False)
 
-            ' HttpContext.Session reads the "AspSession" item, so storing an HttpSessionState here
-            ' gives this built context a usable Session. That type's constructor is not public, so
-            ' it is reached by reflection.
-            _httpContext.Items("AspSession") = GetType(HttpSessionState).GetConstructor(System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance, Nothing, System.Reflection.CallingConventions.Standard, New Type() {GetType(HttpSessionStateContainer)}, Nothing).Invoke(New Object() {ssc})
+            ' Attaching the container to the built context gives it a usable Session.
+            SessionStateUtility.AddHttpSessionStateToContext(_httpContext, ssc)
             'lo caccio in cache senza dipendenze perchè poi lo aggiorno
             CacheManager.SetCacheItem("HttpContext", "Cxt_" & UserSid, New CacheItem(_httpContext, Now.AddMinutes(30)))
             'restituisco il contesto fasullo
