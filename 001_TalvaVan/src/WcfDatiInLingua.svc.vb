@@ -436,7 +436,7 @@ Public Class WcfDatiInLingua
             Return True
 
         Catch ex As Exception
-            MyUtil.ScriviLog(General.General.MessageType.Errori, "CopiaMatriciale", ex.Message.ToString(), "WsCampiCalcolati", "", comandSource.CommandText, "")
+            MyUtil.ScriviLog(General.General.MessageType.Errore, "CopiaMatriciale", ex.Message.ToString(), "WsCampiCalcolati", "", comandSource.CommandText, "")
             Return False
         Finally
             cnsource.Dispose()

@@ -323,7 +323,7 @@ Partial Public Class WcfLogin
                                   MyUtil.RecoverAppSetting("PswSmtp", "WcfUtil.svc.vb r44d", ""))
                 Return myPass
             Else
-                MyUtil.ScriviLog(General.General.MessageType.Error, "ResetUserPasswordByName", "ERR: Generic Error", "WcfLogin.svc", "", "", "")
+                MyUtil.ScriviLog(General.General.MessageType.Errore, "ResetUserPasswordByName", "ERR: Generic Error", "WcfLogin.svc", "", "", "")
                 Return "ERR: Generic Error"
             End If
 
@@ -666,6 +666,36 @@ ByVal Provincia As String
         Catch ex As Exception
             Return "GENERICERR"
         End Try
+    End Function
+
+    ''' <summary>
+    ''' TWILIO: creates a Twilio Verify TOTP factor for the user, keeps its sid in CRM_UTENTI.USER_NOTE
+    ''' (where ValidateOtp reads it) and returns {"FactorSid", "Binding"} as JSON; the binding holds the
+    ''' secret and URI the user's authenticator app takes. VerifyOtp then confirms the factor.
+    ''' </summary>
+    <WebInvoke(UriTemplate:="/RegisterTotp", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
+    Public Function RegisterTotp(OtpMode As String, UserSid As String, Username As String) As String Implements IWcfLogin.RegisterTotp
+        Select Case OtpMode
+            Case "TWILIO"
+                InitTwilio()
+
+                System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or System.Net.SecurityProtocolType.Tls12
+
+                Dim factor As Twilio.Rest.Verify.V2.Service.Entity.NewFactorResource = Twilio.Rest.Verify.V2.Service.Entity.NewFactorResource.Create(
+                    New Twilio.Rest.Verify.V2.Service.Entity.CreateNewFactorOptions(CStr(GridSettings.GetCustomProperty("TwilioServiceSid", Nothing)), UserSid, Username,
+                                                                                   Twilio.Rest.Verify.V2.Service.Entity.NewFactorResource.FactorTypesEnum.Totp), Nothing)
+
+                MyUtil.InsertUpdateDelete(CommandType.Text, "UPDATE CRM_UTENTI SET USER_NOTE = @factor WHERE USER_SID = @sid", "", "WcfLogin.svc RegisterTotp", factor.Sid, UserSid)
+
+                Return JsonConvert.SerializeObject(New With {.FactorSid = factor.Sid, .Binding = factor.Binding})
+
+            Case "DEBUG"
+
+                Return "OK"
+
+            Case Else
+                Return "ERR:UnknownMethod"
+        End Select
     End Function
 
     <WebInvoke(UriTemplate:="/VerifyOtp", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>

@@ -44,7 +44,7 @@ Partial Public Class WcfUXManager
     ''' <summary>
     ''' Recupera la struttura della griglia in modo dinamico e multitabella basata sui dizionari
     ''' </summary>
-    Public Function getGridStruttureDinamicheList(AMBITO As String, AuthUser As String, CODICEMODULO As String, ACL As String) As List(Of DrakeGridColumn)
+    Private Function getGridStruttureDinamicheList(AMBITO As String, AuthUser As String, CODICEMODULO As String, ACL As String) As List(Of DrakeGridColumn)
         Dim BaseList As New List(Of DrakeGridColumn)
         Dim speciali As String = String.Empty
         Dim dtDizionari As New DataTable
@@ -188,7 +188,7 @@ Partial Public Class WcfUXManager
     ''' <summary>
     ''' Recupera la struttura della griglia campi obbligatori della griglia
     ''' </summary>
-    Public Function getGrigliaCampiObbligatoriList(IDGriglia As String, IDACL As String, NomeGriglia As String) As List(Of DrakeGridColumn)
+    Private Function getGrigliaCampiObbligatoriList(IDGriglia As String, IDACL As String, NomeGriglia As String) As List(Of DrakeGridColumn)
         Dim BaseList As New List(Of DrakeGridColumn)
         Dim dtCampiObbligatori As DataTable
 
@@ -258,7 +258,7 @@ Partial Public Class WcfUXManager
     ''' <summary>
     ''' Recupera la struttura della griglia richieste
     ''' </summary>
-    Public Function getGrigliaColonneList(IDGriglia As String, AuthUser As String, IDLingua As String) As List(Of DrakeGridColumn)
+    Private Function getGrigliaColonneList(IDGriglia As String, AuthUser As String, IDLingua As String) As List(Of DrakeGridColumn)
         Dim BaseList As New List(Of DrakeGridColumn)
         Dim sql As String = String.Empty
         Dim dt As New DataTable, dtColonneGriglia As DataTable

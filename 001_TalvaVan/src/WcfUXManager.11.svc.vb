@@ -14,7 +14,7 @@ Imports TalvaVan.WebReportPrint
 
 Partial Public Class WcfUXManager
 
-    Public Function getGridById(Id As String, errore As String, CRM_UTENTE As String, CRM_DOMINIO As String, forceCached As Boolean) As DrakeGrid
+    Private Function getGridById(Id As String, errore As String, CRM_UTENTE As String, CRM_DOMINIO As String, forceCached As Boolean) As DrakeGrid
         Dim sql As String = "SELECT * FROM TabGriglie WHERE (id = " & ToSqlLiteral(Id) & ")"
         Dim dt As DataTable
         ' All database access in this class locks the same MyUtil instance, so concurrent
@@ -64,7 +64,7 @@ Partial Public Class WcfUXManager
     ''' layout is then replaced. The result is the outcome of the column DELETE and INSERT, not
     ''' of the ACL statement.
     ''' </summary>
-    Public Function saveFiltroACL(psIdACL As String, dto As DrakeVisualizzazione, colonne As List(Of DrakeGridColumn), errore As String) As Boolean
+    Private Function saveFiltroACL(psIdACL As String, dto As DrakeVisualizzazione, colonne As List(Of DrakeGridColumn), errore As String) As Boolean
 
         Dim sql As String
         If psIdACL <> "" Then
@@ -120,7 +120,7 @@ Partial Public Class WcfUXManager
         Return ris
     End Function
 
-    Public Function getFiltroACL(Id As String, idgriglia As String, errore As String) As DrakeVisualizzazione
+    Private Function getFiltroACL(Id As String, idgriglia As String, errore As String) As DrakeVisualizzazione
         Dim sql As String = "Select * From TabGriglieACL Where (id =" & ToSqlLiteral(Id) & ")"
         Dim dt As DataTable
         SyncLock Me.MyUtil

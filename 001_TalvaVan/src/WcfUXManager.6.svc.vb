@@ -62,6 +62,44 @@ Partial Public Class WcfUXManager
 
         Public Property Members As New List(Of String)
         Public Property Messages As New List(Of DrakeChatMessage)
+
+        ''' <summary>
+        ''' One chat of GetChats: row is a UXCHAT row, messages the UXCHATMESSAGES rows and recipients
+        ''' the UXCHATMEXRECIP rows of all the listed chats; this chat takes the messages whose _ChatId
+        ''' is its key and, for each message, the recipients whose _MessageId is the message's key.
+        ''' _ChatMembers holds the members separated by ";".
+        ''' </summary>
+        Public Sub New(row As DataRow, messages As DataTable, recipients As DataTable)
+            Id = Convert.ToString(row("CRM_CHIAVETAB"))
+            Title = Convert.ToString(row("vCMS_UXCHAT._Title"))
+            Owner = Convert.ToString(row("vCMS_UXCHAT._Owner"))
+            CreationDate = Convert.ToString(row("vCMS_UXCHAT._CreationDate"))
+            LastUpdate = Convert.ToString(row("vCMS_UXCHAT._LastUpdate"))
+            Members = Convert.ToString(row("vCMS_UXCHAT._ChatMembers")).Split({";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+            For Each m As DataRow In messages.Rows
+                If Convert.ToString(m("vUXCHATMESSAGES._ChatId")) <> Id Then Continue For
+                Dim message As New DrakeChatMessage With {
+                    .Id = Convert.ToString(m("vUXCHATMESSAGES.CRM_CHIAVETAB")),
+                    .Sender = Convert.ToString(m("vUXCHATMESSAGES._Sender")),
+                    .SenderName = Convert.ToString(m("vUXCHATMESSAGES._SenderName")),
+                    .MessageContent = Convert.ToString(m("vUXCHATMESSAGES._MessageContent")),
+                    .SendDate = Convert.ToString(m("vUXCHATMESSAGES._SendDate")),
+                    .AttachmentAmbito = Convert.ToString(m("vUXCHATMESSAGES._AttachmentAmbito")),
+                    .AttachmentId = Convert.ToString(m("vUXCHATMESSAGES._AttachmentId")),
+                    .FileId = Convert.ToString(m("vUXCHATMESSAGES._FileId")),
+                    .FileName = Convert.ToString(m("vUXCHATMESSAGES._FileName"))}
+                For Each r As DataRow In recipients.Rows
+                    If Convert.ToString(r("vUXCHATMEXRECIP._MessageId")) <> message.Id Then Continue For
+                    Dim read As String = Convert.ToString(r("vUXCHATMEXRECIP._Read"))
+                    message.Recipients.Add(New DrakeChatMessageRecipient With {
+                        .Id = Convert.ToString(r("vUXCHATMEXRECIP.CRM_CHIAVETAB")),
+                        .Recipient = Convert.ToString(r("vUXCHATMEXRECIP._Recipient")),
+                        .Read = read = "1" OrElse String.Equals(read, "True", StringComparison.OrdinalIgnoreCase),
+                        .ReadDate = Convert.ToString(r("vUXCHATMEXRECIP._ReadDate"))})
+                Next
+                Me.Messages.Add(message)
+            Next
+        End Sub
     End Class
 
     Public Class DrakeChatMessage
@@ -114,6 +152,11 @@ Partial Public Class WcfUXManager
         Public Property Selezionabile As String
         Public Property Speciale As String
         Public Property CastAs As String
+        ' Set from TBDOMANDAOWNER (IDWORK, DESCOW, TABELLAOW, CHIAVEOW) by GetTipoVisualizzazioni.
+        Public Property IDWork As String
+        Public Property DescWork As String
+        Public Property TabellaOggetto As String
+        Public Property ChiaveOggetto As String
     End Class
     Private Class DrakeOwner
         Public Property valore As String

@@ -107,6 +107,21 @@ Partial Public Class WcfUXManager
         Public Property visible As String
         Public Property widthcol As String
         Public Property fieldName As String
+        ' Set from TBUXGRID_GRIDCOLUMNS / TBUXGRID_CONFIGUREDCOLUMNS by the column readers of
+        ' WcfUXManager.2.vb (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO,
+        ' UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA).
+        Public Property idGridColumn As String
+        Public Property nomeApplicativo As String
+        Public Property visualNameColumn As String
+        Public Property nomeColonna As String
+        Public Property codAmbito As String
+        Public Property codModulo As String
+        Public Property codVisualizzazione As String
+        Public Property posizioneColonna As String
+        ''' <summary>
+        ''' A required column (OBBLIGATORIA = 'S'); GetDatiVista leaves these out of CampiDisponibili.
+        ''' </summary>
+        Public Property Obbligatoria As Boolean
     End Class
     Partial Private Class DrakeVisualizzazione
 

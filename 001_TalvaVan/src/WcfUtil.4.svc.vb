@@ -77,6 +77,8 @@ Partial Public Class WcfUtil
 		Public Property skin As String
 		Public Property IdgContatti As String
 		Public Property colstandard As String
+		Public Property ACLList As List(Of DrakeACL)
+		Public Property PerfezionamentoList As List(Of DrakePerfezionamento)
 	End Class
 
 	<WebInvoke(

@@ -18,18 +18,6 @@ Partial Public Class WcfUtil
 
 #Region "Classes"
 
-    Partial Private Class DrakeVisualizzazione
-        ''' <summary>
-        ''' These property names are the JSON keys read from DettACL in SaveACLChanges and written
-        ''' under "ACL" in GetDatiVista, so renaming one changes the wire format.
-        ''' </summary>
-        Public Property CRM_DOMINIO As String
-        Public Property grPrint As String
-        Public Property AclUserDefault As String
-        Public Property NomeUtente As String
-        Public Property DOMINIO_DESCRIZ As String
-    End Class
-
 #End Region
 
 #End Region
@@ -95,7 +83,7 @@ Partial Public Class WcfUtil
         Dim ListaFormatoVisualizzazione As List(Of DrakeFormatoVisua) = Await Me.GetFormatoVisualizzazione(utente.USER_ID, ListaVisua)
 
         ' Only columns flagged Visibile are offered as available.
-        Dim onlyVisibleColumns As IEnumerable(Of DrakeGridColumn) = colDisponibili.Where(Function(r) r.Visibile)
+        Dim onlyVisibleColumns As IEnumerable(Of DrakeGridColumn) = colDisponibili.Where(Function(r) r.visible)
         Dim colDisponibiliTrimmed As IEnumerable(Of DrakeGridColumn) = onlyVisibleColumns.Select(Function(r) r)
 
         Dim jsonDrakeACL As String = JsonConvert.SerializeObject(DrakeACL)
@@ -232,7 +220,7 @@ Partial Public Class WcfUtil
 
                                                                   ' Task.Run keeps this synchronous getDataSet call
                                                                   ' off the calling thread.
-                                                                  Dim ds As DataSet = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua")
+                                                                  Dim ds As DataSet = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua", "WcfUtil.5.svc.vb GetTipoVisualizzazioni")
 
                                                                   Dim resultQuery As String = "No Results Received "
 

@@ -10,23 +10,9 @@ Partial Public Class WcfUtil
         ''' Nothing.
         ''' </summary>
         Private Function CaricaFormatiVisua() As List(Of DrakeFormatoVisua)
-            Dim sql As String = "SELECT * FROM TabGriglieFormatoVisua "
+            Dim sql As String = FormatiVisuaSql(abf?.Select(Function(t) t.Codice).ToList())
             Dim listaFormati As List(Of DrakeFormatoVisua)
             Dim dt As DataTable
-
-            ' A null or empty abf adds no WHERE clause, so every format is returned. Codes A
-            ' and B give "WHERE IdVisua = 'A' OR IdVisua = 'B' ORDER BY Ordine", with the last
-            ' code added without a trailing OR.
-            If abf IsNot Nothing AndAlso abf.Count > 0 Then
-                sql += "WHERE "
-                For i As Integer = 0 To abf.Count - 2
-                    ' Single quotes are doubled so that a code containing a quote stays inside
-                    ' its SQL literal.
-                    sql = sql + "IdVisua = '" + Replace(abf.ElementAt(i).Codice, "'", "''") + "' OR "
-                Next
-                sql = sql + "IdVisua = '" + Replace(abf.Last().Codice, "'", "''") + "'"
-            End If
-            sql += " ORDER BY Ordine"
 
             listaFormati = New List(Of DrakeFormatoVisua)
 
@@ -52,6 +38,29 @@ Partial Public Class WcfUtil
             End If
 
             Return listaFormati
+        End Function
+
+        ''' <summary>
+        ''' The query of CaricaFormatiVisua: the display formats of the given IdVisua codes, ordered
+        ''' by Ordine. WcfUXManager.CDP_ACL runs it too.
+        ''' </summary>
+        Friend Shared Function FormatiVisuaSql(codici As List(Of String)) As String
+            Dim sql As String = "SELECT * FROM TabGriglieFormatoVisua "
+
+            ' A null or empty list adds no WHERE clause, so every format is returned. Codes A
+            ' and B give "WHERE IdVisua = 'A' OR IdVisua = 'B' ORDER BY Ordine", with the last
+            ' code added without a trailing OR.
+            If codici IsNot Nothing AndAlso codici.Count > 0 Then
+                sql += "WHERE "
+                For i As Integer = 0 To codici.Count - 2
+                    ' Single quotes are doubled so that a code containing a quote stays inside
+                    ' its SQL literal.
+                    sql = sql + "IdVisua = '" + Replace(codici(i), "'", "''") + "' OR "
+                Next
+                sql = sql + "IdVisua = '" + Replace(codici.Last(), "'", "''") + "'"
+            End If
+            sql += " ORDER BY Ordine"
+            Return sql
         End Function
     End Class
 

@@ -62,7 +62,7 @@ Partial Public Class WcfUtil
     End Class
 
     ''' <summary>
-    ''' Column settings. Every property is String except enabled.
+    ''' Column settings. Every property is String except enabled and the grid-view settings at the end.
     ''' </summary>
     Private Class DrakeGridColumn
         Property campodb As String
@@ -88,13 +88,57 @@ Partial Public Class WcfUtil
         Property visible As String
         Property widthcol As String
         Property fieldName As String
+
+        ' Set by the grid-view helpers of WcfUtil.6.svc.vb (and read back from ColACL in SaveACLChanges).
+        Property allowColumnReordering As Boolean
+        Property sort As Integer
+        Property sortable As Boolean
+        Property sortOrder As Integer
+        Property width As String
+        Property hdrText As String
+        Property colType As String
+        Property dataTableTpl As String
+        ''' <summary>
+        ''' Never Nothing on a new column: GetColonneDisponibili sets filter.pattern straight away.
+        ''' </summary>
+        Property filter As New DrakeFilter
+    End Class
+
+    ''' <summary>
+    ''' Column filter: an operator and the pattern it applies.
+    ''' </summary>
+    Private Class DrakeFilter
+        Property operator_ As String
+        Property pattern As String
+    End Class
+
+    ''' <summary>
+    ''' An access profile offered for a grid: its numeric code and description.
+    ''' </summary>
+    Private Class DrakeACL
+        Property codAcl As Integer
+        Property descrizione As String
+    End Class
+
+    ''' <summary>
+    ''' A refinement option offered for a grid: its numeric code and description.
+    ''' </summary>
+    Private Class DrakePerfezionamento
+        Property codice As Integer
+        Property descrizione As String
+    End Class
+
+    ''' <summary>
+    ''' A company of a grid. GetDettaglioGriglia only builds an empty list of them.
+    ''' </summary>
+    Private Class DrakeCompany
     End Class
 
     ''' <summary>
     ''' Saved grid view. Its flags are Strings, so each holds whatever text was assigned and is
     ''' Nothing until then.
     ''' </summary>
-    Private Class DrakeVisualizzazione
+    Friend Class DrakeVisualizzazione
         Property id As String
         Property idGriglia As String
         Property Categoria As String
@@ -113,6 +157,10 @@ Partial Public Class WcfUtil
         Property idDomini As String
         Property idUtente As String
 
+        ''' <summary>
+        ''' These property names are the JSON keys read from DettACL in SaveACLChanges and written
+        ''' under "ACL" in GetDatiVista, so renaming one changes the wire format.
+        ''' </summary>
         Property CRM_DOMINIO As String
         Property grPrint As String
         Property AclUserDefault As String

@@ -233,7 +233,7 @@ Partial Public Class WcfUXManager
                 dstXML.WriteXml(GridSettings.GUIRicPath + FileName, System.Data.XmlWriteMode.WriteSchema)
 
             Catch ex As Exception
-                MyUtil.ScriviLog(MessageType.Errore, "Aggiunta record tramite WS attraverso i check nella Griglia", "ERRORE nel procedimento di inserimento dei record nella lista consolidata: " & ex.Message, "WSListe.vb R.66", "WCF", "AddRecordListe_Consolidate")
+                MyUtil.ScriviLog(General.General.MessageType.Errore, "Aggiunta record tramite WS attraverso i check nella Griglia", "ERRORE nel procedimento di inserimento dei record nella lista consolidata: " & ex.Message, "WSListe.vb R.66", "WCF", "AddRecordListe_Consolidate")
             End Try
         Else
             Dim strEliminati As String = ""
@@ -273,7 +273,7 @@ Partial Public Class WcfUXManager
 
                 dstXML.WriteXml(GridSettings.GUIRicPath + FileName, System.Data.XmlWriteMode.WriteSchema)
             Catch ex As Exception
-                MyUtil.ScriviLog(MessageType.Errore, "Eliminazione record tramite WS attraverso i check nell Griglia", "ERRORE nel procedimento di cancellazione dei record nella lista consolidata: " + ex.Message, "WSListe.vb R.118", "WCF", "DelRecordListe_Consolidate")
+                MyUtil.ScriviLog(General.General.MessageType.Errore, "Eliminazione record tramite WS attraverso i check nell Griglia", "ERRORE nel procedimento di cancellazione dei record nella lista consolidata: " + ex.Message, "WSListe.vb R.118", "WCF", "DelRecordListe_Consolidate")
             End Try
 
         End If

@@ -1,0 +1,50 @@
+' Own code: the members of WcfUtil that its grid-view helpers (WcfUtil.6.svc.vb) and its loader classes
+' (WcfUtil.7/.8.svc.vb) use and the first commit does not hold.
+Partial Public Class WcfUtil
+
+    ''' <summary>
+    ''' Error text of the last failed DBDataset call; the helpers of WcfUtil.6.svc.vb pass it along.
+    ''' </summary>
+    Private errori As String
+
+    ''' <summary>
+    ''' The stored-procedure data layer on this service's settings. A new one at each use: the helpers
+    ''' run at the same time on pool threads, where no HttpContext is left to read the settings from.
+    ''' </summary>
+    Private ReadOnly Property DBDataset As DBDataset
+        Get
+            Return New DBDataset(GridSettings)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Width of a column from the length of its name: one unit a character, at least the default 5.
+    ''' </summary>
+    Private Shared Function LenPerWidth(name As String) As Integer
+        Return Math.Max(5, Len(name))
+    End Function
+
+    Private Class DGridUtility
+        ''' <summary>
+        ''' The cell template of the generated columns: the appSetting "DataTableTpl", "" when unset.
+        ''' </summary>
+        Function RestoreDatatable() As String
+            Return If(System.Configuration.ConfigurationManager.AppSettings("DataTableTpl"), "")
+        End Function
+    End Class
+
+    Partial Friend NotInheritable Class ct
+        ''' <summary>
+        ''' The display types whose formats CaricaFormatiVisua loads.
+        ''' </summary>
+        Private abf As List(Of DrakeTipoVisua)
+    End Class
+
+    Partial Friend NotInheritable Class cx
+        ''' <summary>
+        ''' The column layout UpsertColumnLayout writes, one TabGriglieColonne row a column.
+        ''' </summary>
+        Private abz As List(Of DrakeGridColumn)
+    End Class
+
+End Class
