@@ -1,0 +1,63 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+
+'Runs the program as its users do: stubs/start on free ports with a fresh database, then POSTs JSON.
+Public Class StartFixture
+    Implements IDisposable
+
+    Public ReadOnly Url As String
+    Private ReadOnly start As Process
+
+    Public Sub New()
+        Dim root As String = RepoRoot()
+        Dim httpPort As Integer = FreePort()
+        Dim psi As New ProcessStartInfo("bash", Path.Combine(root, "stubs", "start")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("HTTP_PORT") = httpPort.ToString
+        psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("DATA_DIR") = Path.Combine(Path.GetTempPath(), "backend-" & Guid.NewGuid.ToString("N"))
+        start = Process.Start(psi)
+        Dim line As String
+        Do
+            line = start.StandardOutput.ReadLine()
+        Loop Until line Is Nothing OrElse line.StartsWith("serving ")
+        If line Is Nothing Then Throw New InvalidOperationException("stubs/start ended before serving")
+        Url = "http://127.0.0.1:" & httpPort & "/"
+    End Sub
+
+    'POSTs a wrapped JSON body to <service>.svc/<operation>; answers the status code and the body.
+    Public Function Post(service As String, operation As String, json As String) As Tuple(Of Integer, String)
+        Using client As New WebClient()
+            client.Headers(HttpRequestHeader.ContentType) = "application/json"
+            Try
+                Return Tuple.Create(200, client.UploadString(Url & service & ".svc/" & operation, json))
+            Catch ex As WebException When ex.Response IsNot Nothing
+                Using r As New StreamReader(ex.Response.GetResponseStream())
+                    Return Tuple.Create(CInt(CType(ex.Response, HttpWebResponse).StatusCode), r.ReadToEnd())
+                End Using
+            End Try
+        End Using
+    End Function
+
+    Public Shared Function RepoRoot() As String
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(dir, "Backend.sln"))
+            dir = Path.GetDirectoryName(dir)
+        Loop
+        Return dir
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Process.Start("kill", "-TERM " & start.Id).WaitForExit()
+        start.WaitForExit(20000)
+    End Sub
+
+End Class
