@@ -39,6 +39,7 @@ Public Class ParamGriglie
         Dim strm As IO.Stream = wClient.OpenRead(applicationurl.TrimEnd("/") & "/" & My.Settings.General_ParamDir & "/settings.txt")
         Dim srdr As New IO.StreamReader(strm)
         Dim str As String = srdr.ReadToEnd
+        srdr.Close()
         _Cliente = str.Split("/")(0)
         _Server = str.Split("/")(1)
         CreaParametri()
@@ -67,6 +68,7 @@ Public Class ParamGriglie
                 Dim strm As IO.Stream = wClient.OpenRead(applicationurl & "/" & My.Settings.General_ParamDir & "/" & _Cliente & "/" & _Server & "/" & My.Settings.General_ParamsFile)
                 Dim srdr As New IO.StreamReader(strm)
                 Dim base64 As String = srdr.ReadToEnd
+                srdr.Close()
                 Dim Json As String = CryptHelper.Crypter.DecryptString(base64, My.Settings.General_KeyCrypt)
                 dict = js.Deserialize(Of Hashtable)(Json)
                 context.Application.Add("PARAMS", dict)
@@ -79,6 +81,7 @@ Public Class ParamGriglie
             Dim strm As IO.Stream = wClient.OpenRead(applicationurl & "/" & My.Settings.General_ParamDir & "/" & _Cliente & "/" & _Server & "/" & My.Settings.General_ParamsFile)
             Dim srdr As New IO.StreamReader(strm)
             Dim base64 As String = srdr.ReadToEnd
+            srdr.Close()
             Dim Json As String = CryptHelper.Crypter.DecryptString(base64, My.Settings.General_KeyCrypt)
             dict = js.Deserialize(Of Hashtable)(Json)
         Else
