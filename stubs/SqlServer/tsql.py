@@ -221,6 +221,8 @@ def parse_dt(v):
     if not isinstance(v, str):
         raise ValueError("not a date")
     s = v.strip()
+    if not s:
+        return datetime.datetime(1900, 1, 1)  # SQL Server reads '' as 1900-01-01
     m = re.match(r"^(\d{4})-?(\d{2})-?(\d{2})(?:[ T](\d{1,2}):(\d{2})(?::(\d{2})(?:[.,](\d{1,7}))?)?)?$", s)
     if m:
         y, mo, d = int(m.group(1)), int(m.group(2)), int(m.group(3))
@@ -565,23 +567,37 @@ def _f_isnumeric(v):
         return 0
 
 
+def _like_rx(pattern):
+    """A LIKE pattern as a regular expression: % _ and [set] / [^set] classes."""
+    rx, i = "", 0
+    while i < len(pattern):
+        ch = pattern[i]
+        j = pattern.find("]", i + 2) if ch == "[" else -1
+        if ch == "%":
+            rx += ".*"
+        elif ch == "_":
+            rx += "."
+        elif j > 0:
+            body = pattern[i + 1:j]
+            neg = body.startswith("^")
+            rx += "[" + ("^" if neg else "") + body[1 if neg else 0:].replace("\\", "\\\\") + "]"
+            i = j
+        else:
+            rx += re.escape(ch)
+        i += 1
+    return rx
+
+
 def _f_patindex(pattern, s):
     if pattern is None or s is None:
         return None
-    rx = ""
-    for ch in pattern:
-        rx += ".*" if ch == "%" else "." if ch == "_" else re.escape(ch)
-    m = re.match("^" + rx.replace(r"\.\*", ".*"), to_text(s), re.I | re.S)
-    if not m:
+    text = to_text(s)
+    if not re.match("^" + _like_rx(pattern) + "$", text, re.I | re.S):
         return 0
-    lead = pattern.startswith("%")
-    if not lead:
+    if not pattern.startswith("%"):
         return 1
     inner = pattern.lstrip("%")
-    rx2 = ""
-    for ch in inner:
-        rx2 += ".*" if ch == "%" else "." if ch == "_" else re.escape(ch)
-    m = re.search(rx2 + ("$" if not inner.endswith("%") else ""), to_text(s), re.I | re.S)
+    m = re.search(_like_rx(inner) + ("$" if not inner.endswith("%") else ""), text, re.I | re.S)
     return m.start() + 1 if m else 0
 
 
@@ -913,8 +929,9 @@ class Rewriter(object):
     def nocase(self, toks):
         out = []
         for t in toks:
+            alias = t.kind == "str" and out and out[-1].up == "AS"  # AS 'name' is a column alias
             out.append(t)
-            if t.kind == "str" or (t.kind == "raw" and isinstance(self.params.get(t.text[1:]), str)):
+            if (t.kind == "str" and not alias) or (t.kind == "raw" and isinstance(self.params.get(t.text[1:]), str)):
                 out.extend([Tok("id", "COLLATE"), Tok("id", "NOCASE")])
         return out
 
@@ -1305,6 +1322,15 @@ def select_item_decls(toks):
     return decls
 
 
+def select_written_names(toks):
+    """Column names as the outermost SELECT list writes them (bare columns only; SQLite answers the declared case)."""
+    items = select_items(toks)
+    if any(is_op(t, "*") for item in items for t in item):
+        return []
+    return [bare_name(item[-1]) if all(x.kind in ("id", "qid") or is_op(x, ".") for x in item) else None
+            for item in items]
+
+
 def select_expr_names(toks):
     """SQL texts of the unaliased expression items of the outermost SELECT list."""
     names = set()
@@ -1557,7 +1583,7 @@ class Session(object):
             rows = cur.fetchall()
             self.rowcount = len(rows)
             out.result(self.type_result(cur.description, rows, rw.tables, select_expr_names(sqltoks),
-                                        select_item_decls(sqltoks)))
+                                        select_item_decls(sqltoks), select_written_names(sqltoks)))
             out.done(None if self.nocount else len(rows), 0xC1)
         else:
             self.rowcount = max(cur.rowcount, 0)
@@ -1613,7 +1639,7 @@ class Session(object):
             for name, v in zip(targets, rows[-1]):
                 scope[name][1] = coerce_to_decl(scope[name][0], v)
 
-    def type_result(self, description, rows, tables, expr_names, item_decls):
+    def type_result(self, description, rows, tables, expr_names, item_decls, written=()):
         columns = []
         data = [list(r) for r in rows]
         for ci, d in enumerate(description):
@@ -1636,6 +1662,8 @@ class Session(object):
                     conv = [to_text(v) for v in vals]
             for r, v in zip(data, conv):
                 r[ci] = v
+            if ci < len(written) and written[ci] and written[ci].lower() == name.lower():
+                name = written[ci]
             columns.append(("" if name in expr_names else name, kind))
         return Result(columns, data)
 
