@@ -1,0 +1,67 @@
+Imports System.Web.Script.Serialization
+
+'Newsletter jobs J37-J40 and UX.DownloadFile (J35) through the program's start. The ops that read the
+'core configuration (scopes, saved lists, domain trusts) are left to the tests after that merge.
+<Collection("start")>
+Public Class NewsletterJobTests
+
+    Private Const AdminSid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly json As New JavaScriptSerializer
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'The "<operation>Result" of a WcfUXManager operation, after checking the call answered 200.
+    Private Function Ux(operation As String, body As String) As Object
+        Dim r As Tuple(Of Integer, String) = app.Post("WcfUXManager", operation, body)
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return json.DeserializeObject(r.Item2)(operation & "Result")
+    End Function
+
+    'A Dictionary(Of String, String) result, as WCF writes it: [{"Key":…,"Value":…}].
+    Private Function Pairs(result As Object) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For Each p As Dictionary(Of String, Object) In result
+            d(p("Key")) = p("Value")
+        Next
+        Return d
+    End Function
+
+    Private Function Rows(text As String) As Object()
+        Return json.DeserializeObject(text)
+    End Function
+
+    Private Function Newsletter(package As String, dataInvio As String, allegati As String, idBozza As String) As String
+        Return "{""UserSID"":""" & AdminSid & """,""Oggetto"":""Lancio"",""MailContent"":""<p>Vedi {[il sito+http://example.com/a]}</p>""," &
+            """FromAddress"":""a@example.com"",""FromName"":""A"",""ReplyTo"":""r@example.com"",""DataInvio"":""" & dataInvio & """," &
+            """Package"":""" & package & """,""IdList"":""7"",""Tipo"":"""",""CampoMail"":""[vANAG.EMAIL]"",""CampiExtra"":""""," &
+            """Tracking"":true,""Prova"":false,""IdBozza"":""" & idBozza & """,""LstAllegati"":[" & allegati & "],""SingolaAnagrafica"":false," &
+            """AmbitoAnagrafica"":"""",""CrmChiavetabAnagrafica"":"""",""NlAmico"":true,""NlUnsubscribe"":true,""NlFirma"":""Firma""}"
+    End Function
+
+    Private Function PackageDates() As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For Each r As Dictionary(Of String, Object) In Rows(Ux("GetNewsletterPackages", "{""UserSID"":""" & AdminSid & """}"))
+            d(r("Package")) = r("Data")
+        Next
+        Return d
+    End Function
+
+    <Fact>
+    Public Sub J37_SpecialFieldsAndTemplates()
+        Dim fields = Pairs(Ux("GetNewsletterSpecialFields", "{""UserSID"":""" & AdminSid & """,""Ambito"":""NLTEST""}"))
+        Dim barcode As Dictionary(Of String, Object) = Rows(fields("BARCODE"))(0)
+        Assert.Equal("Barcode", barcode("CODICE"))
+        Assert.Equal("NLTEST", barcode("AMBITO"))
+        Assert.Equal("[]", fields("BUTTON"))
+
+        Dim id As String = Ux("InsertNewsletterTemplate", "{""UserSID"":""" & AdminSid & """,""Id"":0,""Nome"":""NL test"",""Estendi"":1,""Html"":""<p>l'offerta</p>""}")
+        Assert.True(CInt(id) > 0)
+        Assert.Equal("<p>l'offerta</p>", Ux("GetNewsletterTemplateCode", "{""UserSID"":""" & AdminSid & """,""IdTemplate"":""" & id & """}"))
+        Assert.Equal(id, Ux("InsertNewsletterTemplate", "{""UserSID"":""" & AdminSid & """,""Id"":" & id & ",""Nome"":""NL test"",""Estendi"":0,""Html"":""<p>v2</p>""}"))
+        Assert.Equal("<p>v2</p>", Ux("GetNewsletterTemplateCode", "{""UserSID"":""" & AdminSid & """,""IdTemplate"":""" & id & """}"))
+    End Sub
+
+End Class
