@@ -64,4 +64,25 @@ Public Class NewsletterJobTests
         Assert.Equal("<p>v2</p>", Ux("GetNewsletterTemplateCode", "{""UserSID"":""" & AdminSid & """,""IdTemplate"":""" & id & """}"))
     End Sub
 
+    <Fact>
+    Public Sub J38_DraftIsSavedUpdatedReadAndDeleted()
+        Dim draft As String = "{""UserSID"":""" & AdminSid & """,""Oggetto"":""Bozza d'estate"",""MailContent"":""<p>Ciao</p>"",""FromAddress"":""a@example.com""," &
+            """FromName"":""A"",""ReplyTo"":"""",""DataInvio"":"""",""Package"":""NL-J38"",""IdList"":""3"",""Tipo"":"""",""CampoMail"":""[vANAG.EMAIL]""," &
+            """CampiExtra"":"",[vANAG.PEC]"",""Tracking"":false,""Prova"":false,""LstAllegati"":[""a.pdf"",""b.pdf""],""Ambito"":""ANAG"",""IdTemplate"":""""," &
+            """IdBozza"":"""
+        Dim id As String = Ux("InsertNewsletterBozza", draft & """}")
+        Dim saved As Dictionary(Of String, Object) = json.DeserializeObject(Ux("GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
+        Assert.Equal("Bozza d'estate", saved("subj"))
+        Assert.Equal("DRAFT", saved("status"))
+        Assert.Equal("a.pdf||b.pdf", saved("allegato"))
+        Assert.Equal("[vANAG.EMAIL],[vANAG.PEC]", saved("Campi"))
+
+        Assert.Equal(id, Ux("InsertNewsletterBozza", draft.Replace("<p>Ciao</p>", "<p>Salve</p>") & id & """}"))
+        saved = json.DeserializeObject(Ux("GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
+        Assert.Equal("<p>Salve</p>", saved("message"))
+
+        Assert.Equal(True, Ux("DeleteNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
+        Assert.Equal(500, app.Post("WcfUXManager", "GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}").Item1)
+    End Sub
+
 End Class
