@@ -59,7 +59,7 @@ Partial Public Class WcfUXManager
 
         Dim DataScadenza As String
 
-        DataScadenza = Format(DataInvio, "yyyy-MM-ddTHH:mm:ss")
+        DataScadenza = If(String.IsNullOrEmpty(DataInvio), "", Format(CDate(DataInvio), "yyyy-MM-ddTHH:mm:ss"))
 
         Dim sIdBozza As String = ""
         If String.IsNullOrEmpty(IdBozza) Then sIdBozza = "NULL" Else sIdBozza = "'" & Replace(IdBozza, "'", "''") & "'"
@@ -105,7 +105,7 @@ Partial Public Class WcfUXManager
 
                 Dim urlrewrite As String = MyUtil.QueryScalar(CommandType.Text, Query, "ScriviMail.ascx.vb R.248", "UX", "")
 
-                Dim linkreplace As String = "<a style=""text-decoration:none; color:#c02223"" href=""" & GridSettings.GUIAppURL & "/Newsletter/TraceLink.aspx/" & urlrewrite.ToString() & "/{ut}/"" target=""_blank"">" & linktext.ToString() & "</a>"
+                Dim linkreplace As String = "<a style=""text-decoration:none; color:#c02223"" href=""" & GridSettings.GUIAppURL & "Newsletter/TraceLink.aspx/" & urlrewrite.ToString() & "/{ut}/"" target=""_blank"">" & linktext.ToString() & "</a>"
 
                 MailContentTotale = MailContentTotale.Replace(linkMatch.Value, linkreplace)
 

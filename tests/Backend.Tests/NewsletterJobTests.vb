@@ -85,4 +85,20 @@ Public Class NewsletterJobTests
         Assert.Equal(500, app.Post("WcfUXManager", "GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}").Item1)
     End Sub
 
+    'The only test that writes NewsletterMessaggi (no op without the core tables answers its ids), so its rows are 1 and 2.
+    <Fact>
+    Public Sub J39_NewsletterIsQueuedRescheduledAndDeleted()
+        Assert.Equal("OK", Ux("InsertNewsletter", Newsletter("NL-J39", "2030-01-02 10:30", "", "")))
+        Assert.Equal("Attenzione: Impossibile recuperare tutti gli allegati", Ux("InsertNewsletter", Newsletter("NL-J39-B", "", """manca.pdf""", "77")))
+        Dim packages = PackageDates()
+        Assert.Equal(#1/2/2030 10:30:00 AM#, Date.Parse(packages("NL-J39")))
+        Assert.Equal(#1/1/1900#, Date.Parse(packages("NL-J39-B")))
+
+        Assert.Equal(True, Ux("SetNewsletterStatus", "{""UserSID"":""" & AdminSid & """,""Id"":""1"",""Status"":""PAUSED""}"))
+        Assert.Equal(True, Ux("RescheduleNewsletter", "{""UserSID"":""" & AdminSid & """,""Id"":""1"",""NewDate"":""2031-03-04 08:00""}"))
+        Assert.Equal(#3/4/2031 8:00:00 AM#, Date.Parse(PackageDates()("NL-J39")))
+        Assert.Equal(True, Ux("DeleteNewsletter", "{""UserSID"":""" & AdminSid & """,""Id"":""2""}"))
+        Assert.False(PackageDates().ContainsKey("NL-J39-B"))
+    End Sub
+
 End Class
