@@ -101,4 +101,17 @@ Public Class NewsletterJobTests
         Assert.False(PackageDates().ContainsKey("NL-J39-B"))
     End Sub
 
+    <Fact>
+    Public Sub J40_StatisticsOfANewsletterWithoutDeliveries()
+        Assert.Equal("[]", Ux("GetNewsletterErrors", "{""UserSID"":""" & AdminSid & """,""Id"":""424242""}"))
+        Dim charts = Pairs(Ux("GetNewsletterChartData", "{""UserSID"":""" & AdminSid & """,""Id"":""424242""}"))
+        Dim counts As New Dictionary(Of String, String)
+        For Each r As Dictionary(Of String, Object) In Rows(charts("Chart1"))
+            counts(r("Codice")) = r("Num")
+        Next
+        Assert.Equal(New String() {"Campo E-mail vuoto", "Disiscritti", "Inviate", "Restituito errore"}, counts.Keys.OrderBy(Function(k) k).ToArray())
+        Assert.All(counts.Values, Sub(n) Assert.Equal("0", n))
+        Assert.Equal("[]", charts("Chart2"))
+    End Sub
+
 End Class
