@@ -1,0 +1,59 @@
+Imports System.Web.Script.Serialization
+
+'Account jobs through the program's start: passwords (J04), access log and OTP (J05), sign-up (J06),
+'settings (J07), client error log (J08), cache reset (J09), navigation menu (J15), e-mail (J36).
+'No SMTP server runs here: the mails fail, are logged in CRM_LOG, and the operations answer as the code does.
+'Users and rows come from db/030_account.sql (SIDs ACC0…01–05, passwords secret1–secret5).
+<Collection("start")>
+Public Class AccountJobTests
+
+    Private Const AdminSid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private Const UpdateSid As String = "ACC00000000000000000000000000001"
+    Private Const ResetSid As String = "ACC00000000000000000000000000002"
+    Private Const OtpSid As String = "ACC00000000000000000000000000004"
+    Private Const MenuSid As String = "ACC00000000000000000000000000005"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly json As New JavaScriptSerializer
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'The "<operation>Result" of a call with the named values as its wrapped JSON body, after checking it answered 200.
+    Private Function Call_(service As String, operation As String, ParamArray nameValues() As Object) As Object
+        Dim body As New Dictionary(Of String, Object)
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            body(nameValues(i)) = nameValues(i + 1)
+        Next
+        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, json.Serialize(body))
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return json.DeserializeObject(r.Item2)(operation & "Result")
+    End Function
+
+    Private Function Sid(user As String, password As String) As Object
+        Return Call_("WcfLogin", "getSIDUtente", "UserName", user, "Passwd", password, "SessionID", "s")
+    End Function
+
+    <Fact>
+    Public Sub J05_DebugOtpOfTheAccessLogIsValidOnce()
+        Dim before As String = Now.ToString("yyyyMMddHHmm")
+        Assert.Equal("OK", Call_("WcfLogin", "LogAccess", "UserSid", OtpSid, "UserName", "acct.otp", "OtpMode", "debug", "IpAddress", "10.0.0.1"))
+        Dim after As String = Now.ToString("yyyyMMddHHmm")
+        Dim otp As String = before
+        If Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", before, "OtpMode", "DEBUG") <> "OK" Then
+            otp = after
+            Assert.Equal("OK", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", after, "OtpMode", "DEBUG"))
+        End If
+        Assert.Equal("ERR:OtpAlreadyUsed", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", otp, "OtpMode", "DEBUG"))
+        Assert.Equal("OK", Call_("WcfLogin", "VerifyOtp", "OtpMode", "DEBUG", "UserSid", OtpSid, "FactorSid", "", "Otp", otp))
+    End Sub
+
+    <Fact>
+    Public Sub J05_OtpRefusedWhenUnknownExpiredOrOfAnotherMode()
+        Assert.Equal("ERR:UserNotFound", Call_("WcfLogin", "LogAccess", "UserSid", "unknown", "UserName", "x", "OtpMode", "", "IpAddress", ""))
+        Assert.Equal("ERR:OtpNotFound", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", "000000000000", "OtpMode", "DEBUG"))
+        Assert.Equal("ERR:OtpExpired", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", "202001010000", "OtpMode", "DEBUG"))
+        Assert.Equal("ERR:UnknownMethod", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", "202001010000", "OtpMode", "debug"))
+    End Sub
+
+    'Menu ids of a GetJsonMenuUX answer, depth first.End Class
