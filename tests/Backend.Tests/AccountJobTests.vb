@@ -35,6 +35,48 @@ Public Class AccountJobTests
     End Function
 
     <Fact>
+    Public Sub J04_CreatePasswordTakesCharactersOfTheTwoStrings()
+        Dim psw As String = Call_("WcfLogin", "CreatePassword", "UserSID", "", "Str1", "abcdefghijKLM", "Str2", "0123456789", "NumCiclo", 20, "NumCharPsw", 6)
+        Assert.Equal(6, psw.Length)
+        Assert.True(psw.All(Function(c) "abcdefghij0123456789".Contains(c)), psw)
+    End Sub
+
+    <Fact>
+    Public Sub J04_UpdateUserPasswordNeedsTheOldOne()
+        Assert.Equal("ERR: Wrong user/password", Call_("WcfLogin", "UpdateUserPassword", "UserSid", UpdateSid, "OldPass", "wrong", "NewPass", "new1"))
+        Assert.Equal(UpdateSid, Sid("acct.update", "secret1"))
+        Assert.Equal("OK", Call_("WcfLogin", "UpdateUserPassword", "UserSid", UpdateSid, "OldPass", "secret1", "NewPass", "new1"))
+        Assert.Equal(UpdateSid, Sid("acct.update", "new1"))
+        Assert.Null(Sid("acct.update", "secret1"))
+    End Sub
+
+    <Fact>
+    Public Sub J04_ResetUserPasswordAnswersTheNewPasswordForTheUsersMail()
+        Assert.Equal("ERR: Wrong user/mail", Call_("WcfLogin", "ResetUserPassword", "UserSid", ResetSid, "Mail", "other@account.test"))
+        Dim psw As String = Call_("WcfLogin", "ResetUserPassword", "UserSid", ResetSid, "Mail", "reset@account.test")
+        Assert.Equal(15, psw.Length)
+        Assert.Equal(ResetSid, Sid("acct.reset", psw))
+        Assert.Null(Sid("acct.reset", "secret2"))
+    End Sub
+
+    <Fact>
+    Public Sub J04_ResetUserPasswordByNameChecksNameMailAndOtp()
+        Assert.Equal("ERR: Wrong user/mail", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "other@account.test", "Otp", "", "OtpMode", ""))
+        Assert.Equal("ERR:OtpNotFound", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "1", "OtpMode", "DEBUG"))
+        Assert.NotNull(Sid("acct.byname", "secret3"))
+        'The mail with the new password fails without an SMTP server; the reset stands and answers the password.
+        Dim psw As String = Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "", "OtpMode", "")
+        Assert.Equal(15, psw.Length)
+        Assert.NotNull(Sid("acct.byname", psw))
+        Assert.Null(Sid("acct.byname", "secret3"))
+    End Sub
+
+    <Fact>
+    Public Sub J04_GetCryptedStringIsTheStoredPasswordHash()
+        Assert.Equal("5S2YxFmBmhF3WTbY37t5KQ==", Call_("WcfDatiInLingua", "GetCryptedString", "UserSID", "", "str", "secret1"))
+    End Sub
+
+    <Fact>
     Public Sub J05_DebugOtpOfTheAccessLogIsValidOnce()
         Dim before As String = Now.ToString("yyyyMMddHHmm")
         Assert.Equal("OK", Call_("WcfLogin", "LogAccess", "UserSid", OtpSid, "UserName", "acct.otp", "OtpMode", "debug", "IpAddress", "10.0.0.1"))
