@@ -45,3 +45,39 @@ GO
 INSERT INTO CRM_UX_LOG_ACCESSI (UserSid, UserName, IpAddress, OTP, OtpUsed, TimeStamp)
 VALUES (N'ACC00000000000000000000000000004', N'acct.otp', N'127.0.0.1', N'202001010000', 0, '2020-01-01 00:00:00')
 GO
+
+-- J06: customers/suppliers register; SignUp refuses a VAT number (PARTITAIVA) already held here.
+CREATE TABLE ANAGRAFICACF (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    RAGIONESOCIALE nvarchar(255) NULL,
+    PARTITAIVA nvarchar(20) NULL,
+    CODFISCALE nvarchar(20) NULL,
+    INDIRIZZO nvarchar(255) NULL,
+    CAP nvarchar(10) NULL,
+    CITTA nvarchar(100) NULL,
+    PROVINCIA nvarchar(50) NULL,
+    EMAIL nvarchar(255) NULL
+)
+GO
+
+-- Mail templates by code; vDRKMAIL is what SignUp reads (_Code, _Subject, _Message with {USER_…} placeholders).
+CREATE TABLE DRKMAIL (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CODICE nvarchar(50) NOT NULL,
+    OGGETTO nvarchar(255) NULL,
+    MESSAGGIO nvarchar(max) NULL
+)
+GO
+
+CREATE VIEW vDRKMAIL AS
+SELECT ID AS _Id, CODICE AS _Code, OGGETTO AS _Subject, MESSAGGIO AS _Message FROM DRKMAIL
+GO
+
+INSERT INTO ANAGRAFICACF (RAGIONESOCIALE, PARTITAIVA, CODFISCALE, INDIRIZZO, CAP, CITTA, PROVINCIA, EMAIL)
+VALUES (N'Cliente Esistente Srl', N'01234567890', N'01234567890', N'Via Roma 1', N'00100', N'Roma', N'RM', N'info@esistente.test')
+GO
+
+INSERT INTO DRKMAIL (CODICE, OGGETTO, MESSAGGIO)
+VALUES (N'REGISTRATION', N'Benvenuto',
+    N'<html><body>Gentile {USER_NOME} {USER_COGNOME},<br/>la registrazione di {USER_RAGSOC} (P.IVA {USER_PIVA}, C.F. {USER_CODFISCALE}) è avvenuta: accedi con {USER_EMAIL}.</body></html>')
+GO

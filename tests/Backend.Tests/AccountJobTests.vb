@@ -98,4 +98,28 @@ Public Class AccountJobTests
         Assert.Equal("ERR:UnknownMethod", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", "202001010000", "OtpMode", "debug"))
     End Sub
 
+    Private Function SignUp(email As String, partitaIva As String) As Object
+        Return Call_("WcfLogin", "SignUp", "Nome", "Sara", "Cognome", "Nuova", "Email", email, "Cellulare", "3331234567",
+                     "Password", "pw-signup", "Attivo", True, "PartitaIva", partitaIva, "CodFiscale", "NVOSRA80A01H501X",
+                     "RagioneSociale", "Nuova Srl", "Indirizzo", "Via Po 2", "Cap", "10100", "Citta", "Torino", "Provincia", "TO")
+    End Function
+
+    <Fact>
+    Public Sub J06_SignUpMakesADomainAndAUserThatLogsIn()
+        Dim newSid As String = SignUp("sara@signup.test", "11111111111")
+        Assert.Matches("^[0-9A-F]{32}$", newSid)
+        Assert.Equal(newSid, Sid("sara@signup.test", "pw-signup"))
+        Dim user As String = app.Post("WcfLogin", "getDatiUtenteBySID", "{""UserSID"":""" & newSid & """}").Item2
+        Assert.Contains("""USER_EMAIL"":""sara@signup.test""", user)
+        Assert.Matches("""USER_DOMINIO"":([2-9]|\d\d+),", user)
+        Assert.Equal("EMAILERR", SignUp("sara@signup.test", "33333333333"))
+    End Sub
+
+    <Fact>
+    Public Sub J06_SignUpRefusesAKnownLoginOrVatNumberAndAMailWithoutDomain()
+        Assert.Equal("EMAILERR;PIVAERR", SignUp("admin", "01234567890"))
+        Assert.Equal("PIVAERR", SignUp("piva@signup.test", "01234567890"))
+        Assert.Equal("GENERICERR", SignUp("senza-chiocciola", "22222222222"))
+    End Sub
+
     'Menu ids of a GetJsonMenuUX answer, depth first.End Class
