@@ -122,4 +122,13 @@ Public Class AccountJobTests
         Assert.Equal("GENERICERR", SignUp("senza-chiocciola", "22222222222"))
     End Sub
 
+    <Fact>
+    Public Sub J07_ParamsOnlyForAKnownSid()
+        Dim params = json.DeserializeObject(Call_("WcfUtil", "GetParamsJson", "UserSid", AdminSid))
+        Assert.Equal("Demo", params("Cliente"))
+        Assert.Equal("Local", params("Server"))
+        Assert.Equal("null", Call_("WcfUtil", "GetParamsJson", "UserSid", "unknown"))
+        Assert.Null(Call_("WcfUtil", "GetParams", "UserSid", "unknown"))
+    End Sub
+
     'Menu ids of a GetJsonMenuUX answer, depth first.End Class
