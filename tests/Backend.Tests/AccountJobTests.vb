@@ -131,4 +131,10 @@ Public Class AccountJobTests
         Assert.Null(Call_("WcfUtil", "GetParams", "UserSid", "unknown"))
     End Sub
 
+    <Fact>
+    Public Sub J08_LogErrorWritesUpToTheTypeLogLevel()
+        Assert.True(Call_("WcfUtil", "logError", "UserSID", AdminSid, "Tipo", "1", "Code", "E42", "Position", "grid.js:10", "msg", "boom", "Pagina", "Griglia", "Sessione", "s1"))
+        Assert.False(Call_("WcfUtil", "logError", "UserSID", AdminSid, "Tipo", "2", "Code", "I1", "Position", "grid.js:11", "msg", "info", "Pagina", "Griglia", "Sessione", "s1"))
+    End Sub
+
     'Menu ids of a GetJsonMenuUX answer, depth first.End Class
