@@ -81,3 +81,14 @@ INSERT INTO DRKMAIL (CODICE, OGGETTO, MESSAGGIO)
 VALUES (N'REGISTRATION', N'Benvenuto',
     N'<html><body>Gentile {USER_NOME} {USER_COGNOME},<br/>la registrazione di {USER_RAGSOC} (P.IVA {USER_PIVA}, C.F. {USER_CODFISCALE}) è avvenuta: accedi con {USER_EMAIL}.</body></html>')
 GO
+
+-- J09: scopes whose cached data is dropped with the main scope (WcfUtil.ResetCache).
+CREATE TABLE CRM_AMBITI_CACHE (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    AMBITO_MAIN nvarchar(50) NOT NULL,
+    AMBITO_LINKED nvarchar(50) NOT NULL
+)
+GO
+
+INSERT INTO CRM_AMBITI_CACHE (AMBITO_MAIN, AMBITO_LINKED) VALUES (N'CLIENTI', N'CONTATTI')
+GO

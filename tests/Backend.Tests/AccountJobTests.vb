@@ -137,4 +137,12 @@ Public Class AccountJobTests
         Assert.False(Call_("WcfUtil", "logError", "UserSID", AdminSid, "Tipo", "2", "Code", "I1", "Position", "grid.js:11", "msg", "info", "Pagina", "Griglia", "Sessione", "s1"))
     End Sub
 
+    <Fact>
+    Public Sub J09_CacheResetOnlyForAKnownSid()
+        Assert.True(Call_("WcfUtil", "ResetCache", "UserSID", AdminSid, "ambito", "CLIENTI"))
+        Assert.False(Call_("WcfUtil", "ResetCache", "UserSID", "unknown", "ambito", "CLIENTI"))
+        Assert.True(Call_("WcfUtil", "ResetCacheConfig", "UserSID", AdminSid))
+        Assert.False(Call_("WcfUtil", "ResetCacheConfig", "UserSID", "unknown"))
+    End Sub
+
     'Menu ids of a GetJsonMenuUX answer, depth first.End Class
