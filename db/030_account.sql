@@ -92,3 +92,69 @@ GO
 
 INSERT INTO CRM_AMBITI_CACHE (AMBITO_MAIN, AMBITO_LINKED) VALUES (N'CLIENTI', N'CONTATTI')
 GO
+
+-- J15: navigation menu (MenuUX.GetMenuUX). Entries: IdPadre -1 = root; TipoMenu S static, D dynamic
+-- (one entry per row of its D parameter's SQL, TestoVisualizzato then names a column); Condizioni a VB
+-- Boolean expression with {SSuperUser}/{SUserId}, compiled at run time. Parameters: Tipo Q query string,
+-- D the SQL of a dynamic entry. ACL rows: TypeEntity USR/GRP/DOM, IdEntity the user, group or domain id;
+-- an entry named by any ACL row is shown only if the first match (user, group, domain) enables it.
+CREATE TABLE CRM_UX_MENU (
+    Id int NOT NULL PRIMARY KEY,
+    IdPadre int NOT NULL DEFAULT -1,
+    Nome nvarchar(100) NOT NULL,
+    TestoVisualizzato nvarchar(255) NULL,
+    Icona nvarchar(255) NULL,
+    Link nvarchar(500) NULL,
+    TipoMenu nvarchar(1) NOT NULL DEFAULT 'S',
+    Condizioni nvarchar(max) NULL,
+    Ordine int NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE CRM_UX_MENU_PARAM (
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IdMenu int NOT NULL,
+    Tipo nvarchar(1) NOT NULL,
+    Campo nvarchar(100) NULL,
+    Valore nvarchar(max) NULL
+)
+GO
+
+CREATE TABLE CRM_UX_MENU_ACL (
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IdMenu int NOT NULL,
+    TypeEntity nvarchar(3) NOT NULL,
+    IdEntity int NOT NULL,
+    Enabled bit NOT NULL DEFAULT 1
+)
+GO
+
+INSERT INTO CRM_UX_MENU (Id, IdPadre, Nome, TestoVisualizzato, Icona, Link, TipoMenu, Condizioni, Ordine) VALUES
+    (1, -1, N'Anagrafiche', N'Anagrafiche', N'fa-address-book', N'', N'S', NULL, 1),
+    (2, 1, N'Clienti', N'{{MNU_CLIENTI}}', N'fa-user', N'Griglia.aspx', N'S', N'', 1),
+    (3, 1, N'Fornitori', N'Fornitori', N'fa-truck', N'Griglia.aspx', N'S', N'', 2),
+    (4, -1, N'Amministrazione', N'Amministrazione', N'fa-cog', N'', N'S', N'{SSuperUser} = 1', 2),
+    (5, 4, N'Utenti', N'Utenti', N'fa-users', N'Utenti.aspx', N'S', NULL, 1),
+    (6, -1, N'ModelliMail', N'_Subject', N'fa-envelope', N'ModelloMail.aspx', N'D', NULL, 3)
+GO
+
+INSERT INTO CRM_UX_MENU_PARAM (IdMenu, Tipo, Campo, Valore) VALUES
+    (2, N'Q', N'ambito', N'CLIENTI'),
+    (3, N'Q', N'ambito', N'FORNITORI'),
+    (6, N'D', N'', N'SELECT _Code, _Subject FROM vDRKMAIL ORDER BY _Code'),
+    (6, N'Q', N'codice', N'{@_Code}')
+GO
+
+-- Suppliers: hidden from group 7, shown to the rest of domain 1.
+INSERT INTO CRM_UX_MENU_ACL (IdMenu, TypeEntity, IdEntity, Enabled) VALUES
+    (3, N'GRP', 7, 0),
+    (3, N'DOM', 1, 1)
+GO
+
+-- A user of group 7, not a super user.
+INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_ADMIN_TYPE, USER_LEVEL, USER_LOGIN,
+    USER_PASSWD, USER_SID, USER_NOME, USER_COGNOME, USER_EMAIL, USER_NOTE, USER_ATTIVO, USER_MENUINITIAL,
+    UTENTEMODIFICA, DATAMODIFICA, DATAEDITPASSWORD)
+VALUES (1, N'7', 0, 0, N'DM', 1, N'acct.menu', N'vuKZNGJ9ferbTk1br5I61w==', N'ACC00000000000000000000000000005',
+    N'Mina', N'Menu', N'menu@account.test', N'', 1, N'', N'admin', GETDATE(), GETDATE())
+GO

@@ -58,18 +58,18 @@ Public Class MenuUX
         _myUtil.ConnectionString = GridSettings.DataConn
         _myUtil.DataBase = GridSettings.dbTypeData
 
-        ' Later code reads the session keys UserId, UserGrp, UserDom and UserSuper, so the session
+        ' Later code reads the session keys UserId, UserGruppo, UserDom and SuperUser, so the session
         ' is filled before any menu is built.
         Dim Session As HttpSessionState = wcfUtil.CreateHttpContext(userSid).Session
         Dim DtUser As DataTable = _wslogin.getDatiUtenteBySID(userSid)
-
-        wcfUtil.RiempiSessione(DtUser, Session)
 
         Dim m_menu As New List(Of MenuItemUX)
 
 
         ' With no user row, the list stays empty.
         If DtUser.Rows.Count > 0 Then
+
+            wcfUtil.RiempiSessione(DtUser, Session)
 
             ' The ACL tables are loaded once per call into instance fields. PermessiMenu reads
             ' them, so it only works after this point.
@@ -173,7 +173,7 @@ Public Class MenuUX
                             condition = dtMenuRow("Condizioni")
                             ' Session values are pasted in as raw text, so after substitution they
                             ' must still form valid VB source.
-                            condition = condition.Replace("{SSuperUser}", Session("UserSuper"))
+                            condition = condition.Replace("{SSuperUser}", Session("SuperUser"))
                             condition = condition.Replace("{SUserId}", Session("UserId"))
 
                         Else
@@ -560,7 +560,7 @@ Public Class MenuUX
                 'Cerco il permesso a livello gruppo. La SELECT  sotto è autoesplicativa
                 dtQuery = (From row In ACLGruppi
                            Where idMenu.ToString = row("IdMenu") _
-                                 AndAlso row("IdEntity") = Session("UserGrp") _
+                                 AndAlso row("IdEntity") = Session("UserGruppo") _
                                  AndAlso row("TypeEntity") = "GRP" _
                            Select row)
 

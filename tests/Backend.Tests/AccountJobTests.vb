@@ -145,4 +145,30 @@ Public Class AccountJobTests
         Assert.False(Call_("WcfUtil", "ResetCacheConfig", "UserSID", "unknown"))
     End Sub
 
-    'Menu ids of a GetJsonMenuUX answer, depth first.End Class
+    'Menu ids of a GetJsonMenuUX answer, depth first.
+    Private Function MenuIds(items As Object) As List(Of String)
+        Dim ids As New List(Of String)
+        For Each item As Dictionary(Of String, Object) In items
+            ids.Add(item("Id"))
+            ids.AddRange(MenuIds(item("Children")))
+        Next
+        Return ids
+    End Function
+
+    <Fact(Skip:="RiempiSessione reads CRM_DOMINI_TRUST, core's table (db/010_core.sql): unskip once core is merged")>
+    Public Sub J15_MenuFollowsConditionsAndAcl()
+        Dim admin = json.DeserializeObject(Call_("WcfUXManager", "GetJsonMenuUX", "UserSID", AdminSid))
+        Assert.Equal({"mnu_1_0", "mnu_2_0", "mnu_3_0", "mnu_4_0", "mnu_5_0", "mnu_6_0"}, MenuIds(admin).ToArray())
+        Assert.Equal("Griglia.aspx?ambito=CLIENTI&mnu=2_0", admin(0)("Children")(0)("Url"))
+        Assert.Equal("<span drake-label code=""'MNU_CLIENTI'""></span>", admin(0)("Children")(0)("Text"))
+        Assert.Equal("ModelloMail.aspx?codice=REGISTRATION&mnu=6_0", admin(2)("Url"))
+        Assert.Equal("Benvenuto", admin(2)("Text"))
+        'Not a super user ({SSuperUser} = 1 fails) and in group 7 (suppliers denied to the group before the domain allows them).
+        Assert.Equal({"mnu_1_0", "mnu_2_0", "mnu_6_0"}, MenuIds(json.DeserializeObject(Call_("WcfUXManager", "GetJsonMenuUX", "UserSID", MenuSid))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub J15_UnknownSidGetsAnEmptyMenu()
+        Assert.Equal("[]", Call_("WcfUXManager", "GetJsonMenuUX", "UserSID", "unknown"))
+    End Sub
+End Class
