@@ -171,4 +171,13 @@ Public Class AccountJobTests
     Public Sub J15_UnknownSidGetsAnEmptyMenu()
         Assert.Equal("[]", Call_("WcfUXManager", "GetJsonMenuUX", "UserSID", "unknown"))
     End Sub
+
+    <Fact>
+    Public Sub J36_InviaEmailAnswersFalseWithoutAMailServer()
+        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", AdminSid, "MailFrom", "crm@localhost", "MailTO", "a@example.com", "MailCC", "", "MailCCN", "",
+                           "Oggetto", "Prova", "Messaggio", "<p>ciao</p>", "Attachment", False, "Allegato", ""))
+        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", "unknown", "MailFrom", "crm@localhost", "MailTO", "a@example.com", "MailCC", "", "MailCCN", "",
+                           "Oggetto", "Prova", "Messaggio", "<p>ciao</p>", "Attachment", False, "Allegato", ""))
+    End Sub
+
 End Class
