@@ -23,6 +23,36 @@ Public Class SchedulerJobTests
         Return json.DeserializeObject(Text.RegularExpressions.Regex.Replace(r.Item2, "(Date\(-?\d+)[+-]\d{4}\)", "$1)"))(operation & "Result")
     End Function
 
+    'A Dictionary(Of String, Double) as WCF writes it: [{"Key":…,"Value":…}].
+    Private Shared Function Pairs(result As Object) As Dictionary(Of String, Double)
+        Dim d As New Dictionary(Of String, Double)
+        For Each p As Dictionary(Of String, Object) In result
+            d(p("Key")) = CDbl(p("Value"))
+        Next
+        Return d
+    End Function
+
+    Private Function Activities(sorts As String, mode As String) As Object()
+        Return Sch("GetActivitiesByID", "{""startTimeId"":""20240101"",""endTimeId"":""20240131"",""idTechArea"":""1"",""sort"":[" & sorts & "]," &
+                   """schedmode"":""" & mode & """,""idUser"":1,""filterPG"":"""",""filterWC"":""""}")
+    End Function
+
+    Private Function Resources(sort As String, startId As String, endId As String, userId As Integer) As Object()
+        Return Sch("GetResourcesInGrid", "{""startTimeId"":""" & startId & """,""endTimeId"":""" & endId & """,""idTechArea"":""1"",""sort"":[""" & sort & """]," &
+                   """idProgram"":[],""idPlan"":[],""idSummary"":[],""idTask"":[],""schedmode"":""W"",""userId"":" & userId & ",""filterWC"":"""",""filterPG"":""""}")
+    End Function
+
+    Private Function Children(startId As String, endId As String) As Object()
+        Return Sch("GetActivityChildrenOccupation", "{""startTimeId"":""" & startId & """,""endTimeId"":""" & endId & """,""idTechArea"":""1""," &
+                   """sort"":""100.10.10.10"",""user"":1,""schedmode"":""D"",""filterPG"":"""",""filterWC"":""""}")
+    End Function
+
+    Private Function WorkLoad(filterWC As String) As Object()
+        Return Sch("GetWorkLoadActivityProperties", "{""startTimeId"":""20240101"",""endTimeId"":""20240131"",""idTechArea"":""1"",""sort"":""100""," &
+                   """schedmode"":""M"",""user"":1,""filterPG"":"""",""filterWC"":""" & filterWC & """}")
+    End Function
+
+
     <Fact>
     Public Sub J44_TreeUserTechAreaAndJsConfig()
         Dim tree As String = Sch("GetTree", "{""UserSID"":""" & AdminSid & """,""idResource"":0,""idTechArea"":1,""start"":""\/Date(1704067200000)\/"",""end"":""\/Date(1735603200000)\/""}")
@@ -48,6 +78,58 @@ Public Class SchedulerJobTests
         Assert.Null(Sch("GetTree", "{""UserSID"":""sconosciuto""" & range))
         Assert.Null(Sch("GetUser", "{""UserSID"":""sconosciuto"",""winIdUser"":""1""}"))
         Assert.Equal(500, app.Post("WcfSchedulerManager", "GetJsFunctions", "{""schedMode"":""X""}").Item1)
+    End Sub
+
+    <Fact>
+    Public Sub J45_GridReadsOfActivitiesAndResources()
+        Dim acts As Object() = Activities("""" & TaskA & """,""100""", "W")
+        Assert.Equal({"100", TaskA}, acts.Select(Function(a) CStr(a("Id"))).ToArray)
+        Dim week As Dictionary(Of String, Double) = Pairs(acts(1)("Occupation"))
+        Assert.Equal(0.5, week("20240101"))   '8 of 16 hours in the week of 1 January
+        Assert.Equal(1.0, week("20240108"))
+        Assert.Equal("20240624", acts(1)("EndTimeId"))
+
+        Dim res As Object() = Resources(TaskA, "20240101", "20240131", 1)
+        Assert.Equal({"Anna Bianchi", "Marco Rossi"}, res.Select(Function(r) CStr(r("Text"))).ToArray)
+        Assert.Equal(8.0, Pairs(res(0)("Occupation"))("20240101"))
+        Assert.Equal("icon-docs", res(1)("LeftIco"))
+        Assert.Equal("icon-clock", res(0)("RightIco"))
+
+        Dim panel As Dictionary(Of String, Object) = Sch("GetResourceByIdForPropertyPanel", "{""idRisorsa"":1,""startTimeId"":""20240101"",""endTimeId"":""20240131"",""idTechArea"":""1""," &
+                                                       """sort"":""100.10"",""schedmode"":""W"",""idUser"":1,""filterPG"":"""",""filterWC"":""""}")
+        Assert.Equal("Anna Bianchi", panel("ANA_RESOURCES___RESOURCENAME"))
+        Dim effort As Dictionary(Of String, Object) = panel("Effort")(0)
+        Assert.Equal("20240101", effort("Col"))
+        Assert.Equal(8D, CDec(effort("Hour")))
+
+        Dim load As Object() = WorkLoad("")
+        Assert.Equal({"ENG", "ASM"}, load.Select(Function(w) CStr(w("WorkCentreCode"))).ToArray)
+        Dim forecast As Dictionary(Of String, Object) = load(0)("TechSkillSkillLv")(0)("Forecast")(0)
+        Assert.Equal({"20240101", "16", "8", "8"}, {CStr(forecast("Col")), CDec(forecast("RequestForecast")).ToString("0"), CDec(forecast("AllocatedForecast")).ToString("0"), CDec(forecast("RemainingForecast")).ToString("0")})
+
+        Dim child As Dictionary(Of String, Object) = Children("20240101", "20240131").Single
+        Assert.Equal(TaskA, child("UniqueId"))
+        Assert.Equal(12D, CDec(child("Hour")))
+        Assert.Matches("^20240102\$4[.,]00\|20240103\$4[.,]00\|20240110\$4[.,]00\|$", CStr(child("Columns")))
+    End Sub
+
+    <Fact>
+    Public Sub J45_CellsFollowTheModeAndFiltersNarrowTheGrid()
+        Assert.Equal(0.6, Pairs(Activities("""" & TaskA & """", "M")(0)("Occupation"))("20240101"), 6)
+        Assert.Equal({"20240101"}, Pairs(Activities("""" & TaskA & """", "Q")(0)("Occupation")).Keys.ToArray)
+
+        'user 3 filters work centre 2: only the resource allocated there stays open
+        Dim res As Object() = Resources(TaskA, "20240101", "20240131", 3)
+        Assert.Equal({"icon-lock", "icon-clock"}, res.Select(Function(r) CStr(r("RightIco"))).ToArray)
+        Assert.Equal({"ASM"}, WorkLoad("2").Select(Function(w) CStr(w("WorkCentreCode"))).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub GridCellIsTheFirstDayOfItsPeriod()
+        Dim d As Date = SchedulerCore.GeneralFunctions.GetDateFromID(20240815)
+        Assert.Equal({"20240815", "20240812", "20240801", "20240701", "20240101"},
+                     {"D", "W", "M", "Q", "Y"}.Select(Function(m) SchedulerCore.GeneralFunctions.GetIdCellInMode(d, m)).ToArray)
+        Assert.Equal("", SchedulerCore.GeneralFunctions.GetIdCellInMode(SchedulerCore.GeneralFunctions.GetDateFromID(DBNull.Value), "W"))
     End Sub
 
 End Class
