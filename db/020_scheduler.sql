@@ -374,6 +374,58 @@ BEGIN
 END
 GO
 
+-- A new allocation of a resource on an activity from the cell @start to the end of the cell @end (mode
+-- @schedMode): @availableHours hours on each day whose weekday (1 Monday … 7 Sunday) is in @availableDays
+-- ('' = 12345, Monday to Friday).
+CREATE PROCEDURE SaveSchedule
+    @start int, @end int, @schedMode nvarchar(10), @effortMode nvarchar(10), @availableDays nvarchar(50),
+    @availableHours nvarchar(50), @time float, @sort nvarchar(100), @idResource int, @idUnique nvarchar(100),
+    @idTechArea int, @idMainProgram nvarchar(50), @idProgram nvarchar(50), @idPlan nvarchar(50),
+    @idSummary nvarchar(50), @idTask nvarchar(50), @idWorkcentre int, @idBudgetAct int, @po nvarchar(50),
+    @poLine int, @supplier nvarchar(255), @userId int, @chiaveRec int, @deleted bit, @idTechnology int,
+    @idSkill int, @idSkillLevel int
+AS
+BEGIN
+    DECLARE @day datetime, @last datetime, @hours decimal(9,2), @days nvarchar(50), @id int
+    SET @day = CONVERT(datetime, CAST(@start AS varchar(8)), 112)
+    SET @last = CONVERT(datetime, CAST(@end AS varchar(8)), 112)
+    SET @last = CASE @schedMode
+        WHEN 'W' THEN DATEADD(day, 6, @last)
+        WHEN 'M' THEN DATEADD(day, -1, DATEADD(month, 1, @last))
+        WHEN 'Q' THEN DATEADD(day, -1, DATEADD(month, 3, @last))
+        WHEN 'Y' THEN DATEADD(day, -1, DATEADD(year, 1, @last))
+        ELSE @last END
+    SET @hours = CAST(@availableHours AS decimal(9,2))
+    SET @days = CASE WHEN @availableDays = '' THEN '12345' ELSE @availableDays END
+
+    INSERT INTO TRN_SCHEDULE (UNIQUE_CODE, SORT, ID_RESOURCE, ID_TECHAREA, ID_MAINPROGRAM, ID_PROGRAM, ID_PLAN, ID_SUMMARY,
+        ID_TASK, ID_WORKCENTRE, ID_BUDGETACT, PURCHASE_ORDER, PO_LINE, SUPPLIER, ID_TECHNOLOGY, ID_SKILL, ID_SKILL_LEVEL,
+        START_DATE, END_DATE, SCHED_MODE, EFFORT_MODE, AVAILABLE_DAYS, AVAILABLE_HOURS, MOD_USER, MOD_DATE)
+    VALUES (@idUnique, @sort, @idResource, @idTechArea, @idMainProgram, @idProgram, @idPlan, @idSummary,
+        @idTask, @idWorkcentre, @idBudgetAct, @po, @poLine, @supplier, @idTechnology, @idSkill, @idSkillLevel,
+        @start, CONVERT(int, CONVERT(varchar(8), @last, 112)), @schedMode, @effortMode, @availableDays, @availableHours,
+        @userId, GETDATE())
+    SET @id = SCOPE_IDENTITY()
+
+    WHILE @day <= @last
+    BEGIN
+        IF CHARINDEX(CAST(DATEDIFF(day, '19000101', @day) % 7 + 1 AS varchar(1)), @days) > 0
+            INSERT INTO TRN_SCHEDULE_HOURS (ID_SCHEDULE, TIME_ID, HOUR)
+            VALUES (@id, CONVERT(int, CONVERT(varchar(8), @day, 112)), @hours)
+        SET @day = DATEADD(day, 1, @day)
+    END
+END
+GO
+
+CREATE PROCEDURE DeleteSchedule
+    @id int
+AS
+BEGIN
+    DELETE FROM TRN_SCHEDULE_HOURS WHERE ID_SCHEDULE = @id
+    DELETE FROM TRN_SCHEDULE WHERE ID = @id
+END
+GO
+
 -- Configuration rows.
 INSERT INTO CFG_SCHEDMODES (CODICE, DESCRIPTION, JS_HEADERROW, JS_GRIDROW, JS_PROPPANELCELL) VALUES
 ('D', 'Days',

@@ -318,6 +318,8 @@ def coerce_to_decl(decl, v):
     if v is None or not decl:
         return v
     kind = sql_kind(decl)
+    if isinstance(v, str) and not v.strip() and kind[0] in ("int", "bigint", "smallint", "tinyint", "float", "real"):
+        return 0  # SQL Server reads a blank string as 0 for these types
     try:
         if kind[0] in ("int", "bigint", "smallint", "tinyint"):
             return int(float(v)) if not isinstance(v, int) else v

@@ -52,6 +52,14 @@ Public Class SchedulerJobTests
                    """schedmode"":""M"",""user"":1,""filterPG"":"""",""filterWC"":""" & filterWC & """}")
     End Function
 
+    Private Function Save(startId As Integer, time As Double, chiaveRec As Integer, deleted As Boolean) As Tuple(Of Integer, String)
+        Return app.Post("WcfSchedulerManager", "SaveResourceInGrid", "{""sort"":""" & TaskB & """,""startTimeId"":" & startId & ",""endTimeId"":" & startId & "," &
+                        """idResource"":3,""idUnique"":""N1"",""idTechArea"":1,""idMainProgram"":""100"",""idProgram"":""100.10"",""idPlan"":""100.10.10""," &
+                        """idSummary"":""100.10.10.10"",""idTask"":""" & TaskB & """,""idWorkcentre"":1,""idBudgetAct"":0,""po"":"""",""poLine"":0,""supplier"":""""," &
+                        """time"":" & time & ",""userId"":1,""chiaveRec"":" & chiaveRec & ",""operazione"":0,""deleted"":" & deleted.ToString.ToLower & "," &
+                        """idTechnology"":null,""idSkill"":1,""idSkillLevel"":null,""wR"":null,""schedMode"":""W"",""effortMode"":""H""," &
+                        """availableDays"":""12345"",""availableHours"":""6""}")
+    End Function
 
     <Fact>
     Public Sub J44_TreeUserTechAreaAndJsConfig()
@@ -122,6 +130,26 @@ Public Class SchedulerJobTests
         Dim res As Object() = Resources(TaskA, "20240101", "20240131", 3)
         Assert.Equal({"icon-lock", "icon-clock"}, res.Select(Function(r) CStr(r("RightIco"))).ToArray)
         Assert.Equal({"ASM"}, WorkLoad("2").Select(Function(w) CStr(w("WorkCentreCode"))).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub J46_SaveThenDeleteAllocation()
+        Assert.Equal(200, Save(20240701, 0, 0, False).Item1)
+        Dim card As Dictionary(Of String, Object) = Resources(TaskB, "20240701", "20240731", 1).Single
+        Assert.Equal("Luca Verdi", card("Text"))
+        Assert.Equal("20240701", card("StartTimeId"))
+        Assert.Equal(30.0, Pairs(card("Occupation"))("20240701"))   'Monday to Friday, 6 hours a day
+        Assert.Equal(30D, CDec(Children("20240701", "20240731").Single()("Hour")))
+
+        Assert.Equal(200, Save(20240701, 0, CInt(card("FirstId")), True).Item1)
+        Assert.Empty(Resources(TaskB, "20240701", "20240731", 1))
+        Assert.Empty(Children("20240701", "20240731"))
+    End Sub
+
+    <Fact>
+    Public Sub J46_EffortChangeSavesNothing()
+        Assert.Equal(200, Save(20240902, 8, 0, False).Item1)
+        Assert.Empty(Resources(TaskB, "20240901", "20240930", 1))
     End Sub
 
     <Fact>
