@@ -1,0 +1,69 @@
+Imports System.Web.Script.Serialization
+
+'Jobs J10-J13, J16, J20-J22 through the program's start, on the demo scope CONTATTI of db/010_core.sql:
+'contacts 1-3 of domain 1, 4 deleted (ELIMINATO), 5 of domain 2.
+<Collection("start")>
+Public Class CoreJobTests
+
+    Private Const Sid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly js As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'POSTs {"UserSID":<admin>,<body>} and answers the operation's result (Nothing for null).
+    Private Function Result(service As String, operation As String, body As String, Optional sid As String = Sid) As Object
+        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, "{""UserSID"":""" & sid & """" & If(body = "", "", "," & body) & "}")
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+    End Function
+
+    'The result, a JSON text, parsed.
+    Private Function Json(service As String, operation As String, body As String) As Object
+        Dim text As Object = Result(service, operation, body)
+        Assert.IsType(Of String)(text)
+        Return js.DeserializeObject(CStr(text))
+    End Function
+
+    'The rows of a JSON list of records, by their key CRM_CHIAVETAB.
+    Private Shared Function ByKey(rows As Object) As Dictionary(Of String, Dictionary(Of String, Object))
+        Dim d As New Dictionary(Of String, Dictionary(Of String, Object))
+        For Each row As Dictionary(Of String, Object) In CType(rows, Object())
+            d.Add(CStr(row("CRM_CHIAVETAB")), row)
+        Next
+        Return d
+    End Function
+
+    Private Shared Function Values(rows As Object, name As String) As List(Of String)
+        Return CType(rows, Object()).Select(Function(r) CStr(CType(r, Dictionary(Of String, Object))(name))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub J10_ScopeGridModuleKeyAndNewCounter()
+        Assert.Contains("CONTATTI", Values(Json("WcfUXManager", "GetAmbiti", ""), "CodiceAmbito"))
+        Assert.Equal("CONTATTI", Result("WcfUXManager", "GetModuloByAmbito", """Ambito"":""CONTATTI"""))
+        Assert.Equal("CONTATTI", Result("WcfUtil", "GetModuloByAmbito", """Ambito"":""CONTATTI"""))
+        Dim byScope = CType(Json("WcfUXManager", "GetDatiByAmbitoOrGriglia", """Ambito"":""CONTATTI"",""IdGriglia"":"""""), Dictionary(Of String, Object))
+        Assert.Equal({"1", "CONTATTI", "CONTATTI", "1"}, {byScope("Id"), byScope("Ambito"), byScope("Modulo"), byScope("Trust")})
+        Dim byGrid = CType(Json("WcfUtil", "GetDatiByAmbitoOrGriglia", """Ambito"":"""",""IdGriglia"":""1"""), Dictionary(Of String, Object))
+        Assert.Equal("CONTATTI", byGrid("Ambito"))
+        Assert.Equal("CRM_CHIAVETAB", Result("WcfDataManager", "GetChiaveAmbito", """Ambito"":""CONTATTI"""))
+        Assert.Equal("CRM_CHIAVETAB", Result("WcfDatiInLingua", "GetChiaveAmbito", """Ambito"":""CONTATTI"""))
+        Dim first As Integer = CInt(Result("WcfDatiInLingua", "GetNewCounter", """Ambito"":""CONTATTI"""))
+        Assert.True(first > 5)
+        Assert.Equal(first + 1, CInt(Result("WcfDatiInLingua", "GetNewCounter", """Ambito"":""CONTATTI""")))
+    End Sub
+
+    <Fact>
+    Public Sub J10_UnknownSidGivesFalseOnUxAndNothingElsewhere()
+        Assert.Equal("False", Result("WcfUXManager", "GetModuloByAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
+        Assert.Equal("False", Result("WcfUXManager", "GetDatiByAmbitoOrGriglia", """Ambito"":""CONTATTI"",""IdGriglia"":""""", "sconosciuto"))
+        Assert.Null(Result("WcfUtil", "GetModuloByAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
+        Assert.Null(Result("WcfDataManager", "GetChiaveAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
+        Assert.Null(Result("WcfDatiInLingua", "GetNewCounter", """Ambito"":""CONTATTI""", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "GetAmbiti", "", "sconosciuto"))
+    End Sub
+
+End Class
