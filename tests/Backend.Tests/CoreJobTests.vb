@@ -66,4 +66,37 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfUXManager", "GetAmbiti", "", "sconosciuto"))
     End Sub
 
+    <Fact>
+    Public Sub J11_FieldsOfTheScopeByTypeAllAndMatrixChildren()
+        For Each service In {"WcfUXManager", "WcfUtil"}
+            Dim plain = Json(service, "GetAttributiByAmbito", """ambito"":""CONTATTI"",""Types"":""1,4""")
+            Dim fields As List(Of String) = Values(plain, "fieldName")
+            Assert.Contains("[CONTATTI.NOME]", fields)
+            Assert.DoesNotContain("[CONTATTI.TELEFONI]", fields)
+            Dim stato = CType(plain, Object()).Cast(Of Dictionary(Of String, Object)).Single(Function(f) CStr(f("fieldName")) = "[CONTATTI.STATO]")
+            Assert.Equal({"DROPDOWNLIST", "5", "CONTATTI"}, {stato("CONTROLLO"), stato("id"), stato("TABELLA")})
+            Assert.Contains("[CONTATTI.TELEFONI]", Values(Json(service, "GetAttributiByAmbito", """ambito"":""CONTATTI"",""Types"":""2"""), "fieldName"))
+            Assert.Equal({"NUMERO", "TIPONUMERO"}, Values(Json(service, "GetAttributiFigliMatriciale", """Id"":""101"""), "CODICE").OrderBy(Function(c) c))
+        Next
+        Dim all As List(Of String) = Values(Json("WcfUXManager", "GetAllAttributiByAmbito", """ambito"":""CONTATTI"""), "fieldName")
+        Assert.Contains("[CONTATTI.TELEFONI]", all)
+        Assert.Contains("[CONTATTI.NUMERO]", all)
+    End Sub
+
+    <Fact>
+    Public Sub J11_UnknownSidGivesNoFields()
+        Assert.Equal("False", Result("WcfUXManager", "GetAttributiByAmbito", """ambito"":""CONTATTI"",""Types"":""1,4""", "sconosciuto"))
+        Assert.Equal("False", Result("WcfUtil", "GetAttributiFigliMatriciale", """Id"":""101""", "sconosciuto"))
+    End Sub
+
+    <Fact>
+    Public Sub J12_LanguagesForAUserOrAnonymous()
+        For Each who In {Sid, "ANON"}
+            Dim lingue = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetLingue", "", who))), Object())
+            Assert.Equal({"IT", "EN"}, Values(lingue, "CODLINGUA"))
+            Assert.Equal({"", "EN"}, Values(lingue, "CODCOLONNA"))
+        Next
+        Assert.Null(Result("WcfUXManager", "GetLingue", "", "sconosciuto"))
+    End Sub
+
 End Class
