@@ -1211,7 +1211,7 @@ Public Class WcfDatiInLingua
         If user Is Nothing Then
             Return Nothing
         End If
-
+        wcfUtility.RiempiSessione(user, httpContextBase.Session)
 
         Dim linguaSeparator = wcfUtility.getLingua(user.USER_DOMINIO, lingua)
         Dim attr = From info As DataRow In dtBack Where info.Field(Of String)("fieldName").ToLower().EndsWith(tabella.ToLower() & "." & campo.ToLower() & "]")

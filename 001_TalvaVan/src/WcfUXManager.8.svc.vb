@@ -45,6 +45,7 @@ Partial Public Class WcfUXManager
         MyUtil.DataBase = CType(GridSettings.dbTypeData, General.General.DataBaseType)
 
         Dim context As HttpContext = wcfUtility.CreateHttpContext(UserSID)
+        wcfUtility.RiempiSessione(WcfLogin.getDatiUtenteBySID(UserSID), context.Session)
 
         Dim filteredInfos = wsAttributi.getAllAttributiByAmbito(Ambito, False)
         ' The CONTROLLO match ignores case. A null CONTROLLO throws on ToUpper, and Field(Of

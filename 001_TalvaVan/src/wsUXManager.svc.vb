@@ -27,6 +27,7 @@ Partial Public Class WcfUXManager
         Dim oUser = Me.WcfLogin.getDatiUtenteBySID(UserSID)
         ' An unknown SID ends the call before any data is read.
         If (oUser Is Nothing) Then Return Nothing
+        wcfUtility.RiempiSessione(oUser, oHttpContext.Session)
 
         Dim liNG As String = wcfUtility.getLingua(oUser.USER_DOMINIO, lingua)
         Dim resTemp = (

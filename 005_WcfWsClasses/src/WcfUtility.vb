@@ -194,12 +194,13 @@ Partial Public Class WcfUtility
         mySession("UserSpecialAuth") = user.USER_SPECIAL_AUTH.ToString()
 
         Dim sDomini As String
-        ' Unlike the other overload, this one has no null check, so it must run inside a WCF
-        ' operation.
+        ' As in the other overload, IPAddress is left unset outside a WCF operation.
         Dim context As OperationContext = OperationContext.Current
-        Dim props As MessageProperties = context.IncomingMessageProperties
-        Dim endpoint As RemoteEndpointMessageProperty = CType(props(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
-        mySession("IPAddress") = endpoint.Address
+        If context IsNot Nothing Then
+            Dim props As MessageProperties = context.IncomingMessageProperties
+            Dim endpoint As RemoteEndpointMessageProperty = CType(props(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
+            mySession("IPAddress") = endpoint.Address
+        End If
 
         If user.USER_GRUPPO.ToString().Split("|"c)(0).Split(","c)(0) = "" Then
             mySession("UserGruppo") = 0

@@ -99,4 +99,25 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfUXManager", "GetLingue", "", "sconosciuto"))
     End Sub
 
+    <Fact>
+    Public Sub J13_DropDownValuesFromRowsOrSqlOfTheUsersDomain()
+        Dim stato As String = "[{""TESTO"":""Attivo"",""VALORE"":""A""},{""TESTO"":""Sospeso"",""VALORE"":""S""},{""TESTO"":""Cessato"",""VALORE"":""C""}]"
+        Dim body As String = """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""STATO"",""lingua"":"""""
+        Assert.Equal(stato, Result("WcfUXManager", "GetDropDownValues", body))
+        Assert.Equal(stato, Result("WcfDatiInLingua", "GetDropDownValues", body))
+        'RESPONSABILE: SQL through the parser, {SUserDom} = the caller's domain
+        Assert.Equal("[{""TESTO"":""Admin Admin"",""VALORE"":""1""}]", Result("WcfUXManager", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""RESPONSABILE"",""lingua"":"""""))
+        Dim all = CType(Json("WcfUXManager", "GetAllDropdownValuesForAmbito", """Ambito"":""CONTATTI"",""codLingua"":"""""), Dictionary(Of String, Object))
+        Assert.Equal({"[CONTATTI.RESPONSABILE]", "[CONTATTI.STATO]"}, all.Keys.OrderBy(Function(k) k))
+        Assert.Equal({"A", "S", "C"}, Values(js.DeserializeObject(CStr(all("[CONTATTI.STATO]"))), "VALORE"))
+    End Sub
+
+    <Fact>
+    Public Sub J13_NoValuesForAFieldThatIsNoDropDownOrAnUnknownSid()
+        Assert.Null(Result("WcfUXManager", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""NOME"",""lingua"":"""""))
+        Assert.Null(Result("WcfDatiInLingua", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""NOME"",""lingua"":"""""))
+        Assert.Null(Result("WcfDatiInLingua", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""STATO"",""lingua"":""""", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "GetAllDropdownValuesForAmbito", """Ambito"":""CONTATTI"",""codLingua"":""""", "sconosciuto"))
+    End Sub
+
 End Class
