@@ -120,4 +120,22 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfUXManager", "GetAllDropdownValuesForAmbito", """Ambito"":""CONTATTI"",""codLingua"":""""", "sconosciuto"))
     End Sub
 
+    <Fact>
+    Public Sub J16_GridViewWithItsColumnsDefaultOrById()
+        Dim ux = CType(Json("WcfUXManager", "GetAclJson", """IdAcl"":""0"",""Ambito"":""CONTATTI"""), Dictionary(Of String, Object))
+        Dim ut = CType(Json("WcfUtil", "GetAclJson", """IdAcl"":""1"",""Ambito"":""CONTATTI"""), Dictionary(Of String, Object))
+        For Each acl In {ux, ut}
+            Assert.Equal({"1", "Standard", "|ALLDOM|", "1"}, {acl("id"), acl("Descrizione"), acl("utenti"), acl("grEdit")})
+            Assert.Equal({"CONTATTI.NOME", "CONTATTI.COGNOME", "CONTATTI.CITTA", "CONTATTI.STATO", "CONTATTI.DATANASCITA"}, Values(acl("Columns"), "campodb"))
+            Assert.Equal({"Testo", "Testo", "Testo", "Testo", "Data"}, Values(acl("Columns"), "Descrizione"))
+        Next
+        Assert.Equal("[CONTATTI.NOME]", CType(CType(ux("Columns"), Object())(0), Dictionary(Of String, Object))("fieldName"))
+    End Sub
+
+    <Fact>
+    Public Sub J16_NoViewForAnUnknownIdOrSid()
+        Assert.Null(Result("WcfUXManager", "GetAclJson", """IdAcl"":""999"",""Ambito"":""CONTATTI"""))
+        Assert.Null(Result("WcfUtil", "GetAclJson", """IdAcl"":""1"",""Ambito"":""CONTATTI""", "sconosciuto"))
+    End Sub
+
 End Class
