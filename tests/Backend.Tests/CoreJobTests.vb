@@ -138,4 +138,33 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfUtil", "GetAclJson", """IdAcl"":""1"",""Ambito"":""CONTATTI""", "sconosciuto"))
     End Sub
 
+    'Body of the DataManager reads: Fields (or IdAcl), Filter, Page, PageSize, Key.
+    Private Shared Function Read(fieldsOrAcl As String, filter As String, page As Integer, pageSize As Integer, key As String) As String
+        Return """Ambito"":""CONTATTI""," & fieldsOrAcl & ",""Filter"":""" & filter & """,""Page"":" & page & ",""PageSize"":" & pageSize & ",""Key"":""" & key & """,""lingua"":"""""
+    End Function
+
+    <Fact>
+    Public Sub J20_RecordsOfTheUsersDomainByFieldsOrView()
+        Dim rows = ByKey(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME,CONTATTI.CITTA""", "", 0, 0, "")))
+        Assert.Equal({"Mario", "Laura", "Giuseppe"}, {"1", "2", "3"}.Select(Function(k) rows(k)("NOME")))
+        Assert.Equal("Milano", rows("2")("CITTA"))
+        Assert.False(rows.ContainsKey("4"), "deleted record")
+        Assert.False(rows.ContainsKey("5"), "record of another domain")
+        Dim one = CType(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, "3")), Object())
+        Assert.Equal("Giuseppe", CType(one.Single(), Dictionary(Of String, Object))("NOME"))
+        Dim view = ByKey(Json("WcfDataManager", "GetDatiByAclJson", Read("""IdAcl"":1", "AND CITTA = 'Roma'", 0, 0, "")))
+        Assert.Equal({"Roma"}, view.Values.Select(Function(r) r("CITTA")).Distinct())
+        Assert.Equal({"Rossi", "A"}, {view("1")("COGNOME"), view("1")("STATO")})
+        Assert.Contains("<NOME>Laura</NOME>", CStr(Result("WcfDataManager", "GetDatiByFieldsDataSet", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, "2"))))
+        Assert.Contains("<COGNOME>Rossi</COGNOME>", CStr(Result("WcfDataManager", "GetDatiByAclDataSet", Read("""IdAcl"":1", "", 0, 0, "1"))))
+    End Sub
+
+    <Fact>
+    Public Sub J20_PagesOfTheFilteredRecords()
+        Dim filter As String = "AND CRM_CHIAVETAB IN ('1','2','3')"
+        Assert.Equal({"1", "2"}, Values(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", filter, 0, 2, "")), "CRM_CHIAVETAB"))
+        Assert.Equal({"3"}, Values(Json("WcfDataManager", "GetDatiByAclJson", Read("""IdAcl"":1", filter, 1, 2, "")), "CRM_CHIAVETAB"))
+        Assert.Null(Result("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, ""), "sconosciuto"))
+    End Sub
+
 End Class
