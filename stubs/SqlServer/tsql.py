@@ -1305,6 +1305,17 @@ def select_item_decls(toks):
     return decls
 
 
+def select_item_columns(toks):
+    """Column names of the aliased plain column items (t.col AS x) of the outermost SELECT list, by position."""
+    cols = {}
+    for n, item in enumerate(select_items(toks)):
+        if has_alias(item):
+            item = item[:-2] if is_kw(item[-2], "AS") else item[:-1]
+            if item and item[-1].kind in ("id", "qid") and all(x.kind in ("id", "qid") or is_op(x, ".") for x in item):
+                cols[n] = bare_name(item[-1])
+    return cols
+
+
 def select_expr_names(toks):
     """SQL texts of the unaliased expression items of the outermost SELECT list."""
     names = set()
@@ -1557,7 +1568,7 @@ class Session(object):
             rows = cur.fetchall()
             self.rowcount = len(rows)
             out.result(self.type_result(cur.description, rows, rw.tables, select_expr_names(sqltoks),
-                                        select_item_decls(sqltoks)))
+                                        select_item_decls(sqltoks), select_item_columns(sqltoks)))
             out.done(None if self.nocount else len(rows), 0xC1)
         else:
             self.rowcount = max(cur.rowcount, 0)
@@ -1613,14 +1624,14 @@ class Session(object):
             for name, v in zip(targets, rows[-1]):
                 scope[name][1] = coerce_to_decl(scope[name][0], v)
 
-    def type_result(self, description, rows, tables, expr_names, item_decls):
+    def type_result(self, description, rows, tables, expr_names, item_decls, item_cols={}):
         columns = []
         data = [list(r) for r in rows]
         for ci, d in enumerate(description):
             name = d[0]
             vals = [r[ci] for r in rows]
             kind = None
-            decl = item_decls.get(ci) or (self.schema.decl(name, tables) if name not in expr_names else None)
+            decl = item_decls.get(ci) or (self.schema.decl(item_cols.get(ci, name), tables) if name not in expr_names else None)
             if decl:
                 kind = sql_kind(decl)
                 try:

@@ -167,4 +167,36 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, ""), "sconosciuto"))
     End Sub
 
+    <Fact>
+    Public Sub J21_RecordsWithDropDownTextsAndLanguageColumns()
+        Dim fields As String = """Fields"":[""CONTATTI.NOME"",""CONTATTI.STATO"",""CONTATTI.NOTE""]"
+        Dim rows = ByKey(Json("WcfDatiInLingua", "GetDatiByFieldsJson", Read(fields, "", 0, 0, "")))
+        Assert.Equal({"Mario", "A;#Attivo", "Cliente storico"}, {rows("1")("CONTATTI$NOME"), rows("1")("CONTATTI$STATO"), rows("1")("CONTATTI$NOTE")})
+        Assert.Equal("S;#Sospeso", rows("2")("CONTATTI$STATO"))
+        Assert.False(rows.ContainsKey("4") OrElse rows.ContainsKey("5"))
+        Dim english = ByKey(Json("WcfDatiInLingua", "GetDatiByFieldsJson", Read(fields, "", 0, 0, "1").Replace("""lingua"":""""", """lingua"":""EN""")))
+        Assert.Equal("Long-standing customer", english.Single().Value("CONTATTI$NOTE"))
+        Dim table As String = CStr(Result("WcfDatiInLingua", "GetDatiByFieldsDataSet", Read(fields, "AND STATO = 'S'", 0, 0, "")))
+        Assert.Contains("<CONTATTI.STATO>S;#Sospeso</CONTATTI.STATO>", table)
+        Assert.DoesNotContain("<CRM_CHIAVETAB>1</CRM_CHIAVETAB>", table)
+        Dim view As String = CStr(Result("WcfDatiInLingua", "GetDatiByAclDataSet", Read("""IdAcl"":1", "", 0, 0, "1")))
+        Assert.Contains("<CONTATTI.DATANASCITA>1970-05-12T00:00:00", view)
+        Assert.Contains("<CONTATTI.STATO>A;#Attivo</CONTATTI.STATO>", view)
+        Dim odl As String = CStr(Result("WcfDatiInLingua", "GetDatiByFieldsODLDataSet", Read("""Fields"":[""CRM_ODL.DESCRIZIONE"",""CONTATTI.NOME""]", "", 0, 0, "2")))
+        Assert.Contains("<CODODL>2</CODODL>", odl)
+        Assert.Contains("<CRM_ODL.DESCRIZIONE>Manutenzione</CRM_ODL.DESCRIZIONE><CONTATTI.NOME>Laura</CONTATTI.NOME>", odl)
+        Dim byView = ByKey(Json("WcfDatiInLingua", "GetDatiByAclJson", Read("""IdAcl"":1", "", 0, 0, "3")))
+        Assert.Equal({"Verdi", "C;#Cessato"}, {byView("3")("CONTATTI$COGNOME"), byView("3")("CONTATTI$STATO")})
+        Dim pairs = CType(Result("WcfDatiInLingua", "GetDatiByFieldsHashTable", Read("""Fields"":[""CONTATTI.NOME""]", "", 0, 0, "2")), Object())
+        Assert.Contains("Laura", Values(pairs.Single(), "Value"))
+    End Sub
+
+    <Fact>
+    Public Sub J21_RecordForTheFormOrNothing()
+        Dim scheda = ByKey(Json("WcfUXManager", "GetDatiSchedaUX", """Ambito"":""CONTATTI"",""Fields"":[""CONTATTI.NOME"",""CONTATTI.STATO"",""CONTATTI.RESPONSABILE""],""Key"":""1"""))
+        Assert.Equal({"Mario", "A;#Attivo", "1;#Admin Admin"}, {scheda("1")("CONTATTI$NOME"), scheda("1")("CONTATTI$STATO"), scheda("1")("CONTATTI$RESPONSABILE")})
+        Assert.Null(Result("WcfUXManager", "GetDatiSchedaUX", """Ambito"":""CONTATTI"",""Fields"":[""CONTATTI.NOME""],""Key"":""5"""))
+        Assert.Null(Result("WcfDatiInLingua", "GetDatiByFieldsJson", Read("""Fields"":[""CONTATTI.NOME""]", "", 0, 0, ""), "sconosciuto"))
+    End Sub
+
 End Class
