@@ -199,4 +199,34 @@ Public Class CoreJobTests
         Assert.Null(Result("WcfDatiInLingua", "GetDatiByFieldsJson", Read("""Fields"":[""CONTATTI.NOME""]", "", 0, 0, ""), "sconosciuto"))
     End Sub
 
+    'Body of the grid page reads: Filter and Sort are client (Kendo-style) JSON lists, Params the SQL filter.
+    Private Shared Function Page(fieldsOrAcl As String, filter As String, params As String, sort As String, pageNo As Integer, pageSize As Integer) As String
+        Return """Ambito"":""CONTATTI""," & fieldsOrAcl & ",""Filter"":""" & filter.Replace("""", "\""") & """,""Params"":""" & params & """,""Sort"":""" & sort.Replace("""", "\""") & """,""Page"":" & pageNo & ",""PageSize"":" & pageSize & ",""Key"":"""",""lingua"":"""""
+    End Function
+
+    <Fact>
+    Public Sub J22_GridPageWithClientFilterSortAndPaging()
+        Dim own As String = "AND CRM_CHIAVETAB IN ('1','2','3')"
+        Dim byName As String = "[{""field"":""CONTATTI$NOME"",""dir"":""desc""}]"
+        Dim grid = CType(Json("WcfDatiInLingua", "GetDatiByFieldsJsonUX", Page("""Fields"":[""CONTATTI.NOME"",""CONTATTI.STATO""]", "", own, byName, 0, 2)), Dictionary(Of String, Object))
+        Assert.Equal(3, grid("total"))
+        Assert.Equal({"Mario", "Laura"}, Values(grid("data"), "CONTATTI.NOME"))
+        Dim second = CType(Json("WcfDatiInLingua", "GetDatiByFieldsJsonUX", Page("""Fields"":[""CONTATTI.NOME""]", "", own, byName, 1, 2)), Dictionary(Of String, Object))
+        Assert.Equal({"Giuseppe"}, Values(second("data"), "CONTATTI.NOME"))
+        Dim inRome As String = "[{""field"":""CONTATTI$CITTA"",""operator"":""eq"",""value"":""roma""}]"
+        Dim view = CType(Json("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":0", inRome, own, "[{""field"":""CONTATTI$NOME"",""dir"":""asc""}]", 0, 0)), Dictionary(Of String, Object))
+        Assert.Equal(2, view("total"))
+        Assert.Equal({"Giuseppe", "Mario"}, Values(view("data"), "CONTATTI.NOME"))
+        Assert.Equal({"C;#Cessato", "A;#Attivo"}, Values(view("data"), "CONTATTI.STATO"))
+    End Sub
+
+    <Fact>
+    Public Sub J22_SavedSearchAsSqlFilterAndUnknownSid()
+        'search 1 of CRM_LISTERICERCHE: TypeRic 1, Filtro "AND CITTA = 'Roma'"
+        Dim view = CType(Json("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":1", "", "AND CRM_CHIAVETAB IN ('1','2','3') {@SEARCH:1}", "", 0, 0)), Dictionary(Of String, Object))
+        Assert.Equal({"1", "3"}, Values(view("data"), "CRM_CHIAVETAB").OrderBy(Function(k) k))
+        Assert.Null(Result("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":1", "", "", "", 0, 0), "sconosciuto"))
+        Assert.Null(Result("WcfDatiInLingua", "GetDatiByFieldsJsonUX", Page("""Fields"":[""CONTATTI.NOME""]", "", "", "", 0, 0), "sconosciuto"))
+    End Sub
+
 End Class
