@@ -155,7 +155,7 @@ Public Class AccountJobTests
         Return ids
     End Function
 
-    <Fact(Skip:="RiempiSessione reads CRM_DOMINI_TRUST, core's table (db/010_core.sql): unskip once core is merged")>
+    <Fact>
     Public Sub J15_MenuFollowsConditionsAndAcl()
         Dim admin = json.DeserializeObject(Call_("WcfUXManager", "GetJsonMenuUX", "UserSID", AdminSid))
         Assert.Equal({"mnu_1_0", "mnu_2_0", "mnu_3_0", "mnu_4_0", "mnu_5_0", "mnu_6_0"}, MenuIds(admin).ToArray())

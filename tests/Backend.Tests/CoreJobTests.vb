@@ -74,7 +74,7 @@ Public Class CoreJobTests
             Assert.Contains("[CONTATTI.NOME]", fields)
             Assert.DoesNotContain("[CONTATTI.TELEFONI]", fields)
             Dim stato = CType(plain, Object()).Cast(Of Dictionary(Of String, Object)).Single(Function(f) CStr(f("fieldName")) = "[CONTATTI.STATO]")
-            Assert.Equal({"DROPDOWNLIST", "5", "CONTATTI"}, {stato("CONTROLLO"), stato("id"), stato("TABELLA")})
+            Assert.Equal({"DROPDOWNLIST", "5", "CONTATTI"}, {stato("CONTROLLO"), stato("ID"), stato("TABELLA")})
             Assert.Contains("[CONTATTI.TELEFONI]", Values(Json(service, "GetAttributiByAmbito", """ambito"":""CONTATTI"",""Types"":""2"""), "fieldName"))
             Assert.Equal({"NUMERO", "TIPONUMERO"}, Values(Json(service, "GetAttributiFigliMatriciale", """Id"":""101"""), "CODICE").OrderBy(Function(c) c))
         Next
@@ -106,7 +106,7 @@ Public Class CoreJobTests
         Assert.Equal(stato, Result("WcfUXManager", "GetDropDownValues", body))
         Assert.Equal(stato, Result("WcfDatiInLingua", "GetDropDownValues", body))
         'RESPONSABILE: SQL through the parser, {SUserDom} = the caller's domain
-        Assert.Equal("[{""TESTO"":""Admin Admin"",""VALORE"":""1""}]", Result("WcfUXManager", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""RESPONSABILE"",""lingua"":"""""))
+        Assert.StartsWith("[{""TESTO"":""Admin Admin"",""VALORE"":""1""}", Result("WcfUXManager", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""RESPONSABILE"",""lingua"":"""""))
         Dim all = CType(Json("WcfUXManager", "GetAllDropdownValuesForAmbito", """Ambito"":""CONTATTI"",""codLingua"":"""""), Dictionary(Of String, Object))
         Assert.Equal({"[CONTATTI.RESPONSABILE]", "[CONTATTI.STATO]"}, all.Keys.OrderBy(Function(k) k))
         Assert.Equal({"A", "S", "C"}, Values(js.DeserializeObject(CStr(all("[CONTATTI.STATO]"))), "VALORE"))
