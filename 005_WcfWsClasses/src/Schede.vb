@@ -284,6 +284,7 @@ Public Class Schede
                 If ModalitaSalva = "ADD" AndAlso Not DataToSave.Select(Function(kv) kv(0).ToUpper).Any(Function(k) k.Contains("CRM_DOMINIO")) Then
                     ReDim Preserve DataToSave(DataToSave.Count)
                     DataToSave(DataToSave.Count - 1) = {DataToSave(0)(0).Split(".")(0) & ".CRM_DOMINIO", dtUtente.Rows(0)("USER_DOMINIO").ToString}
+                    DataArray = DataToSave.SelectMany(Function(f) f).Select(Function(f) If(IsDBNull(f), "", f)).ToArray
                 End If
 
                 Dim dicChiavi As New Dictionary(Of String, String)

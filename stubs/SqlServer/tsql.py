@@ -223,6 +223,10 @@ def parse_dt(v):
     s = v.strip()
     if not s:
         return datetime.datetime(1900, 1, 1)  # SQL Server reads '' as 1900-01-01
+    # as SQL Server, month, day, minutes and seconds may have one digit ('2024-3-5 9:7:0')
+    s = re.sub(r"^(\d{4})-(\d{1,2})-(\d{1,2})", lambda g: "%s-%02d-%02d" % (g.group(1), int(g.group(2)), int(g.group(3))), s)
+    s = re.sub(r"([ T]\d{1,2}):(\d{1,2})(?::(\d{1,2}))?(?=$|[.,])",
+               lambda g: "%s:%02d" % (g.group(1), int(g.group(2))) + (":%02d" % int(g.group(3)) if g.group(3) else ""), s)
     m = re.match(r"^(\d{4})-?(\d{2})-?(\d{2})(?:[ T](\d{1,2}):(\d{2})(?::(\d{2})(?:[.,](\d{1,7}))?)?)?$", s)
     if m:
         y, mo, d = int(m.group(1)), int(m.group(2)), int(m.group(3))
@@ -1736,6 +1740,25 @@ class Session(object):
                 self.conn.execute("INSERT INTO %s VALUES (?, ?, ?)" % VIEW_TYPES, (name, bare_name(items[n][-1]), decl))
         self.schema.bump()
 
+    def sp_help(self, objname, out):
+        """The system procedure sp_help of a table or view: its name, then its columns."""
+        name = objname.split(".")[-1].strip("[]")
+        row = self.conn.execute("SELECT name, type FROM sqlite_master WHERE type IN ('table','view') AND name = ? COLLATE NOCASE",
+                                (name,)).fetchone()
+        if not row:
+            raise TsqlError(15009, "The object '%s' does not exist in database." % objname)
+        out.result(Result([("Name", ("nvarchar",)), ("Owner", ("nvarchar",)), ("Type", ("nvarchar",))],
+                          [[row[0], "dbo", "user table" if row[1] == "table" else "view"]]))
+        out.done(None if self.nocount else 1, 0xC1)
+        cols = []
+        for c in self.conn.execute("PRAGMA table_info(%s)" % quote_ident(row[0])).fetchall():
+            tname, length, prec, scale = sp_help_column(c[2])
+            cols.append([c[1], tname, "no", length, prec, scale, "no" if c[3] else "yes"])
+        out.result(Result([("Column_name", ("nvarchar",)), ("Type", ("nvarchar",)), ("Computed", ("nvarchar",)),
+                           ("Length", ("int",)), ("Prec", ("int",)), ("Scale", ("int",)), ("Nullable", ("nvarchar",))], cols))
+        out.done(None if self.nocount else len(cols), 0xC1)
+        return 0, {}, []
+
     def load_proc(self, name):
         self.ensure_proc_table()
         row = self.conn.execute("SELECT name, source FROM %s WHERE name = ?" % PROC_TABLE, (name,)).fetchone()
@@ -1810,6 +1833,8 @@ class Session(object):
 
     def call_proc(self, name, args, out):
         """Runs a kept procedure; args are (name or None, value, output var); returns (status, outputs)."""
+        if name.lower() == "sp_help" and args:
+            return self.sp_help(to_text(args[0][1]) or "", out)
         params, body = self.load_proc(name)
         scope = {}
         positional = [a for a in args if a[0] is None]
@@ -1843,6 +1868,25 @@ class Session(object):
             self.depth -= 1
             self.nocount = saved
         return status, dict((k, v[1]) for k, v in scope.items()), [p[0] for p in params]
+
+
+SP_HELP_LENGTHS = {"int": 4, "bigint": 8, "smallint": 2, "tinyint": 1, "bit": 1, "datetime": 8, "float": 8, "real": 4,
+                   "money": 8, "uniqueidentifier": 16, "date": 3}
+
+
+def sp_help_column(decl):
+    """(Type, Length, Prec, Scale) of a declared column as SQL Server's sp_help shows them."""
+    m = re.match(r"\s*(\w+)\s*(?:\((\d+)\s*(?:,\s*(\d+))?\))?", decl or "")
+    tname = (m.group(1) if m else "nvarchar").lower()
+    size = int(m.group(2)) if m and m.group(2) else None
+    if tname in ("decimal", "numeric"):
+        p = size or 18
+        return tname, 5 if p < 10 else 9 if p < 20 else 13 if p < 29 else 17, p, int(m.group(3) or 0)
+    if tname in SP_HELP_LENGTHS:
+        return tname, SP_HELP_LENGTHS[tname], None, None
+    if size is None:
+        return tname, -1, None, None
+    return tname, size * 2 if tname in ("nvarchar", "nchar") else size, None, None
 
 
 def parse_param_decls(text):

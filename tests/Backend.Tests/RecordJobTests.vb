@@ -1,0 +1,81 @@
+Imports System.Web.Script.Serialization
+
+'Jobs J25-J28, J30 through the program's start, on the address book scope RUBRICA of db/050_records.sql (each test
+'adds its own records, keys from the scope's counter) and the seeded matrix rows of RUBRICA R1 and CONTATTI R1.
+'(A matrix row's drop-down cell must hold one of the column's values: GetDatiMatriciale fails on an empty or unknown one.)
+<Collection("start")>
+Public Class RecordJobTests
+
+    Private Const Sid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly js As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'POSTs {"UserSID":<sid>,<body>} (no UserSID when sid is Nothing) and answers the operation's result.
+    Private Function Result(service As String, operation As String, body As String, Optional sid As String = Sid) As Object
+        Dim json As String = If(sid Is Nothing, "{" & body & "}", "{""UserSID"":""" & sid & """," & body & "}")
+        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, json)
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+    End Function
+
+    Private Function Rows(service As String, operation As String, body As String) As Dictionary(Of String, Object)()
+        Return CType(js.DeserializeObject(CStr(Result(service, operation, body))), Object()).Cast(Of Dictionary(Of String, Object)).ToArray()
+    End Function
+
+    'Saves a new RUBRICA record (field, value pairs) through DatiInLingua; answers its key.
+    Private Function SaveNew(ParamArray pairs As String()) As String
+        Dim data As New List(Of String)
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            data.Add("[""RUBRICA." & pairs(i) & """,""" & pairs(i + 1) & """]")
+        Next
+        Dim key As String = CStr(Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":[" & String.Join(",", data) & "],""SessionID"":""t"""))
+        Assert.Matches("^\d+$", key)
+        Return key
+    End Function
+
+    'The RUBRICA record of a key as the scope's read gives it (Nothing when there is none).
+    Private Function Record(key As String, fields As String) As Dictionary(Of String, Object)
+        Return Rows("WcfDataManager", "GetDatiByFieldsJson", """Ambito"":""RUBRICA"",""Fields"":""" & fields & """,""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""" & key & """").SingleOrDefault()
+    End Function
+
+    <Fact>
+    Public Sub J25_SaveNewRecordsThenEditOne()
+        Dim key As String = SaveNew("NOME", "Ugo", "COGNOME", "Tognazzi", "NASCITA", "1922-03-23", "FIGLI", "3", "SOPRANNOME", "Il Colonnello")
+        Dim saved = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME,RUBRICA.NASCITA,RUBRICA.FIGLI")
+        Assert.Equal({"Ugo", "Tognazzi", "3", "1"}, {saved("NOME"), saved("COGNOME"), saved("FIGLI"), saved("CRM_DOMINIO")})
+        Assert.Contains("1922", CStr(saved("NASCITA")))
+        'DataManager: "field|value|…"; an edit answers "" and changes only the fields given
+        Assert.Equal("", Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":""RUBRICA.COGNOME|Tognazzi Jr|"",""SessionID"":""t"""))
+        Dim edited = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME")
+        Assert.Equal({"Ugo", "Tognazzi Jr"}, {edited("NOME"), edited("COGNOME")})
+        Dim other As String = CStr(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|Vittorio|"",""SessionID"":""t"""))
+        Assert.True(CInt(other) > CInt(key))
+        Assert.Equal("Vittorio", Record(other, "RUBRICA.NOME")("NOME"))
+    End Sub
+
+    <Fact>
+    Public Sub J25_SaveWithChildrenGivesThemTheParentKey()
+        Dim child As String = "{""ambito"":""RUBRICA"",""modulo"":""RUBRICA"",""mainString"":""RUBRICA.NOME|Figlio di {PARENT_KEY}|"",""children"":[]}"
+        Dim tree = CType(Result("WcfDataManager", "saveDataWithChildren", """Data"":{""ambito"":""RUBRICA"",""modulo"":""RUBRICA"",""mainString"":""RUBRICA.NOME|Padre|"",""children"":[" & child & "]}"), Dictionary(Of String, Object))
+        Dim parent As String = CStr(tree("id"))
+        Dim son = CType(CType(tree("children"), Object()).Single(), Dictionary(Of String, Object))
+        Assert.Equal("Padre", Record(parent, "RUBRICA.NOME")("NOME"))
+        Assert.Equal("Figlio di " & parent, Record(CStr(son("id")), "RUBRICA.NOME")("NOME"))
+    End Sub
+
+    <Fact>
+    Public Sub J25_CustomUpdateSqlOfAScopeAndUnknownSid()
+        Dim key As String = SaveNew("NOME", "Shaq", "COGNOME", "Neal")
+        'RUBRICARAPIDA updates by its custom SQL: only the name, the quote doubled
+        Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICARAPIDA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":[[""RUBRICA.NOME"",""Shaquille O'Neal""],[""RUBRICA.COGNOME"",""ignorato""]],""SessionID"":""t""")
+        Dim row = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME")
+        Assert.Equal({"Shaquille O'Neal", "Neal"}, {row("NOME"), row("COGNOME")})
+        Assert.Null(Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":[[""RUBRICA.NOME"",""x""]],""SessionID"":""t""", "sconosciuto"))
+        Assert.Null(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|x|"",""SessionID"":""t""", "sconosciuto"))
+    End Sub
+
+End Class
