@@ -90,6 +90,10 @@ N'DECLARE @sql nvarchar(max)
 SET @sql = ''SELECT RUBRICA.CRM_CHIAVETAB, RUBRICA.CRM_DOMINIO{@valore} FROM RUBRICA WHERE RUBRICA.CRM_DOMINIO = {SUserDom} {QFILTROGRIGLIA} ORDER BY RUBRICA.CRM_CHIAVETAB''
 EXEC(@sql)')
 GO
+-- Its standard grid view lets everyone delete every record (grDelete 2: physically).
+INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, Proprietario, CRM_DOMINIO)
+SELECT id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 2, 1, 0 FROM TabGriglie WHERE menugriglia = N'RUBRICA'
+GO
 INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
 VALUES (1001, N'RUBRICA', N'NOME', 1, N'Nome', N'Nome', N'NVARCHAR', 100, N'TEXTBOX', 150)
 GO
@@ -119,6 +123,11 @@ GO
 INSERT INTO CRM_DEF_RELAZIONI (TABELLA1, TABELLA2, KEY1, KEY2) VALUES (N'CONTATTI', N'CONTATTI', N'CRM_CHIAVETAB', N'CRM_CHIAVETAB')
 GO
 INSERT INTO CRM_CONTATORI (AMBITO, CONTATORE) VALUES (N'RUBRICA', 1000)
+GO
+
+-- RUBRICA keeps its records: a physical delete asked of the scope is made a logical one by custom SQL.
+INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR, ESCAPE_WITH) VALUES (N'RUBRICA', N'DELETE_F',
+N'UPDATE RUBRICA SET ELIMINATO = 1, DATAMODIFICA = GETDATE() WHERE CRM_CHIAVETAB = ''{KEY}''', N'''', N'''''')
 GO
 
 -- A quick-edit scope on the same table whose update is custom SQL: only the name, with its quotes doubled.

@@ -78,4 +78,35 @@ Public Class RecordJobTests
         Assert.Null(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|x|"",""SessionID"":""t""", "sconosciuto"))
     End Sub
 
+    Private Function Delete(service As String, key As String, mode As String, Optional sid As String = Sid) As Object
+        Return Result(service, "DeleteItem", """Ambito"":""RUBRICA"",""IdItem"":""" & key & """,""Mode"":""" & mode & """", sid)
+    End Function
+
+    <Fact>
+    Public Sub J26_DeleteLogicallyPhysicallyOrByTheGridsRights()
+        Dim keys As String() = Enumerable.Range(1, 5).Select(Function(i) SaveNew("NOME", "Da eliminare " & i)).ToArray()
+        Assert.Equal(True, Delete("WcfDataManager", keys(0), "L"))
+        Assert.Equal(True, Delete("WcfDataManager", keys(1), "F"))
+        Assert.Equal(True, Delete("WcfDatiInLingua", keys(2), "L"))
+        Assert.Equal("1", Record(keys(0), "RUBRICA.ELIMINATO")("ELIMINATO"))
+        Assert.Null(Record(keys(1), "RUBRICA.ELIMINATO"))
+        Assert.Equal("1", Record(keys(2), "RUBRICA.ELIMINATO")("ELIMINATO"))
+        'mode G: the grid's standard view decides (grDelete 2 = physically)
+        Assert.Equal("2/2", Result("WcfDatiInLingua", "DeleteItems", """Ambito"":""RUBRICA"",""ItemIds"":[""" & keys(3) & """,""" & keys(4) & """],""Mode"":""G"",""IdAclGriglia"":"""""))
+        Assert.Null(Record(keys(3), "RUBRICA.NOME"))
+        Assert.Null(Record(keys(4), "RUBRICA.NOME"))
+    End Sub
+
+    <Fact>
+    Public Sub J26_CustomDeleteSqlUnknownModeAndUnknownSid()
+        Dim key As String = SaveNew("NOME", "Da tenere")
+        'RUBRICA's DELETE_F custom SQL keeps the record, deleted logically
+        Assert.Equal(True, Delete("WcfDatiInLingua", key, "F"))
+        Assert.Equal("1", Record(key, "RUBRICA.ELIMINATO")("ELIMINATO"))
+        Assert.Equal(False, Delete("WcfDatiInLingua", key, "X"))
+        Assert.Equal(False, Delete("WcfDataManager", key, "X"))
+        Assert.Equal(False, Delete("WcfDatiInLingua", key, "F", "sconosciuto"))
+        Assert.Equal("0", Result("WcfDatiInLingua", "DeleteItems", """Ambito"":""RUBRICA"",""ItemIds"":[""" & key & """],""Mode"":""F"",""IdAclGriglia"":""""", "sconosciuto"))
+    End Sub
+
 End Class
