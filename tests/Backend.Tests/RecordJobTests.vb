@@ -109,4 +109,21 @@ Public Class RecordJobTests
         Assert.Equal("0", Result("WcfDatiInLingua", "DeleteItems", """Ambito"":""RUBRICA"",""ItemIds"":[""" & key & """],""Mode"":""F"",""IdAclGriglia"":""""", "sconosciuto"))
     End Sub
 
+    Private Function Matrix(service As String, id As String, key As String) As Dictionary(Of String, Object)()
+        Return Rows(service, "GetDatiMatriciale", """Id"":""" & id & """,""Key"":""" & key & """")
+    End Function
+
+    <Fact>
+    Public Sub J27_MatrixRowsWithDropDownTexts()
+        For Each service In {"WcfDatiInLingua", "WcfUXManager", "WcfUtil"}
+            Dim phone = Matrix(service, "101", "R1").Single()
+            Assert.Equal({"080 1234567", "Ufficio", "TELEFONI"}, {phone("NUMERO"), phone("TIPONUMERO"), phone("CODATTRIBPADRE")})
+            Dim address = Matrix(service, "1010", "R1").Single()
+            Assert.Equal({"Via Sparano 10", "L;#Lavoro"}, {address("VIA"), address("TIPOINDIRIZZO")})
+            Assert.Equal("False", Result(service, "GetDatiMatriciale", """Id"":""101"",""Key"":""R1""", "sconosciuto"))
+        Next
+        'UXManager adds each column again under its view name
+        Assert.Equal("L;#Lavoro", Matrix("WcfUXManager", "1010", "R1").Single()("vmRUBRICA$TIPOINDIRIZZO"))
+    End Sub
+
 End Class
