@@ -30,7 +30,12 @@ CREATE TABLE CRM_ATTRIBUTIMATVALORE (
     CODICE int NOT NULL,
     PROGRESSIVO int NOT NULL DEFAULT 0,
     CODATTRIB nvarchar(128) NOT NULL,
-    VALORE nvarchar(max) NULL
+    VALORE nvarchar(max) NULL,
+    VALORE_L1 nvarchar(max) NULL,
+    VALORE_L2 nvarchar(max) NULL,
+    VALORE_L3 nvarchar(max) NULL,
+    VALORE_L4 nvarchar(max) NULL,
+    VALORE_L5 nvarchar(max) NULL
 )
 GO
 

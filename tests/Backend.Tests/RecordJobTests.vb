@@ -126,4 +126,61 @@ Public Class RecordJobTests
         Assert.Equal("L;#Lavoro", Matrix("WcfUXManager", "1010", "R1").Single()("vmRUBRICA$TIPOINDIRIZZO"))
     End Sub
 
+    Private Function SaveRow(service As String, key As String, code As String, data As String) As Object
+        Return Result(service, "saveDataMatr", """CodMatriciale"":""RUBRICA_1010"",""Chiave"":""" & key & "|" & code & """,""DatiDaSalvare"":""" & data & """")
+    End Function
+
+    Private Function Codes(key As String) As List(Of String)
+        Return Matrix("WcfDatiInLingua", "1010", key).Select(Function(r) CStr(r("CODICE"))).OrderBy(Function(c) CInt(c)).ToList()
+    End Function
+
+    <Fact>
+    Public Sub J28_SaveAndUpdateMatrixRows()
+        Dim key As String = SaveNew("NOME", "Con indirizzi")
+        Dim first As String = CStr(SaveRow("WcfDatiInLingua", key, "0", "INDIRIZZI.VIA|Via Roma 1|INDIRIZZI.TIPOINDIRIZZO|C|"))
+        Assert.Equal(True, SaveRow("WcfDataManager", key, "0", "INDIRIZZI.VIA|Via Po 2|INDIRIZZI.TIPOINDIRIZZO|L"))
+        Assert.Equal(first, SaveRow("WcfDatiInLingua", key, first, "INDIRIZZI.VIA|Via Roma 3"))
+        Dim rows = Matrix("WcfDatiInLingua", "1010", key).OrderBy(Function(r) CInt(r("CODICE"))).ToArray()
+        Assert.Equal({first, "Via Roma 3", "C;#Casa"}, {rows(0)("CODICE"), rows(0)("VIA"), rows(0)("TIPOINDIRIZZO")})
+        Assert.Equal({"Via Po 2", "L;#Lavoro"}, {rows(1)("VIA"), rows(1)("TIPOINDIRIZZO")})
+        'a key without the row code, or an odd list of field/value
+        Assert.Null(SaveRow("WcfDatiInLingua", key, "0|1", "INDIRIZZI.VIA|x"))
+        Assert.Equal(False, SaveRow("WcfDataManager", key, "0", "INDIRIZZI.VIA"))
+        Assert.Null(Result("WcfDatiInLingua", "saveDataMatr", """CodMatriciale"":""RUBRICA_1010"",""Chiave"":""" & key & "|0"",""DatiDaSalvare"":""INDIRIZZI.VIA|x""", "sconosciuto"))
+        Assert.Equal(2, Codes(key).Count)
+    End Sub
+
+    <Fact>
+    Public Sub J28_DeleteMatrixRowsOneByOneOrAll()
+        Dim key As String = SaveNew("NOME", "Trasloco")
+        For i As Integer = 1 To 4
+            SaveRow("WcfDatiInLingua", key, "0", "INDIRIZZI.VIA|Via " & i & "|INDIRIZZI.TIPOINDIRIZZO|C")
+        Next
+        Dim c As List(Of String) = Codes(key)
+        Assert.Equal(True, Result("WcfDatiInLingua", "DeleteItemMatr", """Ambito"":""RUBRICA"",""ChiavePadre"":""" & key & """,""CodiciRigaTabellaMatriciale"":[""" & c(0) & """]"))
+        Assert.Equal(True, Result("WcfDataManager", "DelAttributiMat", """IdPadreMatriciale"":""" & c(1) & """"))
+        Assert.Equal(True, Result("WcfDatiInLingua", "DelAttributiMat", """IdPadreMatriciale"":""" & c(2) & """,""CodAttribPadre"":""INDIRIZZI"""))
+        Assert.Equal({c(3)}, Codes(key))
+        Assert.Equal(False, Result("WcfDatiInLingua", "DelAttributiMat", """IdPadreMatriciale"":""1 OR 1=1"",""CodAttribPadre"":""INDIRIZZI"""))
+        Assert.Equal(False, Result("WcfDatiInLingua", "DeleteItemMatr", """Ambito"":""RUBRICA"",""ChiavePadre"":""" & key & """,""CodiciRigaTabellaMatriciale"":[""1 OR 1=1""]"))
+        Assert.Equal(True, Result("WcfDatiInLingua", "DeleteAllMatr", """Ambito"":""RUBRICA"",""IdItem"":""" & key & """,""matrList"":[""INDIRIZZI""]"))
+        Assert.Empty(Codes(key))
+        Dim other As String = SaveNew("NOME", "Trasloco 2")
+        SaveRow("WcfDataManager", other, "0", "INDIRIZZI.VIA|Via 5|INDIRIZZI.TIPOINDIRIZZO|C")
+        Assert.Equal(True, Result("WcfDataManager", "DeleteAllMatr", """Ambito"":""RUBRICA"",""IdItem"":""" & other & """,""matrList"":[""*""]"))
+        Assert.Empty(Codes(other))
+    End Sub
+
+    <Fact>
+    Public Sub J28_CopyMatrixRowsReplacesTheTargets()
+        Dim key As String = SaveNew("NOME", "Copia")
+        SaveRow("WcfDatiInLingua", key, "0", "INDIRIZZI.VIA|Via vecchia|INDIRIZZI.TIPOINDIRIZZO|C")
+        Dim body As String = """IDPadre"":""R1"",""nomeAttributoMatriciale"":""INDIRIZZI"",""idFiglio"":""" & key & """"
+        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body, Nothing))
+        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body, Nothing))
+        Dim copy = Matrix("WcfDatiInLingua", "1010", key).Single()
+        Assert.Equal({"Via Sparano 10", "L;#Lavoro"}, {copy("VIA"), copy("TIPOINDIRIZZO")})
+        Assert.Equal("Via Sparano 10", Matrix("WcfDatiInLingua", "1010", "R1").Single()("VIA"))
+    End Sub
+
 End Class
