@@ -183,4 +183,15 @@ Public Class RecordJobTests
         Assert.Equal("Via Sparano 10", Matrix("WcfDatiInLingua", "1010", "R1").Single()("VIA"))
     End Sub
 
+    <Fact>
+    Public Sub J30_ChangesOfATableSinceADate()
+        SaveNew("NOME", "Nuovo")
+        Dim since As Func(Of Date, String) = Function(d) """tabella"":""RUBRICA"",""data"":""\/Date(" & CLng((d - New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds) & ")\/"""
+        For Each service In {"WcfDatiInLingua", "WcfDataManager"}
+            Assert.Equal(True, Result(service, "VerificaModifiche", since(Date.UtcNow.AddDays(-1)), Nothing))
+            Assert.Equal(False, Result(service, "VerificaModifiche", since(Date.UtcNow.AddDays(1)), Nothing))
+            Assert.Equal(False, Result(service, "VerificaModifiche", since(Date.UtcNow.AddDays(-1)).Replace("RUBRICA", "RUBRICA; DROP TABLE RUBRICA"), Nothing))
+        Next
+    End Sub
+
 End Class
