@@ -1,0 +1,241 @@
+-- Grid views (J17), toolbars (J18), read-only fields (J19), saved searches and lists (J29) on the demo scope
+-- CONTATTI of 010_core.sql (grid 1). Ids given here are of the range 2000-2999.
+
+-- Views of the CONTATTI grid: a private one of admin (user 1), a domain one of domain 1, and one that
+-- the tests delete.
+SET IDENTITY_INSERT TabGriglieACL ON
+INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
+    grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)
+VALUES (2001, 1, N'', N'Vista privata admin', N'|1|', 0, 1, 1, 0, 0, 1, 0, 1, N'', 0, 3, N'', 1, 1)
+INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
+    grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)
+VALUES (2002, 1, N'', N'Vista di dominio', N'|1|', 0, 0, 0, 0, 0, 1, 0, 0, N'', 0, 2, N'1', 1, 1)
+INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
+    grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)
+VALUES (2009, 1, N'', N'Vista da eliminare', N'|1|', 0, 0, 0, 0, 0, 0, 0, 0, N'', 0, 3, N'', 1, 1)
+SET IDENTITY_INSERT TabGriglieACL OFF
+GO
+
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (2001, N'CONTATTI.NOME', 1, N'Nome', 150, N'', 1)
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (2001, N'CONTATTI.EMAIL', 1, N'E-mail', 200, N'', 2)
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (2009, N'CONTATTI.NOME', 1, N'Nome', 150, N'', 1)
+GO
+
+-- ---------------------------------------------------------------- UX grid tables (WcfUXManager.2.vb)
+-- Display types offered by the view editor (ISATTIVO 'S'), in POSIZIONEDOMANDA order.
+CREATE TABLE TBDOMANDAOWNER (
+    IDWORK int NOT NULL PRIMARY KEY,
+    DESCOW nvarchar(255) NOT NULL,
+    TABELLAOW nvarchar(128) NOT NULL DEFAULT '',
+    CHIAVEOW nvarchar(128) NOT NULL DEFAULT '',
+    ISATTIVO nvarchar(1) NOT NULL DEFAULT 'S',
+    POSIZIONEDOMANDA int NOT NULL DEFAULT 0
+)
+GO
+
+-- The columns a scope's module offers to a view (UTCODVISUALIZZAZIONE = TabGriglieACL.id); OBBLIGATORIA 'S'
+-- marks the required ones (read by UTCODICE = the grid's id).
+CREATE TABLE TBUXGRID_GRIDCOLUMNS (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    UTCODICE nvarchar(50) NOT NULL,
+    UTAPPLICATIVO nvarchar(50) NOT NULL DEFAULT '',
+    UTVISUALNAMECOLUMN nvarchar(255) NOT NULL,
+    UTNOMECOLONNA nvarchar(255) NOT NULL,
+    UTCODAMBITO nvarchar(50) NOT NULL,
+    UTCODMODULO nvarchar(50) NOT NULL,
+    UTCODVISUALIZZAZIONE nvarchar(50) NOT NULL,
+    POSIZIONECOLONNA int NOT NULL DEFAULT 0,
+    OBBLIGATORIA nvarchar(1) NOT NULL DEFAULT 'N'
+)
+GO
+
+-- A user's configured grid of a view (UTUID = CRM_UTENTI.USER_ID) and its columns.
+CREATE TABLE TBVISUALIZZAZIONI_GRID (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    UTCODVISUALIZZAZIONE nvarchar(50) NOT NULL,
+    UTUID nvarchar(50) NOT NULL
+)
+GO
+
+CREATE TABLE TBUXGRID_CONFIGUREDCOLUMNS (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IDGRIDCONF int NOT NULL,
+    UTCODICE nvarchar(50) NOT NULL,
+    UTAPPLICATIVO nvarchar(50) NOT NULL DEFAULT '',
+    UTVISUALNAMECOLUMN nvarchar(255) NOT NULL,
+    UTNOMECOLONNA nvarchar(255) NOT NULL,
+    UTCODAMBITO nvarchar(50) NOT NULL,
+    UTCODMODULO nvarchar(50) NOT NULL,
+    UTCODVISUALIZZAZIONE nvarchar(50) NOT NULL,
+    POSIZIONECOLONNA int NOT NULL DEFAULT 0
+)
+GO
+
+-- Column settings of a view, deleted with it by DeleteDettaglioACL.
+CREATE TABLE gridsettings (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ACL_ID int NOT NULL,
+    CAMPO nvarchar(255) NOT NULL,
+    LARGHEZZA int NOT NULL DEFAULT 0,
+    ORDINE int NOT NULL DEFAULT 0
+)
+GO
+
+INSERT INTO TBDOMANDAOWNER (IDWORK, DESCOW, TABELLAOW, CHIAVEOW, ISATTIVO, POSIZIONEDOMANDA) VALUES (2001, N'Griglia', N'CONTATTI', N'CRM_CHIAVETAB', N'S', 1)
+GO
+INSERT INTO TBDOMANDAOWNER (IDWORK, DESCOW, TABELLAOW, CHIAVEOW, ISATTIVO, POSIZIONEDOMANDA) VALUES (2002, N'Mappa', N'CONTATTI', N'CRM_CHIAVETAB', N'S', 2)
+GO
+INSERT INTO TBDOMANDAOWNER (IDWORK, DESCOW, TABELLAOW, CHIAVEOW, ISATTIVO, POSIZIONEDOMANDA) VALUES (2003, N'Calendario', N'CONTATTI', N'CRM_CHIAVETAB', N'N', 3)
+GO
+
+INSERT INTO TBUXGRID_GRIDCOLUMNS (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA, OBBLIGATORIA)
+VALUES (N'1', N'CRM', N'Nome', N'CONTATTI.NOME', N'CONTATTI', N'CONTATTI', N'2001', 1, N'S')
+GO
+INSERT INTO TBUXGRID_GRIDCOLUMNS (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA, OBBLIGATORIA)
+VALUES (N'2', N'CRM', N'E-mail', N'CONTATTI.EMAIL', N'CONTATTI', N'CONTATTI', N'2001', 2, N'N')
+GO
+INSERT INTO TBUXGRID_GRIDCOLUMNS (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA, OBBLIGATORIA)
+VALUES (N'3', N'CRM', N'Città', N'CONTATTI.CITTA', N'CONTATTI', N'CONTATTI', N'2001', 3, N'N')
+GO
+
+INSERT INTO TBVISUALIZZAZIONI_GRID (UTCODVISUALIZZAZIONE, UTUID) VALUES (N'2001', N'1')
+GO
+INSERT INTO TBUXGRID_CONFIGUREDCOLUMNS (IDGRIDCONF, UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA)
+SELECT ID, N'2', N'CRM', N'E-mail', N'CONTATTI.EMAIL', N'CONTATTI', N'CONTATTI', N'2001', 1 FROM TBVISUALIZZAZIONI_GRID WHERE UTCODVISUALIZZAZIONE = N'2001' AND UTUID = N'1'
+GO
+
+INSERT INTO gridsettings (ACL_ID, CAMPO, LARGHEZZA, ORDINE) VALUES (2009, N'CONTATTI.NOME', 150, 1)
+GO
+
+-- ---------------------------------------------------------------- UT grid-view procedures (WcfUtil.6.svc.vb)
+-- The fields offered to a view: the columns (not rows) of the module's main table.
+CREATE PROCEDURE sp_escape_default_GetGridListBySelezAmbito
+    @Ambito nvarchar(50),
+    @Modulo nvarchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @tabella nvarchar(128)
+    SELECT @tabella = TABPRINCIPALE FROM CRM_MODULI WHERE MODULO = @Modulo
+    DECLARE @sql nvarchar(max)
+    SET @sql = 'SELECT TOP 0 * FROM [' + @tabella + ']'
+    EXEC(@sql)
+END
+GO
+
+-- The columns of a view, read by position: reordering, type, template, header, field, ID (the field),
+-- sort, sortable, sort order, visible, width, filter operator, filter pattern.
+CREATE PROCEDURE sp_escape_default_general_GetColonneSel
+    @idACL int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT 1 AS allowColumnReordering, '' AS colType, '' AS dataTableTpl, ISNULL(testoheader, campodb) AS hdrText,
+        campodb AS fieldName, campodb AS ID, 0 AS sort, 1 AS sortable, ordine AS sortOrder, visible,
+        ISNULL(widthcol, 0) AS width, '' AS operator_, '' AS pattern
+    FROM TabGriglieColonne WHERE idACL = @idACL ORDER BY ordine
+END
+GO
+
+-- The required columns of a view ('<grid id>##<view id>'): its columns named in the grid's colrequired
+-- (a comma list); the same layout as GetColonneSel, with the column's numeric id as ID.
+CREATE PROCEDURE sp_escape_default_general_GetColonneObb
+    @GrigliaACL nvarchar(100)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @idGriglia int
+    DECLARE @idACL int
+    SET @idGriglia = CAST(LEFT(@GrigliaACL, CHARINDEX('##', @GrigliaACL) - 1) AS int)
+    SET @idACL = CAST(SUBSTRING(@GrigliaACL, CHARINDEX('##', @GrigliaACL) + 2, 50) AS int)
+    SELECT 1 AS allowColumnReordering, '' AS colType, '' AS dataTableTpl, ISNULL(c.testoheader, c.campodb) AS hdrText,
+        c.campodb AS fieldName, c.id AS ID, 0 AS sort, 1 AS sortable, c.ordine AS sortOrder, c.visible,
+        ISNULL(c.widthcol, 0) AS width, '' AS operator_, '' AS pattern
+    FROM TabGriglieColonne c INNER JOIN TabGriglie g ON g.id = @idGriglia
+    WHERE c.idACL = @idACL AND ',' + REPLACE(ISNULL(g.colrequired, ''), ' ', '') + ',' LIKE '%,' + c.campodb + ',%'
+    ORDER BY c.ordine
+END
+GO
+
+-- With the view only: its columns (ID_ACL, ID, colWidth, sortOrder, visible). With a column too: writes
+-- that column of the view (ID = the field), adding it (as text) when the view has none of that name.
+CREATE PROCEDURE sp_escape_default_general_UpdColonneSel
+    @ID_ACL int,
+    @ID nvarchar(255) = NULL,
+    @colWidth int = NULL,
+    @sortOrder int = NULL,
+    @visible int = NULL
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF @ID IS NULL
+        SELECT idACL AS ID_ACL, campodb AS ID, widthcol AS colWidth, ordine AS sortOrder, visible
+        FROM TabGriglieColonne WHERE idACL = @ID_ACL ORDER BY ordine
+    ELSE
+    BEGIN
+        UPDATE TabGriglieColonne SET widthcol = @colWidth, ordine = @sortOrder, visible = @visible
+        WHERE idACL = @ID_ACL AND campodb = @ID
+        IF @@ROWCOUNT = 0
+            INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordine, visible)
+            VALUES (@ID_ACL, @ID, 1, @ID, @colWidth, @sortOrder, @visible)
+    END
+END
+GO
+
+-- The general data of a view (only its id is given).
+CREATE PROCEDURE sp_escape_default_general_updateDettACL
+    @idACL int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM TabGriglieACL WHERE id = @idACL
+END
+GO
+
+CREATE PROCEDURE sp_escape_default_getGrigliaById
+    @idGriglia int,
+    @userID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM TabGriglie WHERE id = @idGriglia
+END
+GO
+
+-- The views a user may use: those for every domain and those naming the user.
+CREATE PROCEDURE sp_escape_default_gap_GetACLList
+    @userID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT id AS codAcl, ISNULL(Descrizione, '') AS descrizione FROM TabGriglieACL
+    WHERE utenti LIKE '%|ALLDOM|%' OR utenti LIKE '%|' + CAST(@userID AS varchar(10)) + '|%'
+    ORDER BY id
+END
+GO
+
+-- The refinements of a grid, the same for everyone: the searches shared with all (Estendi 1).
+CREATE PROCEDURE sp_escape_default_gap_GetPerfezionamentoList
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT Id AS codice, ISNULL(NomeRicerca, '') AS descrizione FROM CRM_LISTERICERCHE WHERE Estendi = 1 ORDER BY Id
+END
+GO
+
+-- Display formats of the display types (WcfUtil.ct.FormatiVisuaSql, read by UX.GetDatiVista).
+CREATE TABLE TabGriglieFormatoVisua (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IdVisua nvarchar(50) NOT NULL,
+    Valore nvarchar(255) NOT NULL,
+    Testo nvarchar(255) NOT NULL,
+    Ordine int NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO TabGriglieFormatoVisua (IdVisua, Valore, Testo, Ordine) VALUES (N'3', N'dd/MM/yyyy', N'Data breve', 1)
+GO
+INSERT INTO TabGriglieFormatoVisua (IdVisua, Valore, Testo, Ordine) VALUES (N'3', N'dd/MM/yyyy HH:mm', N'Data e ora', 2)
+GO
+

@@ -1,0 +1,82 @@
+Imports System.Web.Script.Serialization
+
+'Jobs J17-J19, J29 through the program's start, on the demo scope CONTATTI (grid 1) with the views,
+'searches and grid tables of db/060_gridviews.sql: views 2001 (admin's private one),
+'2002 (domain), 2009 (deleted by a test).
+<Collection("start")>
+Public Class GridViewJobTests
+
+    Private Const Sid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly js As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'POSTs {"UserSID":<sid>,<body>} (or the body alone when sid is Nothing) and answers the operation's result.
+    Private Function Result(service As String, operation As String, body As String, Optional sid As String = Sid) As Object
+        Dim json As String = If(sid Is Nothing, "{" & body & "}", "{""UserSID"":""" & sid & """" & If(body = "", "", "," & body) & "}")
+        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, json)
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+    End Function
+
+    'The result, a JSON text, parsed.
+    Private Function Json(service As String, operation As String, body As String) As Object
+        Dim text As Object = Result(service, operation, body)
+        Assert.IsType(Of String)(text)
+        Return js.DeserializeObject(CStr(text))
+    End Function
+
+    Private Shared Function Rows(list As Object) As List(Of Dictionary(Of String, Object))
+        Return CType(list, Object()).Cast(Of Dictionary(Of String, Object)).ToList()
+    End Function
+
+    Private Shared Function Values(list As Object, name As String) As List(Of String)
+        Return Rows(list).Select(Function(r) CStr(r(name))).ToList()
+    End Function
+
+    Private Const Views As String = """Ambito"":""CONTATTI"",""Categoria"":"""",""Dominio"":""1"""
+
+    <Fact>
+    Public Sub J17_ViewsOwnersAndViewDetail()
+        For Each service In {"WcfUXManager", "WcfUtil"}
+            Dim list = Rows(Json(service, "GetGridACL", Views))
+            Dim mine = list.Single(Function(v) CStr(v("id")) = "2001")
+            Assert.Equal({"Vista privata admin", "3", "Admin Admin"}, {mine("Descrizione"), mine("Proprietario"), mine("NomeUtente")})
+            Assert.Contains("2002", list.Select(Function(v) CStr(v("id"))))
+            Assert.Equal({"3", "2", "1"}, Values(Json(service, "GetValoriProprietario", ""), "valore"))
+        Next
+        Dim parts = Rows(Json("WcfUXManager", "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""")).ToDictionary(Function(p) CStr(p("Name")), Function(p) js.DeserializeObject(CStr(p("Value"))))
+        Assert.Equal({"CONTATTI.EMAIL"}, Values(parts("ColumnACL"), "nomeColonna"))
+        Assert.Equal({"CONTATTI.NOME", "CONTATTI.EMAIL", "CONTATTI.CITTA"}, Values(parts("CampiDisponibili"), "nomeColonna"))
+        Assert.Equal({"Griglia", "Mappa"}, Values(parts("TipoVisualizzazioni"), "DescWork"))
+    End Sub
+
+    <Fact>
+    Public Sub J17_SaveColumnsOfAViewAndDeleteAView()
+        Dim cols As String = "[{""id"":""CONTATTI.CITTA"",""width"":""90"",""sortOrder"":2,""visible"":""1""}]"
+        Dim body As String = """Ambito"":""CONTATTI"",""IdACL"":""2002"",""ColACL"":" & js.Serialize(cols) & ",""DettACL"":""{}"""
+        Assert.Equal(True, Result("WcfUtil", "SaveACLChanges", body))
+        Dim read As String = """Ambito"":""CONTATTI"",""IdAcl"":2002,""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""1"""
+        Assert.Equal("Roma", Rows(Json("WcfDataManager", "GetDatiByAclJson", read)).Single()("CITTA"))
+        'The UX save's detail writer is an empty stub of the first commit: always False.
+        Assert.Equal(False, Result("WcfUXManager", "SaveACLChanges", body & ",""Proprietario"":""3"""))
+
+        Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009""", Nothing))
+        Assert.DoesNotContain("2009", Values(Json("WcfUXManager", "GetGridACL", Views), "id"))
+    End Sub
+
+    <Fact>
+    Public Sub J17_UnknownSidOrScope()
+        For Each service In {"WcfUXManager", "WcfUtil"}
+            Assert.Null(Result(service, "GetGridACL", Views, "sconosciuto"))
+            Assert.Null(Result(service, "GetGridACL", """Ambito"":""NESSUNO"",""Categoria"":"""",""Dominio"":""1"""))
+            Assert.Null(Result(service, "GetValoriProprietario", "", "sconosciuto"))
+            Assert.Null(Result(service, "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""", "sconosciuto"))
+            Assert.Equal(False, Result(service, "SaveACLChanges", """Ambito"":""CONTATTI"",""IdACL"":""2001"",""ColACL"":""[]"",""DettACL"":""{}""", "sconosciuto"))
+        Next
+    End Sub
+
+End Class
