@@ -239,3 +239,35 @@ GO
 INSERT INTO TabGriglieFormatoVisua (IdVisua, Valore, Testo, Ordine) VALUES (N'3', N'dd/MM/yyyy HH:mm', N'Data e ora', 2)
 GO
 
+-- ---------------------------------------------------------------- toolbars (J18)
+-- Custom buttons of a grid (AzioneUX for the UX toolbar, Azione for the other); domini, gruppi, utenti are
+-- comma lists limiting who sees a button (all empty = everyone).
+CREATE TABLE TabGrigliaCustomButtons (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IdGriglia nvarchar(50) NOT NULL,
+    Testo nvarchar(255) NOT NULL,
+    Azione nvarchar(max) NULL,
+    AzioneUX nvarchar(max) NULL,
+    domini nvarchar(max) NULL,
+    gruppi nvarchar(max) NULL,
+    utenti nvarchar(max) NULL
+)
+GO
+INSERT INTO TabGrigliaCustomButtons (IdGriglia, Testo, Azione, AzioneUX, domini, gruppi, utenti) VALUES (N'1', N'Invia scheda', N'inviaScheda', N'sendCard()', N'', N'', N'')
+GO
+INSERT INTO TabGrigliaCustomButtons (IdGriglia, Testo, Azione, AzioneUX, domini, gruppi, utenti) VALUES (N'1', N'Solo utente 99', N'soloUtente', N'onlyUser()', NULL, NULL, N'99')
+GO
+INSERT INTO TabGrigliaCustomButtons (IdGriglia, Testo, Azione, AzioneUX, domini, gruppi, utenti) VALUES (N'1', N'Solo dominio 1', N'soloDominio', N'onlyDomain()', N'1', NULL, NULL)
+GO
+
+-- Searches and lists of the toolbars and of J29: a private search of admin (Estendi 0), a list (TypeRic 0, keys in GUIRicPath/<XMLFile>) for the domain 1
+-- (Estendi 2), and a private search of another user.
+INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
+VALUES (N'Contatti attivi gridviews', N'Stato attivo', N'', 1, N'', 1, N'CONTATTI', N'CONTATTI', N'', N'AND STATO = ''A''', 0, N'', 0)
+GO
+INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
+VALUES (N'Lista gridviews', N'Lista statica', N'lista_gridviews.xml', 0, N'', 1, N'CONTATTI', N'CONTATTI', N'', N'', 2, N',1,', 0)
+GO
+INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
+VALUES (N'Ricerca altrui gridviews', N'Di un altro utente', N'', 1, N'', 99, N'CONTATTI', N'CONTATTI', N'', N'AND CITTA = ''Milano''', 0, N'', 0)
+GO

@@ -79,4 +79,38 @@ Public Class GridViewJobTests
         Next
     End Sub
 
+    'The titles of the children of the toolbar group titled group.
+    Private Shared Function Group(toolbar As Object, title As String) As List(Of String)
+        Dim g = Rows(toolbar).Single(Function(r) CStr(r("Title")) = title)
+        Return Values(g("Children"), "Title")
+    End Function
+
+    Private Const Toolbar As String = """Ambito"":""CONTATTI"",""IdGriglia"":""1"",""VisuaTab"":""CONTATTI"",""VisuaSkd"":""CONTATTI"""
+
+    <Fact>
+    Public Sub J18_GridAndMapToolbars()
+        Dim grid = Json("WcfUXManager", "GetGridToolbarUX", Toolbar)
+        Dim actions = Group(grid, "Azioni")
+        Assert.Contains("Nuovo", actions)
+        Assert.Contains("Invia scheda", actions)
+        Assert.Contains("Solo dominio 1", actions)
+        Assert.DoesNotContain("Solo utente 99", actions)
+        Assert.Contains("Vista privata admin", Group(grid, "Viste"))
+        Assert.Contains("Vista privata admin", Group(grid, "Esporta"))
+        Dim searches = Group(grid, "Filtra")
+        Assert.Contains("Contatti attivi gridviews", searches)
+        Assert.DoesNotContain("Ricerca altrui gridviews", searches)
+        Assert.Contains("Lista gridviews", Group(grid, "Gestione Liste"))
+
+        Dim map = Json("WcfUXManager", "GetMapToolbarUX", Toolbar)
+        Assert.Equal({"Around Me"}, Group(map, "Azioni"))
+        Assert.Contains("Lista gridviews", Group(map, "Gestione Liste"))
+
+        Dim ut = Json("WcfUtil", "GetGridToolbarUX", Toolbar)
+        Assert.Equal({"Azioni", "Viste", "Esporta", "Filtra"}, Values(ut, "Title"))
+        For Each service In {"WcfUXManager", "WcfUtil"}
+            Assert.Null(Result(service, "GetGridToolbarUX", Toolbar, "sconosciuto"))
+        Next
+    End Sub
+
 End Class
