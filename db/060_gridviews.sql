@@ -271,3 +271,28 @@ GO
 INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
 VALUES (N'Ricerca altrui gridviews', N'Di un altro utente', N'', 1, N'', 99, N'CONTATTI', N'CONTATTI', N'', N'AND CITTA = ''Milano''', 0, N'', 0)
 GO
+
+-- ---------------------------------------------------------------- read-only fields (J19)
+-- The fields (standard and custom) of the tables of a module; @Modulo is a LIKE pattern such as
+-- '%|CONTATTI|%' matched against the table's modules (GruppiModulo, a comma list).
+CREATE PROCEDURE dsutility_getColumnInfoByModule
+    @Modulo nvarchar(255)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT f.TABELLA, f.CODICE, f.TIPOLOGIA, f.TIPO, f.LUNGHEZZA, f.DECIMALI, f.CONTROLLO, f.INLINGUA
+    FROM CRM_DEF_STANDARD_FIELD f INNER JOIN CRM_DEF_TABELLE_MODULI t ON t.NomeTabella = f.TABELLA
+    WHERE '|' + REPLACE(t.GruppiModulo, ',', '|') + '|' LIKE @Modulo
+    UNION ALL
+    SELECT a.TABELLA, a.CODICE, a.TIPOLOGIA, a.TIPO, a.LUNGHEZZA, a.DECIMALI, a.CONTROLLO, a.INLINGUA
+    FROM CRM_ATTRIBUTI a INNER JOIN CRM_DEF_TABELLE_MODULI t ON t.NomeTabella = a.TABELLA
+    WHERE '|' + REPLACE(t.GruppiModulo, ',', '|') + '|' LIKE @Modulo
+END
+GO
+
+-- A read-only user of domain 1.
+INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_ADMIN_TYPE, USER_LEVEL, USER_LOGIN,
+    USER_SID, USER_NOME, USER_COGNOME, USER_EMAIL, USER_NOTE, USER_ATTIVO, USER_READONLY, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (1, N'', 0, 0, N'', 1, N'gridviews.readonly', N'GRV00000000000000000000000000001', N'Rosa', N'Sola Lettura',
+    N'readonly@gridviews.test', N'', 1, 1, N'admin', GETDATE())
+GO

@@ -113,4 +113,20 @@ Public Class GridViewJobTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub J19_ReadOnlyFieldsOfARecordByUser()
+        Dim record As String = """Ambito"":""CONTATTI"",""Key"":""1"""
+        Dim editable = CType(Json("WcfUXManager", "GetReadOnlyFieldsUX", record), Dictionary(Of String, Object))
+        Assert.Contains("[CONTATTI.NOME]", editable.Keys)
+        Assert.All(editable.Values, Sub(v) Assert.Equal(False, v))
+        'gridviews.readonly (USER_READONLY 1) may change no field.
+        Dim r = app.Post("WcfUXManager", "GetReadOnlyFieldsUX", "{""UserSID"":""GRV00000000000000000000000000001""," & record & "}")
+        Dim locked = CType(js.DeserializeObject(CStr(CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))("GetReadOnlyFieldsUXResult"))), Dictionary(Of String, Object))
+        Assert.Equal(editable.Keys.OrderBy(Function(k) k), locked.Keys.OrderBy(Function(k) k))
+        Assert.All(locked.Values, Sub(v) Assert.Equal(True, v))
+
+        Assert.Null(Result("WcfUXManager", "GetReadOnlyFieldsUX", record, "sconosciuto"))
+        Assert.Equal(False, Result("WcfUtil", "GetReadOnlyFieldsUX", """serializedFields"":""[]"",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1""", "sconosciuto"))
+    End Sub
+
 End Class
