@@ -296,3 +296,16 @@ INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_
 VALUES (1, N'', 0, 0, N'', 1, N'gridviews.readonly', N'GRV00000000000000000000000000001', N'Rosa', N'Sola Lettura',
     N'readonly@gridviews.test', N'', 1, 1, N'admin', GETDATE())
 GO
+
+-- ---------------------------------------------------------------- saved searches and lists (J29)
+-- Two fields searched by a saved search (StringaParam '<attribute id>|<operator>' a field, '\' between
+-- fields), on a table of no module so that no read of the scope takes them.
+INSERT INTO CRM_ATTRIBUTI (ID, TABELLA, CODICE, CLASSE, TIPOLOGIA, IDPADRE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, DECIMALI, CONTROLLO, CURRENCYMARK, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (2001, N'GRIDVIEWS_RICERCA', N'SETTORE', 2, 1, -1, N'Settore', N'Settore', N'NVARCHAR', 50, 0, N'TEXTBOX', N'', N'admin', GETDATE())
+GO
+INSERT INTO CRM_ATTRIBUTI (ID, TABELLA, CODICE, CLASSE, TIPOLOGIA, IDPADRE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, DECIMALI, CONTROLLO, CURRENCYMARK, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (2002, N'GRIDVIEWS_RICERCA', N'FATTURATO', 2, 1, -1, N'Fatturato', N'Fatturato', N'DECIMAL', 18, 2, N'TEXTBOX', N'€', N'admin', GETDATE())
+GO
+INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
+VALUES (N'Per settore e fatturato gridviews', N'Campi di ricerca', N'', 1, N'2001|# like (''%?%'')\2002|>=', 1, N'CONTATTI', N'CONTATTI', N'', N'', 0, N'', 0)
+GO

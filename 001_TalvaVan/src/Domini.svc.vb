@@ -296,8 +296,8 @@ Partial Public Class WcfUXManager
             Dim myFromParser As General.SqlParser = New General.SqlParser(GridSettings.SqlFileFolder, Session, True, "", 0, GUIAppURL)
             Dim strFromXmlFile As String = New General.SQLHelper().SQL(Ambito)
 
-            If strFilterApplication.Trim().ToUpper() = "AND" Then
-                strFilterApplication = ""
+            If filtroRicerche.Trim().ToUpper() = "AND" Then
+                filtroRicerche = ""
             End If
 
             strFromXmlFile = strFromXmlFile.Replace("{QFILTROGRIGLIA}", FiltroGriglia.ToString())
@@ -335,7 +335,7 @@ Partial Public Class WcfUXManager
             sSql = sSql & ",'" & Replace(Ambito, "'", "''") & "'"
             sSql = sSql & ",'" & Modulo & "'"
             sSql = sSql & ",'" & Replace(FiltroGriglia.ToString(), "'", "''") & "'"
-            sSql = sSql & ",'" & Replace(filtroRicerche, "'", "''").ToString() & "'"
+            sSql = sSql & ",'" & Replace(filtroRicerche, "'", "''") & "'"
             sSql = sSql & "," & Estendi.ToString()
             sSql = sSql & ",'" & Replace(ListaDomini.ToString(), "'", "''") & "')"
             sSql = sSql & "SELECT SCOPE_IDENTITY() AS [lastID]"

@@ -129,4 +129,56 @@ Public Class GridViewJobTests
         Assert.Equal(False, Result("WcfUtil", "GetReadOnlyFieldsUX", """serializedFields"":""[]"",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1""", "sconosciuto"))
     End Sub
 
+    'The saved searches and lists of CONTATTI the admin sees, by name.
+    Private Function Searches() As Dictionary(Of String, Dictionary(Of String, Object))
+        Return Rows(Json("WcfUXManager", "GetGridSearches", """Ambito"":""CONTATTI""")).ToDictionary(Function(r) CStr(r("NomeRicerca")))
+    End Function
+
+    Private Shared Function Save(typeRic As Integer, name As String, filtroGriglia As String) As String
+        Return """Ambito"":""CONTATTI"",""Id"":""0"",""TypeRic"":" & typeRic & ",""NomeRicerca"":""" & name & """,""DescRicerca"":""test"",""ListaDomini"":"""",""Estendi"":0,""FiltroGriglia"":""" & filtroGriglia & """,""StringaParam"":"""""
+    End Function
+
+    <Fact>
+    Public Sub J29_SaveAListToggleItsRecordsAndDeleteIt()
+        'A list (TypeRic 0) keeps the keys the grid gives with the filter in an XML file under GUIRicPath.
+        Assert.Equal(True, Result("WcfUXManager", "SaveSearchChanges", Save(0, "Lista test gridviews", "AND CONTATTI.PRIVACY = 1")))
+        Dim list = Searches()("Lista test gridviews")
+        Assert.Equal(0, list("TypeRic"))
+        Dim id As String = CStr(list("Id"))
+        Assert.Equal({"1", "3"}, Result("WcfUXManager", "GetRicercaConsolidata", """Id"":""" & id & """"))
+        Dim toggle As String = """IdList"":""" & id & """,""IdRow"":"
+        Assert.Equal({"1", "3", "2"}, Result("WcfUXManager", "ToggleInRicercaConsolidata", toggle & """2,3"",""Add"":""true"""))
+        Assert.Equal({"3", "2"}, Result("WcfUXManager", "ToggleInRicercaConsolidata", toggle & """1"",""Add"":""false"""))
+
+        Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioSearch", """Id"":""" & id & """"))
+        Assert.DoesNotContain("Lista test gridviews", Searches().Keys)
+    End Sub
+
+    <Fact>
+    Public Sub J29_SaveASearchAndReadTheFieldsOfASearch()
+        Assert.Equal(True, Result("WcfUXManager", "SaveSearchChanges", Save(1, "Ricerca test gridviews", "AND CONTATTI.CITTA = 'Roma'")))
+        Dim seen = Searches()
+        Assert.Equal(1, seen("Ricerca test gridviews")("TypeRic"))
+        Assert.Contains("Contatti attivi gridviews", seen.Keys)
+        Assert.DoesNotContain("Ricerca altrui gridviews", seen.Keys)
+
+        Dim id As String = CStr(seen("Per settore e fatturato gridviews")("Id"))
+        For Each service In {"WcfDataManager", "WcfDatiInLingua"}
+            Dim fields = Rows(Json(service, "GetDatiRicercaJson", """Ambito"":""CONTATTI"",""IdRicerca"":" & id))
+            Assert.Equal({"VGRIDVIEWS_RICERCA.SETTORE", "VGRIDVIEWS_RICERCA.FATTURATO"}, fields.Select(Function(f) CStr(f("chiave"))))
+            Assert.Equal({"textbox", "numeric"}, fields.Select(Function(f) CStr(f("tipo"))))
+            Assert.Equal({"", "€"}, fields.Select(Function(f) CStr(f("currency"))))
+            Assert.Null(Result(service, "GetDatiRicercaJson", """Ambito"":""CONTATTI"",""IdRicerca"":" & id, "sconosciuto"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub J29_UnknownSid()
+        Assert.Null(Result("WcfUXManager", "GetGridSearches", """Ambito"":""CONTATTI""", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "SaveSearchChanges", Save(1, "Mai salvata gridviews", ""), "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "DeleteDettaglioSearch", """Id"":""1""", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "GetRicercaConsolidata", """Id"":""1""", "sconosciuto"))
+        Assert.Contains("Contatti di Roma", Searches().Keys)
+    End Sub
+
 End Class
