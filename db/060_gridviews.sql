@@ -225,6 +225,17 @@ BEGIN
 END
 GO
 
+-- The display types a user may give the columns of a view (an inline table-valued function).
+CREATE FUNCTION Seleziona_GetTipoVisualizzazioni_By_UserSid (@User_ID int)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT t.Codice AS ID, t.Codice AS IdDrakeVisualizzazione, 0 AS IdDrake_Formato_Visual, t.Descrizione AS DESCRIZIONE, u.USER_ID AS user_ID
+    FROM TabGriglieTipoVisua t CROSS JOIN CRM_UTENTI u
+    WHERE u.USER_ID = @User_ID AND t.Selezionabile = 1
+)
+GO
+
 -- Display formats of the display types (WcfUtil.ct.FormatiVisuaSql, read by UX.GetDatiVista).
 CREATE TABLE TabGriglieFormatoVisua (
     ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,

@@ -216,7 +216,7 @@ Partial Public Class WcfUtil
                                                                   Dim query As String =
                                                                        "SELECT [ID],[IdDrakeVisualizzazione],[IdDrake_Formato_Visual]" & vbCrLf _
                                                                        & ",[DESCRIZIONE],[user_ID]" & vbCrLf _
-                                                                       & "FROM Seleziona_GetTipoVisualizzazioni_By_UserSid( User_ID )"
+                                                                       & "FROM Seleziona_GetTipoVisualizzazioni_By_UserSid( " & CInt(userID) & " )"
 
                                                                   ' Task.Run keeps this synchronous getDataSet call
                                                                   ' off the calling thread.

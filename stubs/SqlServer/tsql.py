@@ -14,6 +14,7 @@ import threading
 import uuid
 
 PROC_TABLE = "__tds_procedures"
+FUNC_TABLE = "__tds_functions"
 VIEW_TYPES = "__tds_view_types"
 
 
@@ -905,6 +906,10 @@ def parse_statement(toks, i):
 
 # ---------------------------------------------------------------- rewriting
 
+# words that may follow a table in FROM and are not its alias
+ALIAS_STOP = {"WHERE", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "ON", "ORDER", "GROUP", "HAVING",
+              "UNION", "EXCEPT", "INTERSECT", "WITH", "OPTION", "FOR"}
+
 TEXT_FUNCS = {"upper", "lower", "ltrim", "rtrim", "trim", "substring", "substr", "t_left", "t_right", "replace",
               "t_format", "newid", "concat", "replicate", "space", "stuff", "char", "nchar"}
 
@@ -919,6 +924,7 @@ class Rewriter(object):
         self.tables = []
 
     def rewrite(self, toks):
+        toks = self.table_functions(list(toks))
         self.tables = tables_of(toks)
         self.session.schema.refresh(self.session.conn)
         toks = self.basic(list(toks))
@@ -926,6 +932,35 @@ class Rewriter(object):
         toks = self.tops(toks)
         toks = self.concat(toks)
         return self.nocase(toks)
+
+    # inline table-valued functions: name(args) in FROM becomes the function's SELECT on those args
+    def table_functions(self, toks, depth=0):
+        funcs = self.session.table_functions()
+        if not funcs:
+            return toks
+        out = []
+        i = 0
+        while i < len(toks):
+            t = toks[i]
+            f = funcs.get(bare_name(t).lower()) if t.kind in ("id", "qid") else None
+            if f is None or not is_op(toks[i + 1] if i + 1 < len(toks) else None, "(") or depth > 32:
+                out.append(t)
+                i += 1
+                continue
+            if len(out) > 1 and is_op(out[-1], ".") and out[-2].kind in ("id", "qid"):
+                del out[-2:]
+            close = match_paren(toks, i + 1)
+            args = dict(zip(f[0], [a for a in split_commas(toks[i + 2:close]) if a]))
+            body = []
+            for b in tokenize(f[1]):
+                key = b.text[1:].lower() if b.kind == "var" else None
+                body.extend([Tok("op", "(")] + args[key] + [Tok("op", ")")] if key in args else [b])
+            out.extend([Tok("op", "(")] + self.table_functions(body, depth + 1) + [Tok("op", ")")])
+            nxt = toks[close + 1] if close + 1 < len(toks) else None
+            if not (is_kw(nxt, "AS") or (nxt is not None and nxt.kind in ("id", "qid") and nxt.up not in ALIAS_STOP)):
+                out.extend([Tok("id", "AS"), Tok("id", quote_ident(bare_name(t)))])
+            i = close + 1
+        return out
 
     # SQL Server compares text case-insensitively (CI collation); so do literals and text parameters here
     def nocase(self, toks):
@@ -1455,6 +1490,8 @@ class Session(object):
             self.create_proc(node[1])
         elif kind == "create_view":
             self.create_view(node[1])
+        elif kind == "create_function":
+            self.create_function(node[1])
         else:
             raise TsqlError(50000, "%s is not supported by the SQL Server stand-in." % kind.replace("_", " ").upper())
 
@@ -1735,6 +1772,32 @@ class Session(object):
             if has_alias(items[n]):
                 self.conn.execute("INSERT INTO %s VALUES (?, ?, ?)" % VIEW_TYPES, (name, bare_name(items[n][-1]), decl))
         self.schema.bump()
+
+    def create_function(self, toks):
+        """CREATE FUNCTION name (@p type, ...) RETURNS TABLE AS RETURN (SELECT ...): inline table-valued only."""
+        k = 1
+        if is_kw(toks[k], "OR"):
+            k += 2
+        name, i = qualified_name(toks, k + 1)
+        r = next((x for x in range(i, len(toks) - 3) if is_kw(toks[x], "RETURNS")), None)
+        if r is None or not (is_kw(toks[r + 1], "TABLE") and is_kw(toks[r + 2], "AS") and is_kw(toks[r + 3], "RETURN")):
+            raise TsqlError(50000, "Only inline table-valued functions are supported by the SQL Server stand-in.")
+        params = [item[0].text[1:].lower() for item in split_commas(toks[i + 1:r - 1]) if item] if is_op(toks[i], "(") else []
+        body = toks[r + 4:]
+        if body and is_op(body[0], "(") and match_paren(body, 0) == len(body) - 1:
+            body = body[1:-1]
+        self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, source TEXT)"
+                          % FUNC_TABLE)
+        self.execute("INSERT OR REPLACE INTO %s (name, params, source) VALUES (?, ?, ?)" % FUNC_TABLE,
+                     (name, " ".join(params), " ".join(t.text if t.kind == "bin" else tok_sql(t) for t in body)))
+
+    def table_functions(self):
+        """The inline table-valued functions kept in the database: name -> ([params], SELECT source)."""
+        try:
+            rows = self.conn.execute("SELECT name, params, source FROM %s" % FUNC_TABLE).fetchall()
+        except sqlite3.Error:
+            return {}
+        return dict((n.lower(), (p.split(), src)) for n, p, src in rows)
 
     def load_proc(self, name):
         self.ensure_proc_table()

@@ -52,6 +52,17 @@ Public Class GridViewJobTests
         Assert.Equal({"CONTATTI.EMAIL"}, Values(parts("ColumnACL"), "nomeColonna"))
         Assert.Equal({"CONTATTI.NOME", "CONTATTI.EMAIL", "CONTATTI.CITTA"}, Values(parts("CampiDisponibili"), "nomeColonna"))
         Assert.Equal({"Griglia", "Mappa"}, Values(parts("TipoVisualizzazioni"), "DescWork"))
+
+        'The other service reads the view through its stored procedures.
+        parts = Rows(Json("WcfUtil", "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""")).ToDictionary(Function(p) CStr(p("Name")), Function(p) js.DeserializeObject(CStr(p("Value"))))
+        Assert.Equal({"CONTATTI.NOME", "CONTATTI.EMAIL"}, Values(parts("ColumnACL"), "fieldName"))
+        Assert.Equal({"150", "200"}, Values(parts("ColumnACL"), "width"))
+        Dim fields = Values(parts("CampiDisponibili"), "fieldName")
+        Assert.Contains("NOME", fields)
+        Assert.Contains("CITTA", fields)
+        Dim grid = CType(parts("Griglia"), Dictionary(Of String, Object))
+        Assert.Contains("Vista privata admin", Values(grid("ACLList"), "descrizione"))
+        Assert.Contains("Contatti di Roma", Values(grid("PerfezionamentoList"), "descrizione"))
     End Sub
 
     <Fact>
