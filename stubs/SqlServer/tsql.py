@@ -1746,6 +1746,32 @@ class Session(object):
         self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, source TEXT)"
                           % PROC_TABLE)
 
+    def create_function(self, toks):
+        """CREATE FUNCTION name (@p type, ...) RETURNS TABLE AS RETURN (SELECT ...): inline table-valued only."""
+        k = 1
+        if is_kw(toks[k], "OR"):
+            k += 2
+        name, i = qualified_name(toks, k + 1)
+        r = next((x for x in range(i, len(toks) - 3) if is_kw(toks[x], "RETURNS")), None)
+        if r is None or not (is_kw(toks[r + 1], "TABLE") and is_kw(toks[r + 2], "AS") and is_kw(toks[r + 3], "RETURN")):
+            raise TsqlError(50000, "Only inline table-valued functions are supported by the SQL Server stand-in.")
+        params = [item[0].text[1:].lower() for item in split_commas(toks[i + 1:r - 1]) if item] if is_op(toks[i], "(") else []
+        body = toks[r + 4:]
+        if body and is_op(body[0], "(") and match_paren(body, 0) == len(body) - 1:
+            body = body[1:-1]
+        self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, source TEXT)"
+                          % FUNC_TABLE)
+        self.execute("INSERT OR REPLACE INTO %s (name, params, source) VALUES (?, ?, ?)" % FUNC_TABLE,
+                     (name, " ".join(params), " ".join(t.text if t.kind == "bin" else tok_sql(t) for t in body)))
+
+    def table_functions(self):
+        """The inline table-valued functions kept in the database: name -> ([params], SELECT source)."""
+        try:
+            rows = self.conn.execute("SELECT name, params, source FROM %s" % FUNC_TABLE).fetchall()
+        except sqlite3.Error:
+            return {}
+        return dict((n.lower(), (p.split(), src)) for n, p, src in rows)
+
     def create_view(self, toks):
         k = 1
         replace = is_kw(toks[0], "ALTER")
@@ -1772,32 +1798,6 @@ class Session(object):
             if has_alias(items[n]):
                 self.conn.execute("INSERT INTO %s VALUES (?, ?, ?)" % VIEW_TYPES, (name, bare_name(items[n][-1]), decl))
         self.schema.bump()
-
-    def create_function(self, toks):
-        """CREATE FUNCTION name (@p type, ...) RETURNS TABLE AS RETURN (SELECT ...): inline table-valued only."""
-        k = 1
-        if is_kw(toks[k], "OR"):
-            k += 2
-        name, i = qualified_name(toks, k + 1)
-        r = next((x for x in range(i, len(toks) - 3) if is_kw(toks[x], "RETURNS")), None)
-        if r is None or not (is_kw(toks[r + 1], "TABLE") and is_kw(toks[r + 2], "AS") and is_kw(toks[r + 3], "RETURN")):
-            raise TsqlError(50000, "Only inline table-valued functions are supported by the SQL Server stand-in.")
-        params = [item[0].text[1:].lower() for item in split_commas(toks[i + 1:r - 1]) if item] if is_op(toks[i], "(") else []
-        body = toks[r + 4:]
-        if body and is_op(body[0], "(") and match_paren(body, 0) == len(body) - 1:
-            body = body[1:-1]
-        self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, source TEXT)"
-                          % FUNC_TABLE)
-        self.execute("INSERT OR REPLACE INTO %s (name, params, source) VALUES (?, ?, ?)" % FUNC_TABLE,
-                     (name, " ".join(params), " ".join(t.text if t.kind == "bin" else tok_sql(t) for t in body)))
-
-    def table_functions(self):
-        """The inline table-valued functions kept in the database: name -> ([params], SELECT source)."""
-        try:
-            rows = self.conn.execute("SELECT name, params, source FROM %s" % FUNC_TABLE).fetchall()
-        except sqlite3.Error:
-            return {}
-        return dict((n.lower(), (p.split(), src)) for n, p, src in rows)
 
     def load_proc(self, name):
         self.ensure_proc_table()
