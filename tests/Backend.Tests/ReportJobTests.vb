@@ -52,4 +52,49 @@ Public Class ReportJobTests
         Next
     End Sub
 
+    Private Shared Function Export(sid As String, idReport As String, myFilter As String, dir As String, type As Integer, Optional dt As String = Nothing) As String
+        Return "{""UserSID"":""" & sid & """,""idReport"":""" & idReport & """,""myFilter"":""" & myFilter & """,""path"":""" & dir & """,""fileName"":""pv"",""type"":" & type & If(dt Is Nothing, "", ",""dt"":" & dt) & "}"
+    End Function
+
+    'Splits "<full path>;#<base64>" into the path and the file's text, and checks the file was deleted.
+    Private Shared Function Exported(result As Object, expectedPath As String) As String
+        Dim parts As String() = CStr(result).Split({";#"}, 2, StringSplitOptions.None)
+        Assert.Equal(expectedPath, parts(0))
+        Assert.False(IO.File.Exists(parts(0)))
+        Return Encoding.UTF8.GetString(Convert.FromBase64String(parts(1)))
+    End Function
+
+    <Fact>
+    Public Sub J34_CrystalReportOfTheScopeDataWithItsParameters()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "reports-" & Guid.NewGuid.ToString("N")) & "/"
+        'report RPT4001: shops of Milan of the caller's domain (4004 is of domain 2), fields NOME and INDIRIZZO
+        Dim text As String = Exported(Result("WcfReportManager", "GetReportById", Export(Sid, "RPT4001", "", dir, 9)), dir & "pv.txt")
+        Assert.Equal({"PuntiVendita", "Titolo = Punti vendita di Milano", "", "PUNTIVENDITA.NOME | PUNTIVENDITA.INDIRIZZO",
+                      "Negozio Duomo | Piazza del Duomo 1", "Negozio Navigli | Alzaia Naviglio Grande 4"}, text.TrimEnd().Split({vbCrLf}, StringSplitOptions.None))
+        'the caller's filter is added to the report's; Excel formats are written as CSV
+        Dim csv As String = Exported(Result("WcfReportManager", "GetReportById", Export(Sid, "RPT4001", " AND PUNTIVENDITA.NOME LIKE ''%Navigli%''", dir, 4)), dir & "pv.xls")
+        Assert.Equal("PUNTIVENDITA.NOME,PUNTIVENDITA.INDIRIZZO" & vbCrLf & "Negozio Navigli,Alzaia Naviglio Grande 4" & vbCrLf, csv)
+        'the caller's own rows: columns without a table (no dot) are dropped
+        Dim t As New DataTable("Righe")
+        t.Columns.Add("PV.NOME")
+        t.Columns.Add("CODICE")
+        t.Rows.Add("Chiosco Stazione", "X1")
+        Dim ms As New IO.MemoryStream()
+        Call New Runtime.Serialization.Json.DataContractJsonSerializer(GetType(DataTable)).WriteObject(ms, t)
+        Dim own As String = Exported(Result("WcfReportManager", "GetReportByIdWithDatatable", Export(Sid, "RPT4001", "", dir, 9, Encoding.UTF8.GetString(ms.ToArray()))), dir & "pv.txt")
+        Assert.EndsWith(vbCrLf & "PV.NOME" & vbCrLf & "Chiosco Stazione" & vbCrLf, own)
+        'DeleteReportFile deletes a file the caller names
+        Dim file As String = dir & "old.pdf"
+        IO.File.WriteAllText(file, "x")
+        Assert.Equal("", Result("WcfReportManager", "DeleteReportFile", "{""UserSID"":""" & Sid & """,""Path"":""" & file & """}"))
+        Assert.False(IO.File.Exists(file))
+    End Sub
+
+    <Fact>
+    Public Sub J34_UnknownReportOrSidAnswersTheFailedStep()
+        Dim dir As String = IO.Path.GetTempPath()
+        Assert.StartsWith("ERR 1: ", CStr(Result("WcfReportManager", "GetReportById", Export(Sid, "NESSUNO", "", dir, 5))))
+        Assert.StartsWith("ERR 1: ", CStr(Result("WcfReportManager", "GetReportById", Export("sconosciuto", "RPT4001", "", dir, 5))))
+    End Sub
+
 End Class
