@@ -133,3 +133,44 @@ INSERT INTO CMS_TabReportsDett (ID, CHIAVETAB, _ModeParam, _TypeControl, _FieldN
 GO
 INSERT INTO CMS_TabReportsDett (ID, CHIAVETAB, _ModeParam, _TypeControl, _FieldName, _DefaultValue, _Campo) VALUES (4003, N'4001', N'', N'', N'', N'', N'PUNTIVENDITA.INDIRIZZO')
 GO
+
+-- J42/J43 geo (on DataConnOBJ): addresses already geocoded (Obj_GeoMap, by table/scope and object) and
+-- the objects' positions for the around-me searches (OBJ_GEOAROUNDME, Tipo = kind of object).
+CREATE TABLE Obj_GeoMap (
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IdObject nvarchar(50) NOT NULL,
+    TableObject nvarchar(128) NOT NULL,
+    Latitudine float NULL,
+    Longitudine float NULL,
+    Extra1 nvarchar(max) NULL,
+    Extra2 nvarchar(max) NULL,
+    Extra3 nvarchar(max) NULL,
+    Extra4 nvarchar(max) NULL
+)
+GO
+
+CREATE TABLE OBJ_GEOAROUNDME (
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Ambito nvarchar(50) NOT NULL,
+    CRM_CHIAVETAB nvarchar(50) NOT NULL,
+    Tipo nvarchar(50) NOT NULL,
+    COORDINATE geography NOT NULL
+)
+GO
+
+INSERT INTO Obj_GeoMap (IdObject, TableObject, Latitudine, Longitudine, Extra1, Extra2, Extra3, Extra4)
+VALUES (N'4001', N'PUNTIVENDITA', 45.4641, 9.1919, N'Piazza del Duomo, 1, 20122 Milano MI, Italia', N'', N'', N'')
+GO
+INSERT INTO Obj_GeoMap (IdObject, TableObject, Latitudine, Longitudine, Extra1, Extra2, Extra3, Extra4)
+VALUES (N'4002', N'PUNTIVENDITA', 45.4515, 9.1695, N'Alzaia Naviglio Grande, 4, 20144 Milano MI, Italia', N'', N'', N'')
+GO
+INSERT INTO Obj_GeoMap (IdObject, TableObject, Latitudine, Longitudine, Extra1, Extra2, Extra3, Extra4)
+VALUES (N'4003', N'PUNTIVENDITA', 41.8902, 12.4922, N'Piazza del Colosseo, 1, 00184 Roma RM, Italia', N'', N'', N'')
+GO
+
+INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'PUNTIVENDITA', N'4001', N'NEGOZIO', geography::Point(45.4641, 9.1919, 4326))
+GO
+INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'PUNTIVENDITA', N'4002', N'NEGOZIO', geography::Point(45.4515, 9.1695, 4326))
+GO
+INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'PUNTIVENDITA', N'4003', N'NEGOZIO', geography::Point(41.8902, 12.4922, 4326))
+GO

@@ -32,7 +32,7 @@ Public Class GeoServices
                                             ByVal Indirizzo As String) As DataTable
 
 
-    Dim UltilsLocal = New General.General(GridSettings.DataConnOBJ, General.General.DataBaseType.PostGre)
+    Dim UltilsLocal = New General.General(GridSettings.DataConnOBJ, CType(GridSettings.dbTypeData, General.General.DataBaseType))
 
     Dim Lat As String
     Dim Lng As String

@@ -8,6 +8,7 @@ Server would declare them, from the declared column types of the tables.
 """
 import datetime
 import decimal
+import math
 import re
 import sqlite3
 import threading
@@ -653,6 +654,41 @@ def _f_day(d):
     return None if d is None else parse_dt(d).day
 
 
+# geography values are kept as WKT text 'POINT(<longitude> <latitude>)'; distances in metres on a sphere
+# of the mean earth radius (SQL Server measures on the WGS 84 ellipsoid: within 0.5%)
+POINT_RE = re.compile(r"^\s*POINT\s*\(\s*([-+\d.eE]+)\s+([-+\d.eE]+)\s*\)\s*$", re.I)
+
+
+def _geo_wkt(lng, lat):
+    if not -90 <= lat <= 90:
+        raise ValueError("Latitude values must be between -90 and 90 degrees.")
+    return "POINT(%r %r)" % (float(lng), float(lat))
+
+
+def _geo_parse(g):
+    m = POINT_RE.match(g or "")
+    if not m:
+        raise ValueError("The geography value is not a POINT: %s" % g)
+    return float(m.group(1)), float(m.group(2))
+
+
+def _f_geo_point(lat, lng, srid=4326):
+    return None if lat is None or lng is None else _geo_wkt(float(lng), float(lat))
+
+
+def _f_geo_text(wkt, srid=4326):
+    return None if wkt is None else _geo_wkt(*_geo_parse(wkt))
+
+
+def _f_geo_distance(a, b):
+    if a is None or b is None:
+        return None
+    (lng1, lat1), (lng2, lat2) = _geo_parse(a), _geo_parse(b)
+    p1, p2 = math.radians(lat1), math.radians(lat2)
+    h = math.sin((p2 - p1) / 2) ** 2 + math.cos(p1) * math.cos(p2) * math.sin(math.radians(lng2 - lng1) / 2) ** 2
+    return 2 * 6371008.8 * math.asin(min(1.0, math.sqrt(h)))
+
+
 UDF_ERROR = threading.local()
 
 
@@ -678,6 +714,11 @@ FUNCTIONS = [
     ("t_format", 2, _f_format, True), ("t_format", 3, _f_format, True), ("year", 1, _f_year, True),
     ("month", 1, _f_month, True), ("day", 1, _f_day, True),
     ("nchar", 1, lambda n: None if n is None else chr(int(n)), True),
+    ("geography_point", -1, _f_geo_point, True), ("geography_stpointfromtext", -1, _f_geo_text, True),
+    ("geography_stgeomfromtext", -1, _f_geo_text, True), ("geography_parse", 1, _f_geo_text, True),
+    ("geography_stdistance", 2, _f_geo_distance, True),
+    ("geography_lat", 1, lambda g: None if g is None else _geo_parse(g)[1], True),
+    ("geography_long", 1, lambda g: None if g is None else _geo_parse(g)[0], True),
 ]
 
 
@@ -922,6 +963,7 @@ class Rewriter(object):
         self.tables = tables_of(toks)
         self.session.schema.refresh(self.session.conn)
         toks = self.basic(list(toks))
+        toks = self.geography(toks)
         toks = self.functions(toks)
         toks = self.tops(toks)
         toks = self.concat(toks)
@@ -1005,6 +1047,48 @@ class Rewriter(object):
         if u in ("@@OPTIONS", "@@DATEFIRST", "@@LOCK_TIMEOUT", "@@TEXTSIZE"):
             return [Tok("num", {"@@DATEFIRST": "7", "@@LOCK_TIMEOUT": "-1", "@@TEXTSIZE": "2147483647"}.get(u, "0"))]
         raise TsqlError(195, "'%s' is not a recognized built-in function name." % t.text)
+
+    # geography::Point(...)/STPointFromText(...) -> geography_point(...)/...; <geo>.STDistance(<geo>) ->
+    # geography_stdistance(<geo>, <geo>); <geography column>.Lat/.Long -> geography_lat/_long(<column>)
+    def geography(self, toks):
+        out = []
+        i = 0
+        n = len(toks)
+        while i < n:
+            t = toks[i]
+            if t.up == "GEOGRAPHY" and i + 3 < n and is_op(toks[i + 1], ":") and is_op(toks[i + 2], ":") and toks[i + 3].kind == "id":
+                out.append(Tok("id", "geography_" + toks[i + 3].text.lower()))
+                i += 4
+                continue
+            m = toks[i + 1].up if is_op(t, ".") and i + 1 < n and out else None
+            call = i + 2 < n and is_op(toks[i + 2], "(")
+            if m == "STDISTANCE" and call or m in ("LAT", "LONG") and not call and out[-1].kind in ("id", "qid") and \
+                    (self.session.schema.decl(bare_name(out[-1]), self.tables) or "").lower() == "geography":
+                s = len(out) - 1
+                if is_op(out[s], ")"):
+                    depth = 0
+                    while True:
+                        depth += 1 if is_op(out[s], ")") else -1 if is_op(out[s], "(") else 0
+                        if depth == 0:
+                            break
+                        s -= 1
+                    s -= 1
+                while s >= 2 and is_op(out[s - 1], ".") and out[s - 2].kind in ("id", "qid"):
+                    s -= 2
+                operand = out[s:]
+                del out[s:]
+                if m == "STDISTANCE":
+                    close = match_paren(toks, i + 2)
+                    out += [Tok("id", "geography_stdistance"), Tok("op", "(")] + operand + [Tok("op", ",")] + \
+                        self.geography(toks[i + 3:close]) + [Tok("op", ")")]
+                    i = close + 1
+                else:
+                    out += [Tok("id", "geography_" + m.lower()), Tok("op", "(")] + operand + [Tok("op", ")")]
+                    i += 2
+                continue
+            out.append(t)
+            i += 1
+        return out
 
     # function calls
     def functions(self, toks):

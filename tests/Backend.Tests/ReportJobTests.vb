@@ -97,4 +97,41 @@ Public Class ReportJobTests
         Assert.StartsWith("ERR 1: ", CStr(Result("WcfReportManager", "GetReportById", Export("sconosciuto", "RPT4001", "", dir, 5))))
     End Sub
 
+    'The stored position of shop 4001 in Obj_GeoMap: found there, so no geocoding service is asked.
+    <Fact>
+    Public Sub J42_CachedAddressPositionOfAnObject()
+        Dim body As String = """TableObj"":""PUNTIVENDITA"",""IdObject"":""4001"",""Indirizzo"":"""""
+        Dim rows = CType(js.DeserializeObject(CStr(Result("xmlgeolocation", "RetriveObjectLocalization", "{""UserSID"":""" & Sid & """," & body & "}"))), Object())
+        Dim place = CType(rows.Single(), Dictionary(Of String, Object))
+        Assert.Equal({"4001", "PUNTIVENDITA", "45.4641", "9.1919"}, {place("IdObject"), place("TableObject"), place("Latitudine"), place("Longitudine")})
+        Assert.Contains("<Latitudine>45.4641</Latitudine>", CStr(Result("xmlgeolocation", "RetriveObjectLocalizationDatatable", "{""UserSID"":""" & Sid & """," & body & "}")))
+        Assert.Null(Result("xmlgeolocation", "RetriveObjectLocalization", "{""UserSID"":""sconosciuto""," & body & "}"))
+    End Sub
+
+    Private Shared Function Around(lat As Double, lng As Double, range As Integer) As String
+        Return "{""UserSID"":""" & Sid & """,""ambito"":""PUNTIVENDITA"",""myLat"":" & lat & ",""myLng"":" & lng & ",""range"":" & range & "}"
+    End Function
+
+    'Shops 4001 (Duomo) and 4002 (Navigli) are about 2 km from the centre of Milan, 4003 in Rome about 480 km away.
+    <Fact>
+    Public Sub J43_ObjectsInRangeTheirCoordinatesAndTheMapMarkers()
+        Assert.Equal("'4001','4002'|NEGOZIO,NEGOZIO", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(45.46, 9.19, 10)))
+        Assert.Equal("'4001','4002','4003'|NEGOZIO,NEGOZIO,NEGOZIO", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(45.46, 9.19, 500)))
+        Assert.Equal("0|X", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(44.4, 8.9, 10)))
+        Dim xml As String = Latin1(CType(Result("xmlgeolocation", "GetResultsInRange", Around(45.46, 9.19, 10000)), Object()).Select(Function(b) CByte(b)))
+        Assert.Equal("<CHIAVI Elenco=""'4001','4002','4003'"" />", xml)
+        'the columns are named as the query aliases them: Lon holds the latitude
+        Dim coord As String = CStr(Result("xmlgeolocation", "GetCoordinate", "{""UserSID"":""" & Sid & """,""ambito"":""PUNTIVENDITA"",""Chiave"":""4001"",""Type"":""NEGOZIO""}"))
+        Assert.Contains("<Lon>45.4641</Lon><Lat>9.1919</Lat>", coord)
+        'markers of the scope's records of the caller's domain (4004 is of domain 2), then only those in range
+        Dim map = Function(lat As Double, lng As Double) "{""UserSID"":""" & Sid & """,""Ambito"":""PUNTIVENDITA"",""IdSearches"":[],""Filtro"":"""",""Lat"":" & lat & ",""Lng"":" & lng & ",""Range"":10}"
+        Dim all As String = CStr(Result("xmlgeolocation", "GetMapXmlData", map(0, 0)))
+        Assert.Contains("<marker ragionesociale=""Negozio Duomo&lt;br&gt;"" name=""Piazza del Duomo 1 Milano"" codice=""4001"" scala=""1""  lat=""45.4641"" lng=""9.1919"" />", all)
+        Assert.Contains("codice=""4003""", all)
+        Assert.DoesNotContain("codice=""4004""", all)
+        Dim near As String = CStr(Result("xmlgeolocation", "GetMapXmlData", map(45.46, 9.19)))
+        Assert.Contains("codice=""4002""", near)
+        Assert.DoesNotContain("codice=""4003""", near)
+    End Sub
+
 End Class
