@@ -174,3 +174,199 @@ INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'
 GO
 INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'PUNTIVENDITA', N'4003', N'NEGOZIO', geography::Point(41.8902, 12.4922, 4326))
 GO
+
+-- J47 promotion workflows. PROMOANA: the promos (a date range, the process _IdProcesso "<code>;<text>");
+-- PROMOPROCESSI: the processes and their parameters (vmCMS_TabPromoProcessi); PROMODETTPROC: the steps of
+-- a process with the library method each runs (vCMS_TabPromoLibraries). The promo filters carry their own
+-- ORDER BY, so the grid SQL ends with {QFILTROGRIGLIA}.
+CREATE TABLE CMS_TabPromozioni (
+    CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
+    CRM_DOMINIO int NOT NULL,
+    CODICE nvarchar(50) NOT NULL,
+    _CodPromo nvarchar(50) NULL,
+    _CategoriaPromo nvarchar(50) NULL,
+    _NomePromo nvarchar(255) NULL,
+    _DataStart datetime NULL,
+    _DataEnd datetime NULL,
+    _IdProcesso nvarchar(255) NULL,
+    ELIMINATO int NOT NULL DEFAULT 0,
+    UTENTEMODIFICA nvarchar(50) NULL,
+    DATAMODIFICA datetime NULL
+)
+GO
+CREATE VIEW vCMS_TabPromozioni AS SELECT * FROM CMS_TabPromozioni
+GO
+
+CREATE TABLE CMS_TabPromoProcessi (
+    CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
+    CRM_DOMINIO int NOT NULL,
+    CODICE nvarchar(50) NOT NULL,
+    _NomeProcesso nvarchar(255) NULL,
+    ELIMINATO int NOT NULL DEFAULT 0,
+    UTENTEMODIFICA nvarchar(50) NULL,
+    DATAMODIFICA datetime NULL
+)
+GO
+CREATE TABLE CMS_TabPromoProcessiParam (
+    ID int NOT NULL PRIMARY KEY,
+    CHIAVETAB nvarchar(50) NOT NULL,
+    CODATTRIBPADRE nvarchar(128) NOT NULL DEFAULT 'PARAMETRI',
+    _Nome nvarchar(255) NULL,
+    _Valore nvarchar(max) NULL
+)
+GO
+CREATE VIEW vCMS_TabPromoProcessi AS SELECT * FROM CMS_TabPromoProcessi
+GO
+CREATE VIEW vmCMS_TabPromoProcessi AS SELECT * FROM CMS_TabPromoProcessiParam
+GO
+
+CREATE TABLE CMS_TabPromoLibraries (
+    CODICE nvarchar(50) NOT NULL PRIMARY KEY,
+    _Libreria nvarchar(255) NULL,
+    _Classe nvarchar(255) NULL,
+    _Metodo nvarchar(255) NULL
+)
+GO
+CREATE TABLE CMS_TabPromoProcessiDett (
+    CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
+    CRM_DOMINIO int NOT NULL,
+    _IdProcesso nvarchar(50) NOT NULL,
+    _StepCode int NOT NULL,
+    _IdLibreria nvarchar(50) NULL,
+    _ConfrontoValore1 nvarchar(max) NULL,
+    _ConfrontoValore2 nvarchar(max) NULL,
+    _ConfrontoOperatore nvarchar(50) NULL,
+    _ConfrontoTipo nvarchar(50) NULL,
+    _Ambito nvarchar(50) NULL,
+    _Campo nvarchar(255) NULL,
+    _Operazione nvarchar(50) NULL,
+    _Filtro nvarchar(max) NULL,
+    _VariabileResult nvarchar(255) NULL,
+    _VariabileTipo nvarchar(50) NULL,
+    _ValoreVariabile nvarchar(max) NULL,
+    _JsonParametriCustom nvarchar(max) NULL,
+    _NextStep1 int NULL,
+    _NextStep2 int NULL,
+    ELIMINATO int NOT NULL DEFAULT 0,
+    UTENTEMODIFICA nvarchar(50) NULL,
+    DATAMODIFICA datetime NULL
+)
+GO
+CREATE VIEW vCMS_TabPromoProcessiDett AS SELECT * FROM CMS_TabPromoProcessiDett
+GO
+CREATE VIEW vCMS_TabPromoLibraries AS SELECT * FROM CMS_TabPromoLibraries
+GO
+
+-- The queue of workflow steps (scope QUEUESTEPS), one row a step of a run (Type); written by the custom
+-- INSERT of the scope.
+CREATE TABLE CRM_QUEUE_STEPS (
+    CRM_CHIAVETAB int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CRM_DOMINIO int NOT NULL,
+    PercorsoLibreria nvarchar(max) NULL,
+    Classe nvarchar(255) NULL,
+    Operazione nvarchar(255) NULL,
+    Parametri nvarchar(max) NULL,
+    Type nvarchar(255) NOT NULL,
+    Step int NOT NULL,
+    ELIMINATO int NOT NULL DEFAULT 0,
+    DATAMODIFICA datetime NULL DEFAULT (getdate())
+)
+GO
+CREATE VIEW vCRM_QUEUE_STEPS AS SELECT * FROM CRM_QUEUE_STEPS
+GO
+
+INSERT INTO CRM_AMBITI (CodiceAmbito, DescAmbito) VALUES (N'PROMOANA', N'Promozioni')
+GO
+INSERT INTO CRM_AMBITI (CodiceAmbito, DescAmbito) VALUES (N'PROMOPROCESSI', N'Processi delle promozioni')
+GO
+INSERT INTO CRM_AMBITI (CodiceAmbito, DescAmbito) VALUES (N'PROMODETTPROC', N'Passi dei processi')
+GO
+INSERT INTO CRM_AMBITI (CodiceAmbito, DescAmbito) VALUES (N'QUEUESTEPS', N'Coda dei passi')
+GO
+INSERT INTO CRM_MODULI (MODULO, DESCRIZIONE, TABPRINCIPALE, TabPrincipaleEstesa) VALUES (N'PROMOANA', N'Promozioni', N'CMS_TabPromozioni', N'CMS_TabPromozioni')
+GO
+INSERT INTO CRM_MODULI (MODULO, DESCRIZIONE, TABPRINCIPALE, TabPrincipaleEstesa) VALUES (N'PROMOPROCESSI', N'Processi', N'CMS_TabPromoProcessi', N'CMS_TabPromoProcessi')
+GO
+INSERT INTO CRM_MODULI (MODULO, DESCRIZIONE, TABPRINCIPALE, TabPrincipaleEstesa) VALUES (N'PROMODETTPROC', N'Passi', N'CMS_TabPromoProcessiDett', N'CMS_TabPromoProcessiDett')
+GO
+INSERT INTO CRM_MODULI (MODULO, DESCRIZIONE, TABPRINCIPALE, TabPrincipaleEstesa) VALUES (N'QUEUESTEPSMOD', N'Coda dei passi', N'CRM_QUEUE_STEPS', N'CRM_QUEUE_STEPS')
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave) VALUES (N'CMS_TabPromozioni', N'PROMOANA', N'PROMOANA,0', N'PROMOANA', N'CRM_CHIAVETAB')
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave) VALUES (N'CMS_TabPromoProcessi', N'PROMOPROCESSI', N'PROMOPROCESSI,0', N'PROMOPROCESSI', N'CRM_CHIAVETAB')
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave) VALUES (N'CMS_TabPromoProcessiDett', N'PROMODETTPROC', N'PROMODETTPROC,0', N'PROMODETTPROC', N'CRM_CHIAVETAB')
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave) VALUES (N'CRM_QUEUE_STEPS', N'QUEUESTEPSMOD', N'QUEUESTEPSMOD,0', N'QUEUESTEPSMOD', N'CRM_CHIAVETAB')
+GO
+INSERT INTO TabGriglie (cod, menugriglia, testogriglia, tplscheda, tpledit, sqlgriglia, tipoconn, tipoDb, strconn, colchiave, numrecord, paginatura)
+VALUES (N'mygriglia', N'PROMOANA', N'Promozioni', N'PROMOANA', N'PROMOANA', N'{WPROMOANA}', N'D', 1, N'', N'CRM_CHIAVETAB', 50, 1)
+GO
+INSERT INTO TabGriglie (cod, menugriglia, testogriglia, tplscheda, tpledit, sqlgriglia, tipoconn, tipoDb, strconn, colchiave, numrecord, paginatura)
+VALUES (N'mygriglia', N'PROMOPROCESSI', N'Processi', N'PROMOPROCESSI', N'PROMOPROCESSI', N'{WPROMOPROCESSI}', N'D', 1, N'', N'CRM_CHIAVETAB', 50, 1)
+GO
+INSERT INTO TabGriglie (cod, menugriglia, testogriglia, tplscheda, tpledit, sqlgriglia, tipoconn, tipoDb, strconn, colchiave, numrecord, paginatura)
+VALUES (N'mygriglia', N'PROMODETTPROC', N'Passi', N'PROMODETTPROC', N'PROMODETTPROC', N'{WPROMODETTPROC}', N'D', 1, N'', N'CRM_CHIAVETAB', 50, 1)
+GO
+INSERT INTO TabGriglie (cod, menugriglia, testogriglia, tplscheda, tpledit, sqlgriglia, tipoconn, tipoDb, strconn, colchiave, numrecord, paginatura)
+VALUES (N'mygriglia', N'QUEUESTEPS', N'Coda dei passi', N'QUEUESTEPSMOD', N'QUEUESTEPSMOD', N'{WQUEUESTEPS}', N'D', 1, N'', N'CRM_CHIAVETAB', 50, 1)
+GO
+INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'PROMOANA',
+N'DECLARE @sql nvarchar(max)
+SET @sql = ''SELECT vCMS_TabPromozioni.CRM_CHIAVETAB, vCMS_TabPromozioni.CRM_DOMINIO{@valore} FROM vCMS_TabPromozioni WHERE vCMS_TabPromozioni.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA}''
+EXEC(@sql)')
+GO
+INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'PROMOPROCESSI',
+N'DECLARE @sql nvarchar(max)
+SET @sql = ''SELECT vCMS_TabPromoProcessi.CRM_CHIAVETAB, vCMS_TabPromoProcessi.CRM_DOMINIO{@valore} FROM vCMS_TabPromoProcessi LEFT JOIN vmCMS_TabPromoProcessi ON vmCMS_TabPromoProcessi.CHIAVETAB = vCMS_TabPromoProcessi.CRM_CHIAVETAB WHERE vCMS_TabPromoProcessi.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA}''
+EXEC(@sql)')
+GO
+INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'PROMODETTPROC',
+N'DECLARE @sql nvarchar(max)
+SET @sql = ''SELECT vCMS_TabPromoProcessiDett.CRM_CHIAVETAB, vCMS_TabPromoProcessiDett.CRM_DOMINIO{@valore} FROM vCMS_TabPromoProcessiDett LEFT JOIN vCMS_TabPromoLibraries ON vCMS_TabPromoLibraries.CODICE = vCMS_TabPromoProcessiDett._IdLibreria WHERE vCMS_TabPromoProcessiDett.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA} ORDER BY vCMS_TabPromoProcessiDett._StepCode''
+EXEC(@sql)')
+GO
+INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'QUEUESTEPS',
+N'DECLARE @sql nvarchar(max)
+SET @sql = ''SELECT vCRM_QUEUE_STEPS.CRM_CHIAVETAB, vCRM_QUEUE_STEPS.CRM_DOMINIO{@valore} FROM vCRM_QUEUE_STEPS WHERE vCRM_QUEUE_STEPS.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA} ORDER BY vCRM_QUEUE_STEPS.Type, vCRM_QUEUE_STEPS.Step''
+EXEC(@sql)')
+GO
+INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR, ESCAPE_WITH) VALUES (N'QUEUESTEPS', N'INSERT',
+N'INSERT INTO CRM_QUEUE_STEPS (CRM_DOMINIO, PercorsoLibreria, Classe, Operazione, Parametri, Type, Step) VALUES ({vCRM_QUEUE_STEPS.CRM_DOMINIO}, {vCRM_QUEUE_STEPS.PercorsoLibreria}, {vCRM_QUEUE_STEPS.Classe}, {vCRM_QUEUE_STEPS.Operazione}, {vCRM_QUEUE_STEPS.Parametri}, {vCRM_QUEUE_STEPS.Type}, {vCRM_QUEUE_STEPS.Step})', N'''', N'''''')
+GO
+
+-- Three promos, each on its own process: 4001 runs in June 2030; 4002 (started in debug by its CODICE) and
+-- 4003 (started by its _CodPromo) in 2031.
+INSERT INTO CMS_TabPromozioni (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _CodPromo, _CategoriaPromo, _NomePromo, _DataStart, _DataEnd, _IdProcesso, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4001', 1, N'PROMO4001', N'CP4001', N'1', N'Sconto estate', '2030-06-01', '2030-06-30', N'PRC4001;Sconto', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromozioni (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _CodPromo, _CategoriaPromo, _NomePromo, _DataStart, _DataEnd, _IdProcesso, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4002', 1, N'PROMO4002', N'CP4002', N'2', N'Prova punti', '2031-01-01', '2031-01-31', N'PRC4002;Punti', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromozioni (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _CodPromo, _CategoriaPromo, _NomePromo, _DataStart, _DataEnd, _IdProcesso, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4003', 1, N'PROMO4003', N'CP4003', N'2', N'Buono inverno', '2031-02-01', '2031-02-28', N'PRC4003;Buono', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessi (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _NomeProcesso, UTENTEMODIFICA, DATAMODIFICA) VALUES (N'4001', 1, N'PRC4001', N'Sconto', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessi (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _NomeProcesso, UTENTEMODIFICA, DATAMODIFICA) VALUES (N'4002', 1, N'PRC4002', N'Punti', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessi (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _NomeProcesso, UTENTEMODIFICA, DATAMODIFICA) VALUES (N'4003', 1, N'PRC4003', N'Buono', N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiParam (ID, CHIAVETAB, _Nome, _Valore) VALUES (4001, N'4001', N'Percentuale', N'10')
+GO
+INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4001', N';Interna', N'PROMO', N'StartPromo')
+GO
+INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4002', N';Interna', N'PROMO', N'ClosePromo')
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4001', 1, N'PRC4001', 1, N'LIB4001', N'CONTATTI;Contatti', N'', N'{"Sconto":10}', 2, 2, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4002', 1, N'PRC4001', 2, N'LIB4002', N'', N'', N'', -1, -1, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4003', 1, N'PRC4002', 1, N'LIB4001', N'', N'', N'', -1, -1, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4004', 1, N'PRC4003', 1, N'LIB4001', N'', N'', N'', -1, -1, N'1', GETDATE())
+GO

@@ -49,11 +49,15 @@ Public Class WebSocketManager
     Public Async Sub AddHubActivity(params As String, type As String, UserSid As String)
 
 
-        Dim hubConnection As New Microsoft.AspNet.SignalR.Client.HubConnection(GridSettings.GUIAppURL)
-        Dim myHubProxy As Microsoft.AspNet.SignalR.Client.Hubs.HubProxy = hubConnection.CreateHubProxy("ActivityHub")
-        Await hubConnection.Start()
-        Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
-        hubConnection.Stop()
+        Try
+            Dim hubConnection As New Microsoft.AspNet.SignalR.Client.HubConnection(GridSettings.GUIAppURL)
+            Dim myHubProxy As Microsoft.AspNet.SignalR.Client.Hubs.HubProxy = hubConnection.CreateHubProxy("ActivityHub")
+            Await hubConnection.Start()
+            Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
+            hubConnection.Stop()
+        Catch ex As Exception
+            ' Nothing awaits an Async Sub: an error escaping it would end the web process.
+        End Try
 
     End Sub
 

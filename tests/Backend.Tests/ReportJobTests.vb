@@ -134,4 +134,42 @@ Public Class ReportJobTests
         Assert.DoesNotContain("codice=""4003""", near)
     End Sub
 
+    'The queued steps (scope QUEUESTEPS) of the runs of a process, by run (Type), read through the program.
+    Private Function Runs(process As String) As Dictionary(Of String, List(Of Dictionary(Of String, Object)))
+        Dim body As String = "{""UserSID"":""" & Sid & """,""Ambito"":""QUEUESTEPS"",""Fields"":[""vCRM_QUEUE_STEPS.Type"",""vCRM_QUEUE_STEPS.Step"",""vCRM_QUEUE_STEPS.Classe"",""vCRM_QUEUE_STEPS.Operazione"",""vCRM_QUEUE_STEPS.Parametri""]," &
+            """Filter"":""AND vCRM_QUEUE_STEPS.Type LIKE ''PROCESS_" & process & "_%''"",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""}"
+        Dim rows = CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByFieldsJson", body))), Object())
+        Return rows.Cast(Of Dictionary(Of String, Object)).GroupBy(Function(r) CStr(r("vCRM_QUEUE_STEPS$Type"))).ToDictionary(Function(g) g.Key, Function(g) g.ToList())
+    End Function
+
+    'Starts a workflow and answers the steps of the one new run of the process.
+    Private Function NewRun(operation As String, codes As String, process As String, Optional jsonParam As String = "{}", Optional started As Boolean = True) As List(Of Dictionary(Of String, Object))
+        Dim before = Runs(process).Keys.ToList()
+        Dim body As String = "{""UserSid"":""" & Sid & """,""JsonParam"":""" & jsonParam & """,""ProcessCodes"":[" & codes & "]}"
+        Assert.Equal(started, Result("WcfPromozioni", operation, body))
+        Return Runs(process).Where(Function(r) Not before.Contains(r.Key)).Single().Value
+    End Function
+
+    <Fact>
+    Public Sub J47_PromoWorkflowsQueueTheStepsOfEachPromosProcess()
+        'plain: the promos running at the date given first (4001 in June 2030 on process PRC4001, two steps)
+        Dim run = NewRun("StartPromoWorkflow", """2030-06-15""", "PRC4001")
+        Assert.Equal({"1", "2"}, run.Select(Function(r) CStr(r("vCRM_QUEUE_STEPS$Step"))))
+        Assert.Equal({"StartPromo", "ClosePromo"}, run.Select(Function(r) CStr(r("vCRM_QUEUE_STEPS$Operazione"))))
+        Assert.Equal("PROMO", run(0)("vCRM_QUEUE_STEPS$Classe"))
+        'Parametri: a JSON array holding the step's JSON; lookup values keep the text before ";"
+        Dim stepJson = CType(js.DeserializeObject(CStr(CType(js.DeserializeObject(CStr(run(0)("vCRM_QUEUE_STEPS$Parametri"))), Object())(0))), Dictionary(Of String, Object))
+        Assert.Equal({"StartPromo", "CONTATTI", "{""Sconto"":10}", "2"}, {stepJson("Metodo"), stepJson("Ambito"), stepJson("ParametriCustom"), CStr(stepJson("NextStep1"))})
+        'debug: the promos by CODICE whatever their dates; by codes: by _CodPromo too
+        Assert.Equal("StartPromo", NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002").Single()("vCRM_QUEUE_STEPS$Operazione"))
+        Assert.Equal("1", NewRun("StartPromoWorkflowByCodes", """CP4003""", "PRC4003").Single()("vCRM_QUEUE_STEPS$Step"))
+    End Sub
+
+    <Fact>
+    Public Sub J47_UnknownSidOrAJsonParamThatIsNoObjectGivesFalse()
+        Assert.Equal(False, Result("WcfPromozioni", "StartPromoWorkflowDebug", "{""UserSid"":""sconosciuto"",""JsonParam"":""{}"",""ProcessCodes"":[""PROMO4002""]}"))
+        'the steps are queued before JsonParam is read, and stay
+        Assert.Single(NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002", "[1]", False))
+    End Sub
+
 End Class
