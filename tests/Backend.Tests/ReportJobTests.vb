@@ -172,4 +172,19 @@ Public Class ReportJobTests
         Assert.Single(NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002", "[1]", False))
     End Sub
 
+    'WFEVENTI: adding a RICHIESTEPROMO record starts promo CP4003 (process PRC4003), in the background.
+    <Fact>
+    Public Sub J47_SavingARecordStartsTheWorkflowsOfItsEvent()
+        Dim before = Runs("PRC4003").Keys.ToList()
+        Dim key As String = CStr(Result("WcfDatiInLingua", "SaveData", "{""UserSID"":""" & Sid & """,""Ambito"":""RICHIESTEPROMO"",""Modulo"":""RICHIESTEPROMO"",""Chiave"":"""",""DataToSave"":[[""RICHIESTEPROMO.NOME"",""Richiesta buono""]],""SessionID"":""t""}"))
+        Assert.True(CInt(key) > 4000, key)
+        Dim started As List(Of String) = Nothing
+        For i As Integer = 1 To 50
+            started = Runs("PRC4003").Keys.Except(before).ToList()
+            If started.Count > 0 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.Single(started)
+    End Sub
+
 End Class
