@@ -88,6 +88,7 @@ Public Class ReportJobTests
         IO.File.WriteAllText(file, "x")
         Assert.Equal("", Result("WcfReportManager", "DeleteReportFile", "{""UserSID"":""" & Sid & """,""Path"":""" & file & """}"))
         Assert.False(IO.File.Exists(file))
+        IO.Directory.Delete(dir)
     End Sub
 
     <Fact>
