@@ -1,0 +1,94 @@
+Imports System.Web.Script.Serialization
+
+'Jobs J24, J31, J41, J32 through the program's start, on the scopes of db/070_mixed.sql: customers
+'MXCLIENTI (MX1-MX3 of domain 1, MX4 of domain 2), their orders MXORDINI (OR1, OR2 of MX1, OR3 of MX2)
+'and the mixed scope MXMISTO joining them.
+<Collection("start")>
+Public Class MixedJobTests
+
+    Private Const Sid As String = "7B805B7EC5B4480580164E21FA4388DF"
+    Private ReadOnly app As StartFixture
+    Private ReadOnly js As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+
+    Public Sub New(fixture As StartFixture)
+        app = fixture
+    End Sub
+
+    'POSTs {"UserSID":<sid>,<body>} and answers the operation's result (Nothing for null).
+    Private Function Result(service As String, operation As String, body As String, Optional who As String = Sid) As Object
+        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, "{""UserSID"":""" & who & """," & body & "}")
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+    End Function
+
+    Private Function Rows(service As String, operation As String, body As String) As List(Of Dictionary(Of String, Object))
+        Return CType(js.DeserializeObject(CStr(Result(service, operation, body))), Object()).Cast(Of Dictionary(Of String, Object)).ToList()
+    End Function
+
+    Private Function Misto(fields As String, filtro As String, key As String) As String
+        Return """fieldSelect"":" & fields & ",""ambito"":""MXMISTO"",""filtro"":""" & filtro & """,""lingua"":"""",""key"":""" & key & """"
+    End Function
+
+    <Fact>
+    Public Sub J24_MixedScopeJoinsEachCustomerWithItsOrders()
+        'the join is compiled at run time (stubs/vbnc); a customer with no order keeps an empty order
+        Dim all = Rows("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("null", "", ""))
+        Assert.Equal({"MX1___OR1", "MX1___OR2", "MX2___OR3", "MX3___{NULL}"}, all.Select(Function(r) CStr(r("CRM_CHIAVETAB"))).OrderBy(Function(k) k))
+        Assert.Equal("MX2", all.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$CLIENTE"))
+        'fields of both children, filtered on the joined rows
+        Dim alfa = Rows("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""]", "AND [MXCLIENTI.MXCLIENTI.RAGSOC] = 'Alfa Srl'", ""))
+        Assert.Equal({"Fornitura carta", "Fornitura toner"}, alfa.Select(Function(r) CStr(r("MXORDINI$MXORDINI$DESCRIZIONE"))).OrderBy(Function(d) d))
+        Assert.Equal({"1"}, alfa.Select(Function(r) CStr(r("CRM_DOMINIO"))).Distinct())
+        'one row by key, as a DataSet
+        Dim ds As String = CStr(Result("WcfDatiInLingua", "GetAmbitoMistoDataset", Misto("[""MXORDINI.MXORDINI.DESCRIZIONE""]", "", "MX2___OR3")))
+        Assert.Contains("<MXORDINI.MXORDINI.DESCRIZIONE>Assistenza</MXORDINI.MXORDINI.DESCRIZIONE><CRM_CHIAVETAB>MX2___OR3</CRM_CHIAVETAB>", ds)
+        Assert.DoesNotContain("OR1", ds)
+    End Sub
+
+    <Fact>
+    Public Sub J24_UnknownSidGetsNothing()
+        Assert.Null(Result("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("null", "", ""), "sconosciuto"))
+        Assert.Null(Result("WcfDatiInLingua", "GetAmbitoMistoDataset", Misto("null", "", ""), "sconosciuto"))
+    End Sub
+
+    'DuplicateDetection of the records given (JSON list, keys as the scope's fields) on MXCLIENTI:
+    'rule "Stessa partita IVA" (key PIVA, condition CITTA = Roma), rule "Stessa ragione sociale".
+    Private Function Duplicates(records As String, Optional who As String = Sid) As Object
+        Dim body As String = """Ambito"":""MXCLIENTI"",""DataToCheck"":" & js.Serialize(records) & ",""Filter"":"""""
+        Dim text As Object = Result("WcfUXManager", "DuplicateDetection", body, who)
+        Return If(text Is Nothing, Nothing, js.DeserializeObject(CStr(text)))
+    End Function
+
+    Private Shared Function Rule(checked As Object, name As String) As Dictionary(Of String, Object)
+        Dim results = CType(CType(checked, Dictionary(Of String, Object))("Results"), Object())
+        Return results.Cast(Of Dictionary(Of String, Object)).Single(Function(r) CStr(r("RuleName")) = name)
+    End Function
+
+    Private Shared Function Ids(rule As Dictionary(Of String, Object)) As IEnumerable(Of String)
+        Return CType(rule("RecordIds"), Object()).Select(Function(i) CStr(CType(i, Dictionary(Of String, Object))("Key"))).OrderBy(Function(k) k)
+    End Function
+
+    <Fact>
+    Public Sub J31_DuplicatesByTheScopesRules()
+        Dim found = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.CITTA"":""Roma"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
+        Dim piva = Rule(found(0), "Stessa partita IVA")
+        Assert.Equal(100D, CDec(piva("Percentage")))
+        Assert.Equal({"MX1", "MX3"}, Ids(piva)) 'MX4 has the same number but is of domain 2
+        Assert.Equal("IMPORT#1", CType(piva("MainId"), Dictionary(Of String, Object))("Key"))
+        Assert.Equal(0D, CDec(Rule(found(0), "Stessa ragione sociale")("Percentage")))
+        'no records given: the scope's own records are checked against each other
+        Dim own = CType(Duplicates("[]"), Object()).Cast(Of Dictionary(Of String, Object)).ToList()
+        Dim mx1 = own.Single(Function(c) CStr(CType(c("DataObject"), Dictionary(Of String, Object))("CRM_CHIAVETAB")) = "MX1")
+        Assert.Equal({"MX3"}, Ids(Rule(mx1, "Stessa partita IVA")))
+    End Sub
+
+    <Fact>
+    Public Sub J31_RuleConditionsNotMetOrUnknownSid()
+        Dim milano = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.CITTA"":""Milano"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
+        Assert.Equal("Rule conditions not matched: incompatible data", Rule(milano(0), "Stessa partita IVA")("Description"))
+        Dim noCity = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
+        Assert.Equal("Rule conditions not matched: some condition fields where not found in object to check", Rule(noCity(0), "Stessa partita IVA")("Description"))
+        Assert.Null(Duplicates("[]", "sconosciuto"))
+    End Sub
+
+End Class
