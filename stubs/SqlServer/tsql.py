@@ -8,12 +8,14 @@ Server would declare them, from the declared column types of the tables.
 """
 import datetime
 import decimal
+import math
 import re
 import sqlite3
 import threading
 import uuid
 
 PROC_TABLE = "__tds_procedures"
+FUNC_TABLE = "__tds_functions"
 VIEW_TYPES = "__tds_view_types"
 
 
@@ -223,6 +225,10 @@ def parse_dt(v):
     s = v.strip()
     if not s:
         return datetime.datetime(1900, 1, 1)  # SQL Server reads '' as 1900-01-01
+    # as SQL Server, month, day, minutes and seconds may have one digit ('2024-3-5 9:7:0')
+    s = re.sub(r"^(\d{4})-(\d{1,2})-(\d{1,2})", lambda g: "%s-%02d-%02d" % (g.group(1), int(g.group(2)), int(g.group(3))), s)
+    s = re.sub(r"([ T]\d{1,2}):(\d{1,2})(?::(\d{1,2}))?(?=$|[.,])",
+               lambda g: "%s:%02d" % (g.group(1), int(g.group(2))) + (":%02d" % int(g.group(3)) if g.group(3) else ""), s)
     m = re.match(r"^(\d{4})-?(\d{2})-?(\d{2})(?:[ T](\d{1,2}):(\d{2})(?::(\d{2})(?:[.,](\d{1,7}))?)?)?$", s)
     if m:
         y, mo, d = int(m.group(1)), int(m.group(2)), int(m.group(3))
@@ -653,6 +659,41 @@ def _f_day(d):
     return None if d is None else parse_dt(d).day
 
 
+# geography values are kept as WKT text 'POINT(<longitude> <latitude>)'; distances in metres on a sphere
+# of the mean earth radius (SQL Server measures on the WGS 84 ellipsoid: within 0.5%)
+POINT_RE = re.compile(r"^\s*POINT\s*\(\s*([-+\d.eE]+)\s+([-+\d.eE]+)\s*\)\s*$", re.I)
+
+
+def _geo_wkt(lng, lat):
+    if not -90 <= lat <= 90:
+        raise ValueError("Latitude values must be between -90 and 90 degrees.")
+    return "POINT(%r %r)" % (float(lng), float(lat))
+
+
+def _geo_parse(g):
+    m = POINT_RE.match(g or "")
+    if not m:
+        raise ValueError("The geography value is not a POINT: %s" % g)
+    return float(m.group(1)), float(m.group(2))
+
+
+def _f_geo_point(lat, lng, srid=4326):
+    return None if lat is None or lng is None else _geo_wkt(float(lng), float(lat))
+
+
+def _f_geo_text(wkt, srid=4326):
+    return None if wkt is None else _geo_wkt(*_geo_parse(wkt))
+
+
+def _f_geo_distance(a, b):
+    if a is None or b is None:
+        return None
+    (lng1, lat1), (lng2, lat2) = _geo_parse(a), _geo_parse(b)
+    p1, p2 = math.radians(lat1), math.radians(lat2)
+    h = math.sin((p2 - p1) / 2) ** 2 + math.cos(p1) * math.cos(p2) * math.sin(math.radians(lng2 - lng1) / 2) ** 2
+    return 2 * 6371008.8 * math.asin(min(1.0, math.sqrt(h)))
+
+
 UDF_ERROR = threading.local()
 
 
@@ -678,6 +719,11 @@ FUNCTIONS = [
     ("t_format", 2, _f_format, True), ("t_format", 3, _f_format, True), ("year", 1, _f_year, True),
     ("month", 1, _f_month, True), ("day", 1, _f_day, True),
     ("nchar", 1, lambda n: None if n is None else chr(int(n)), True),
+    ("geography_point", -1, _f_geo_point, True), ("geography_stpointfromtext", -1, _f_geo_text, True),
+    ("geography_stgeomfromtext", -1, _f_geo_text, True), ("geography_parse", 1, _f_geo_text, True),
+    ("geography_stdistance", 2, _f_geo_distance, True),
+    ("geography_lat", 1, lambda g: None if g is None else _geo_parse(g)[1], True),
+    ("geography_long", 1, lambda g: None if g is None else _geo_parse(g)[0], True),
 ]
 
 
@@ -905,6 +951,10 @@ def parse_statement(toks, i):
 
 # ---------------------------------------------------------------- rewriting
 
+# words that may follow a table in FROM and are not its alias
+ALIAS_STOP = {"WHERE", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "ON", "ORDER", "GROUP", "HAVING",
+              "UNION", "EXCEPT", "INTERSECT", "WITH", "OPTION", "FOR"}
+
 TEXT_FUNCS = {"upper", "lower", "ltrim", "rtrim", "trim", "substring", "substr", "t_left", "t_right", "replace",
               "t_format", "newid", "concat", "replicate", "space", "stuff", "char", "nchar"}
 
@@ -919,13 +969,44 @@ class Rewriter(object):
         self.tables = []
 
     def rewrite(self, toks):
+        toks = self.table_functions(list(toks))
         self.tables = tables_of(toks)
         self.session.schema.refresh(self.session.conn)
         toks = self.basic(list(toks))
+        toks = self.geography(toks)
         toks = self.functions(toks)
         toks = self.tops(toks)
         toks = self.concat(toks)
         return self.nocase(toks)
+
+    # inline table-valued functions: name(args) in FROM becomes the function's SELECT on those args
+    def table_functions(self, toks, depth=0):
+        funcs = self.session.table_functions()
+        if not funcs:
+            return toks
+        out = []
+        i = 0
+        while i < len(toks):
+            t = toks[i]
+            f = funcs.get(bare_name(t).lower()) if t.kind in ("id", "qid") else None
+            if f is None or not is_op(toks[i + 1] if i + 1 < len(toks) else None, "(") or depth > 32:
+                out.append(t)
+                i += 1
+                continue
+            if len(out) > 1 and is_op(out[-1], ".") and out[-2].kind in ("id", "qid"):
+                del out[-2:]
+            close = match_paren(toks, i + 1)
+            args = dict(zip(f[0], [a for a in split_commas(toks[i + 2:close]) if a]))
+            body = []
+            for b in tokenize(f[1]):
+                key = b.text[1:].lower() if b.kind == "var" else None
+                body.extend([Tok("op", "(")] + args[key] + [Tok("op", ")")] if key in args else [b])
+            out.extend([Tok("op", "(")] + self.table_functions(body, depth + 1) + [Tok("op", ")")])
+            nxt = toks[close + 1] if close + 1 < len(toks) else None
+            if not (is_kw(nxt, "AS") or (nxt is not None and nxt.kind in ("id", "qid") and nxt.up not in ALIAS_STOP)):
+                out.extend([Tok("id", "AS"), Tok("id", quote_ident(bare_name(t)))])
+            i = close + 1
+        return out
 
     # SQL Server compares text case-insensitively (CI collation); so do literals and text parameters here
     def nocase(self, toks):
@@ -1005,6 +1086,48 @@ class Rewriter(object):
         if u in ("@@OPTIONS", "@@DATEFIRST", "@@LOCK_TIMEOUT", "@@TEXTSIZE"):
             return [Tok("num", {"@@DATEFIRST": "7", "@@LOCK_TIMEOUT": "-1", "@@TEXTSIZE": "2147483647"}.get(u, "0"))]
         raise TsqlError(195, "'%s' is not a recognized built-in function name." % t.text)
+
+    # geography::Point(...)/STPointFromText(...) -> geography_point(...)/...; <geo>.STDistance(<geo>) ->
+    # geography_stdistance(<geo>, <geo>); <geography column>.Lat/.Long -> geography_lat/_long(<column>)
+    def geography(self, toks):
+        out = []
+        i = 0
+        n = len(toks)
+        while i < n:
+            t = toks[i]
+            if t.up == "GEOGRAPHY" and i + 3 < n and is_op(toks[i + 1], ":") and is_op(toks[i + 2], ":") and toks[i + 3].kind == "id":
+                out.append(Tok("id", "geography_" + toks[i + 3].text.lower()))
+                i += 4
+                continue
+            m = toks[i + 1].up if is_op(t, ".") and i + 1 < n and out else None
+            call = i + 2 < n and is_op(toks[i + 2], "(")
+            if m == "STDISTANCE" and call or m in ("LAT", "LONG") and not call and out[-1].kind in ("id", "qid") and \
+                    (self.session.schema.decl(bare_name(out[-1]), self.tables) or "").lower() == "geography":
+                s = len(out) - 1
+                if is_op(out[s], ")"):
+                    depth = 0
+                    while True:
+                        depth += 1 if is_op(out[s], ")") else -1 if is_op(out[s], "(") else 0
+                        if depth == 0:
+                            break
+                        s -= 1
+                    s -= 1
+                while s >= 2 and is_op(out[s - 1], ".") and out[s - 2].kind in ("id", "qid"):
+                    s -= 2
+                operand = out[s:]
+                del out[s:]
+                if m == "STDISTANCE":
+                    close = match_paren(toks, i + 2)
+                    out += [Tok("id", "geography_stdistance"), Tok("op", "(")] + operand + [Tok("op", ",")] + \
+                        self.geography(toks[i + 3:close]) + [Tok("op", ")")]
+                    i = close + 1
+                else:
+                    out += [Tok("id", "geography_" + m.lower()), Tok("op", "(")] + operand + [Tok("op", ")")]
+                    i += 2
+                continue
+            out.append(t)
+            i += 1
+        return out
 
     # function calls
     def functions(self, toks):
@@ -1455,6 +1578,8 @@ class Session(object):
             self.create_proc(node[1])
         elif kind == "create_view":
             self.create_view(node[1])
+        elif kind == "create_function":
+            self.create_function(node[1])
         else:
             raise TsqlError(50000, "%s is not supported by the SQL Server stand-in." % kind.replace("_", " ").upper())
 
@@ -1709,6 +1834,32 @@ class Session(object):
         self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, source TEXT)"
                           % PROC_TABLE)
 
+    def create_function(self, toks):
+        """CREATE FUNCTION name (@p type, ...) RETURNS TABLE AS RETURN (SELECT ...): inline table-valued only."""
+        k = 1
+        if is_kw(toks[k], "OR"):
+            k += 2
+        name, i = qualified_name(toks, k + 1)
+        r = next((x for x in range(i, len(toks) - 3) if is_kw(toks[x], "RETURNS")), None)
+        if r is None or not (is_kw(toks[r + 1], "TABLE") and is_kw(toks[r + 2], "AS") and is_kw(toks[r + 3], "RETURN")):
+            raise TsqlError(50000, "Only inline table-valued functions are supported by the SQL Server stand-in.")
+        params = [item[0].text[1:].lower() for item in split_commas(toks[i + 1:r - 1]) if item] if is_op(toks[i], "(") else []
+        body = toks[r + 4:]
+        if body and is_op(body[0], "(") and match_paren(body, 0) == len(body) - 1:
+            body = body[1:-1]
+        self.conn.execute("CREATE TABLE IF NOT EXISTS %s (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, source TEXT)"
+                          % FUNC_TABLE)
+        self.execute("INSERT OR REPLACE INTO %s (name, params, source) VALUES (?, ?, ?)" % FUNC_TABLE,
+                     (name, " ".join(params), " ".join(t.text if t.kind == "bin" else tok_sql(t) for t in body)))
+
+    def table_functions(self):
+        """The inline table-valued functions kept in the database: name -> ([params], SELECT source)."""
+        try:
+            rows = self.conn.execute("SELECT name, params, source FROM %s" % FUNC_TABLE).fetchall()
+        except sqlite3.Error:
+            return {}
+        return dict((n.lower(), (p.split(), src)) for n, p, src in rows)
+
     def create_view(self, toks):
         k = 1
         replace = is_kw(toks[0], "ALTER")
@@ -1735,6 +1886,25 @@ class Session(object):
             if has_alias(items[n]):
                 self.conn.execute("INSERT INTO %s VALUES (?, ?, ?)" % VIEW_TYPES, (name, bare_name(items[n][-1]), decl))
         self.schema.bump()
+
+    def sp_help(self, objname, out):
+        """The system procedure sp_help of a table or view: its name, then its columns."""
+        name = objname.split(".")[-1].strip("[]")
+        row = self.conn.execute("SELECT name, type FROM sqlite_master WHERE type IN ('table','view') AND name = ? COLLATE NOCASE",
+                                (name,)).fetchone()
+        if not row:
+            raise TsqlError(15009, "The object '%s' does not exist in database." % objname)
+        out.result(Result([("Name", ("nvarchar",)), ("Owner", ("nvarchar",)), ("Type", ("nvarchar",))],
+                          [[row[0], "dbo", "user table" if row[1] == "table" else "view"]]))
+        out.done(None if self.nocount else 1, 0xC1)
+        cols = []
+        for c in self.conn.execute("PRAGMA table_info(%s)" % quote_ident(row[0])).fetchall():
+            tname, length, prec, scale = sp_help_column(c[2])
+            cols.append([c[1], tname, "no", length, prec, scale, "no" if c[3] else "yes"])
+        out.result(Result([("Column_name", ("nvarchar",)), ("Type", ("nvarchar",)), ("Computed", ("nvarchar",)),
+                           ("Length", ("int",)), ("Prec", ("int",)), ("Scale", ("int",)), ("Nullable", ("nvarchar",))], cols))
+        out.done(None if self.nocount else len(cols), 0xC1)
+        return 0, {}, []
 
     def load_proc(self, name):
         self.ensure_proc_table()
@@ -1810,6 +1980,8 @@ class Session(object):
 
     def call_proc(self, name, args, out):
         """Runs a kept procedure; args are (name or None, value, output var); returns (status, outputs)."""
+        if name.lower() == "sp_help" and args:
+            return self.sp_help(to_text(args[0][1]) or "", out)
         params, body = self.load_proc(name)
         scope = {}
         positional = [a for a in args if a[0] is None]
@@ -1843,6 +2015,25 @@ class Session(object):
             self.depth -= 1
             self.nocount = saved
         return status, dict((k, v[1]) for k, v in scope.items()), [p[0] for p in params]
+
+
+SP_HELP_LENGTHS = {"int": 4, "bigint": 8, "smallint": 2, "tinyint": 1, "bit": 1, "datetime": 8, "float": 8, "real": 4,
+                   "money": 8, "uniqueidentifier": 16, "date": 3}
+
+
+def sp_help_column(decl):
+    """(Type, Length, Prec, Scale) of a declared column as SQL Server's sp_help shows them."""
+    m = re.match(r"\s*(\w+)\s*(?:\((\d+)\s*(?:,\s*(\d+))?\))?", decl or "")
+    tname = (m.group(1) if m else "nvarchar").lower()
+    size = int(m.group(2)) if m and m.group(2) else None
+    if tname in ("decimal", "numeric"):
+        p = size or 18
+        return tname, 5 if p < 10 else 9 if p < 20 else 13 if p < 29 else 17, p, int(m.group(3) or 0)
+    if tname in SP_HELP_LENGTHS:
+        return tname, SP_HELP_LENGTHS[tname], None, None
+    if size is None:
+        return tname, -1, None, None
+    return tname, size * 2 if tname in ("nvarchar", "nchar") else size, None, None
 
 
 def parse_param_decls(text):
