@@ -24,10 +24,11 @@ BEGIN
 END
 GO
 
--- Customers and their orders (key CRM_CHIAVETAB, owner domain CRM_DOMINIO, logical delete ELIMINATO).
+-- Customers and their orders (key CRM_CHIAVETAB, owner domain CRM_DOMINIO, logical delete ELIMINATO). A saved new
+-- customer is first inserted with its key alone, so its domain may be null.
 CREATE TABLE MXCLIENTI (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
-    CRM_DOMINIO int NOT NULL,
+    CRM_DOMINIO int NULL,
     RAGSOC nvarchar(255) NULL,
     PIVA nvarchar(20) NULL,
     CITTA nvarchar(100) NULL,
@@ -232,4 +233,39 @@ GO
 INSERT INTO CMS_UXDUPLICATERULESFIELDS (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _IdRule, _Field) VALUES (N'3002', 1, 3002, 3002, N'MXCLIENTI.RAGSOC;Ragione sociale')
 GO
 INSERT INTO CMS_UXDUPLICATERULESCONDS (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _IdRule, _Field, _Operator, _Value) VALUES (N'3001', 1, 3001, 3001, N'MXCLIENTI.CITTA;Città', N'=;uguale', N'Roma')
+GO
+
+-- The field of a column name as '[TABELLA.CODICE]' (or '[vTABELLA.CODICE]' on an extended table).
+CREATE PROCEDURE dbo.dsutility_getColumnInfoByFieldname
+    @NomeCampo nvarchar(255)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT FLD.id AS ID, FLD.TABELLA, FLD.CODICE, FLD.TIPOLOGIA, FLD.TIPO, FLD.LUNGHEZZA, FLD.DECIMALI, FLD.CONTROLLO, FLD.ETICHETTA, FLD.INLINGUA
+    FROM CRM_DEF_STANDARD_FIELD FLD INNER JOIN CRM_DEF_TABELLE_MODULI DEF ON FLD.TABELLA = DEF.NomeTabella
+    WHERE (CASE WHEN DEF.IsEstesa = 1 THEN '[v' ELSE '[' END) + FLD.TABELLA + '.' + FLD.CODICE + ']' = @NomeCampo
+    UNION ALL
+    SELECT ATTR.ID, ATTR.TABELLA, ATTR.CODICE, ATTR.TIPOLOGIA, ATTR.TIPO, ATTR.LUNGHEZZA, ATTR.DECIMALI, ATTR.CONTROLLO, ATTR.ETICHETTA, ATTR.INLINGUA
+    FROM CRM_ATTRIBUTI ATTR INNER JOIN CRM_DEF_TABELLE_MODULI DEF ON ATTR.TABELLA = DEF.NomeTabella
+    WHERE (CASE WHEN DEF.IsEstesa = 1 THEN '[v' ELSE '[' END) + ATTR.TABELLA + '.' + ATTR.CODICE + ']' = @NomeCampo
+END
+GO
+
+-- The standard view of the customers' grid, whose columns an Excel import (J32) fills.
+INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
+    grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)
+SELECT id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 1, 1, 1, N'', 1, 1, N'', 0, 0 FROM TabGriglie WHERE menugriglia = N'MXCLIENTI'
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine)
+SELECT A.id, N'MXCLIENTI.RAGSOC', 1, N'Ragione sociale', 200, N'', 1 FROM TabGriglieACL A INNER JOIN TabGriglie G ON A.idGriglia = G.id WHERE G.menugriglia = N'MXCLIENTI'
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine)
+SELECT A.id, N'MXCLIENTI.PIVA', 1, N'Partita IVA', 120, N'', 2 FROM TabGriglieACL A INNER JOIN TabGriglie G ON A.idGriglia = G.id WHERE G.menugriglia = N'MXCLIENTI'
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine)
+SELECT A.id, N'MXCLIENTI.CITTA', 1, N'Città', 120, N'', 3 FROM TabGriglieACL A INNER JOIN TabGriglie G ON A.idGriglia = G.id WHERE G.menugriglia = N'MXCLIENTI'
+GO
+
+-- A customer's save (the import's) finds the record of its own table by the key.
+INSERT INTO CRM_DEF_RELAZIONI (TABELLA1, TABELLA2, KEY1, KEY2) VALUES (N'MXCLIENTI', N'MXCLIENTI', N'CRM_CHIAVETAB', N'CRM_CHIAVETAB')
 GO

@@ -1,4 +1,5 @@
 Imports System.Web.Script.Serialization
+Imports OfficeOpenXml
 
 'Jobs J24, J31, J41, J32 through the program's start, on the scopes of db/070_mixed.sql: customers
 'MXCLIENTI (MX1-MX3 of domain 1, MX4 of domain 2), their orders MXORDINI (OR1, OR2 of MX1, OR3 of MX2)
@@ -33,7 +34,9 @@ Public Class MixedJobTests
     Public Sub J24_MixedScopeJoinsEachCustomerWithItsOrders()
         'the join is compiled at run time (stubs/vbnc); a customer with no order keeps an empty order
         Dim all = Rows("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("null", "", ""))
-        Assert.Equal({"MX1___OR1", "MX1___OR2", "MX2___OR3", "MX3___{NULL}"}, all.Select(Function(r) CStr(r("CRM_CHIAVETAB"))).OrderBy(Function(k) k))
+        Dim keys As List(Of String) = all.Select(Function(r) CStr(r("CRM_CHIAVETAB"))).ToList()
+        Assert.Superset(New HashSet(Of String)({"MX1___OR1", "MX1___OR2", "MX2___OR3", "MX3___{NULL}"}), New HashSet(Of String)(keys))
+        Assert.DoesNotContain(keys, Function(k) k.StartsWith("MX4")) 'a customer of domain 2
         Assert.Equal("MX2", all.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$CLIENTE"))
         'fields of both children, filtered on the joined rows
         Dim alfa = Rows("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""]", "AND [MXCLIENTI.MXCLIENTI.RAGSOC] = 'Alfa Srl'", ""))
@@ -89,6 +92,55 @@ Public Class MixedJobTests
         Dim noCity = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
         Assert.Equal("Rule conditions not matched: some condition fields where not found in object to check", Rule(noCity(0), "Stessa partita IVA")("Description"))
         Assert.Null(Duplicates("[]", "sconosciuto"))
+    End Sub
+
+    'An xlsx as the grid's export writes it: a title, the view's headers and CRM_CHIAVETAB in row 2, records below.
+    Private Shared Function Xlsx(headers As String(), ParamArray records As String()()) As String
+        Using p As New ExcelPackage()
+            Dim sheet As ExcelWorksheet = p.Workbook.Worksheets.Add("Drake Export")
+            sheet.Cells(1, 1).Value = "Clienti"
+            For c As Integer = 0 To headers.Length - 1
+                sheet.Cells(2, c + 1).Value = headers(c)
+            Next
+            For r As Integer = 0 To records.Length - 1
+                For c As Integer = 0 To records(r).Length - 1
+                    sheet.Cells(r + 3, c + 1).Value = records(r)(c)
+                Next
+            Next
+            Return Convert.ToBase64String(p.GetAsByteArray())
+        End Using
+    End Function
+
+    Private Function Import(file As String, Optional who As String = Sid) As Object
+        Dim acl = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetAclJson", """IdAcl"":""0"",""Ambito"":""MXCLIENTI"""))), Dictionary(Of String, Object))
+        Return Result("WcfUXManager", "ImportExcel", """Ambito"":""MXCLIENTI"",""IdAcl"":""" & CStr(acl("id")) & """,""DropdownField"":""VAL"",""ViewName"":"""",""File"":""" & file & """", who)
+    End Function
+
+    Private Function Customers() As Dictionary(Of String, Dictionary(Of String, Object))
+        Dim body As String = """Ambito"":""MXCLIENTI"",""Fields"":""MXCLIENTI.RAGSOC,MXCLIENTI.PIVA,MXCLIENTI.CITTA"",""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":"""""
+        Return Rows("WcfDataManager", "GetDatiByFieldsJson", body).ToDictionary(Function(r) CStr(r("CRM_CHIAVETAB")))
+    End Function
+
+    Private Shared ReadOnly Headers As String() = {"Ragione sociale", "Partita IVA", "Città", "CRM_CHIAVETAB"}
+
+    <Fact>
+    Public Sub J32_ExcelImportAddsAndUpdatesRecords()
+        Dim result = CType(Import(Xlsx(Headers, {"Epsilon Srl", "55566677788", "Bari"}, {"Beta Spa Milano", "09876543210", "Milano", "MX2"})), Object())
+        Assert.Equal({""}, result.Cast(Of String))
+        Dim rows = Customers()
+        Assert.Equal("Beta Spa Milano", rows("MX2")("RAGSOC"))
+        Dim added = rows.Values.Single(Function(r) CStr(r("RAGSOC")) = "Epsilon Srl")
+        Assert.Equal({"55566677788", "Bari", "1"}, {added("PIVA"), added("CITTA"), added("CRM_DOMINIO")})
+    End Sub
+
+    <Fact>
+    Public Sub J32_ExcelWithOtherHeadersOrWithoutKeyColumnIsRefused()
+        Dim other = CType(Import(Xlsx({"Nome", "Partita IVA", "Città", "CRM_CHIAVETAB"}, {"Zeta Srl", "1", "Como"})), Object())
+        Assert.StartsWith("ErrExcel: Le intestazioni", CStr(other(0)))
+        Dim noKey = CType(Import(Xlsx({"Ragione sociale", "Partita IVA", "Città"}, {"Zeta Srl", "1", "Como"})), Object())
+        Assert.StartsWith("ErrExcel: La tebella non contiene il campo chiave", CStr(noKey(0)))
+        Assert.DoesNotContain(Customers().Values, Function(r) CStr(r("RAGSOC")) = "Zeta Srl")
+        Assert.Null(Import(Xlsx(Headers), "sconosciuto"))
     End Sub
 
 End Class
