@@ -143,4 +143,34 @@ Public Class MixedJobTests
         Assert.Null(Import(Xlsx(Headers), "sconosciuto"))
     End Sub
 
+    'The chats of a member, read through the chat scope UXCHAT as GetChats reads them (title and last update by key).
+    Private Function ChatsOf(member As String) As Dictionary(Of String, Dictionary(Of String, Object))
+        Dim body As String = """Ambito"":""UXCHAT"",""Fields"":[""vCMS_UXCHAT._Title"",""vCMS_UXCHAT._Owner"",""vCMS_UXCHAT._LastUpdate""],""Filter"":""AND vmCMS_UXCHAT._Utente = '" & member & "'"",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":"""""
+        Return Rows("WcfDatiInLingua", "GetDatiByFieldsJson", body).ToDictionary(Function(r) CStr(r("CRM_CHIAVETAB")))
+    End Function
+
+    <Fact>
+    Public Sub J41_ChatCreatedWithItsMembersAndUpdatedByAMessage()
+        Dim member As String = "MEMBRO" & Guid.NewGuid.ToString("N")
+        Dim key As String = CStr(Result("WcfUXManager", "CreateChat", """Title"":""Ordini Alfa"",""Recipients"":[""" & Sid & """,""" & member & """]"))
+        Assert.DoesNotContain("ERR", key)
+        Dim chat = ChatsOf(member)(key)
+        Assert.Equal({"Ordini Alfa", Sid}, {chat("vCMS_UXCHAT$_Title"), chat("vCMS_UXCHAT$_Owner")})
+        Assert.True(ChatsOf(Sid).ContainsKey(key))
+        Assert.Empty(ChatsOf("MEMBRO" & Guid.NewGuid.ToString("N")))
+        'a message updates the chat; the message itself goes to the document-store scope UXCHATMESSAGES (MongoDB, not had here)
+        Dim sent As String = CStr(Result("WcfUXManager", "SendChatMessage", """ChatId"":""" & key & """,""MessageId"":""M" & key & """,""Title"":"""",""MessageContent"":""Ciao"",""SendDate"":""2030-01-02 10:30:00"",""FileId"":"""",""FileName"":"""",""AttachmentAmbito"":"""",""AttachmentId"":"""",""Recipients"":[""" & member & """],""IsNew"":false"))
+        Assert.StartsWith("ERR:", sent)
+        Dim lastUpdate As String = CStr(ChatsOf(member)(key)("vCMS_UXCHAT$_LastUpdate"))
+        Assert.Contains("2030", lastUpdate)
+        Assert.Contains("10:30", lastUpdate)
+    End Sub
+
+    <Fact>
+    Public Sub J41_UnknownSidGetsNothing()
+        Assert.Null(Result("WcfUXManager", "GetChats", """x"":0", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "CreateChat", """Title"":""x"",""Recipients"":[]", "sconosciuto"))
+        Assert.Null(Result("WcfUXManager", "SetChatRead", """Mode"":""CHAT"",""ItemId"":""1""", "sconosciuto"))
+    End Sub
+
 End Class
