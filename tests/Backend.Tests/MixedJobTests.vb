@@ -46,6 +46,9 @@ Public Class MixedJobTests
         Dim ds As String = CStr(Result("WcfDatiInLingua", "GetAmbitoMistoDataset", Misto("[""MXORDINI.MXORDINI.DESCRIZIONE""]", "", "MX2___OR3")))
         Assert.Contains("<MXORDINI.MXORDINI.DESCRIZIONE>Assistenza</MXORDINI.MXORDINI.DESCRIZIONE><CRM_CHIAVETAB>MX2___OR3</CRM_CHIAVETAB>", ds)
         Assert.DoesNotContain("OR1", ds)
+        'the scope's ordinary read reaches the same join (grid tipoconn M)
+        Dim read = Rows("WcfDatiInLingua", "GetDatiByFieldsJson", """Ambito"":""MXMISTO"",""Fields"":[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""],""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""")
+        Assert.Equal("Assistenza", read.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$DESCRIZIONE"))
     End Sub
 
     <Fact>
