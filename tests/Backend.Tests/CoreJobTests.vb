@@ -15,9 +15,7 @@ Public Class CoreJobTests
 
     'POSTs {"UserSID":<admin>,<body>} and answers the operation's result (Nothing for null).
     Private Function Result(service As String, operation As String, body As String, Optional sid As String = Sid) As Object
-        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, "{""UserSID"":""" & sid & """" & If(body = "", "", "," & body) & "}")
-        Assert.True(r.Item1 = 200, r.Item2)
-        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+        Return app.Result(service, operation, "{""UserSID"":""" & sid & """" & If(body = "", "", "," & body) & "}")
     End Function
 
     'The result, a JSON text, parsed.

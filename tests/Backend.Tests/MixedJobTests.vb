@@ -17,9 +17,7 @@ Public Class MixedJobTests
 
     'POSTs {"UserSID":<sid>,<body>} and answers the operation's result (Nothing for null).
     Private Function Result(service As String, operation As String, body As String, Optional who As String = Sid) As Object
-        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, "{""UserSID"":""" & who & """," & body & "}")
-        Assert.True(r.Item1 = 200, r.Item2)
-        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+        Return app.Result(service, operation, "{""UserSID"":""" & who & """," & body & "}")
     End Function
 
     Private Function Rows(service As String, operation As String, body As String) As List(Of Dictionary(Of String, Object))

@@ -17,9 +17,7 @@ Public Class RecordJobTests
     'POSTs {"UserSID":<sid>,<body>} (no UserSID when sid is Nothing) and answers the operation's result.
     Private Function Result(service As String, operation As String, body As String, Optional sid As String = Sid) As Object
         Dim json As String = If(sid Is Nothing, "{" & body & "}", "{""UserSID"":""" & sid & """," & body & "}")
-        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, json)
-        Assert.True(r.Item1 = 200, r.Item2)
-        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(operation & "Result")
+        Return app.Result(service, operation, json)
     End Function
 
     Private Function Rows(service As String, operation As String, body As String) As Dictionary(Of String, Object)()

@@ -16,9 +16,7 @@ Public Class ReportJobTests
 
     'POSTs the JSON body and answers the operation's result (Nothing for null).
     Private Function Result(service As String, operation As String, body As String, Optional resultName As String = Nothing) As Object
-        Dim r As Tuple(Of Integer, String) = app.Post(service, operation, body)
-        Assert.True(r.Item1 = 200, r.Item2)
-        Return CType(js.DeserializeObject(r.Item2), Dictionary(Of String, Object))(If(resultName, operation) & "Result")
+        Return app.Result(service, operation, body, resultName)
     End Function
 
     Private Shared Function Latin1(bytes As IEnumerable(Of Byte)) As String

@@ -39,6 +39,13 @@ Public Class StartFixture
         End Using
     End Function
 
+    'POSTs the body and answers the operation's result (<operation>Result of the reply), after asserting HTTP 200.
+    Public Function Result(service As String, operation As String, json As String, Optional resultName As String = Nothing) As Object
+        Dim r As Tuple(Of Integer, String) = Post(service, operation, json)
+        Assert.True(r.Item1 = 200, r.Item2)
+        Return CType(New Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.DeserializeObject(r.Item2), Dictionary(Of String, Object))(If(resultName, operation) & "Result")
+    End Function
+
     Public Shared Function RepoRoot() As String
         Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(dir, "Backend.sln"))
