@@ -16,6 +16,7 @@ import argparse
 import datetime
 import decimal
 import os
+import re
 import socket
 import sqlite3
 import struct
@@ -571,7 +572,7 @@ def build(db, folder):
     session.conn.execute("PRAGMA journal_mode = WAL")
     for fname in sorted(f for f in os.listdir(folder) if f.lower().endswith(".sql")):
         with open(os.path.join(folder, fname), encoding="utf-8-sig") as f:
-            script = f.read()
+            script = re.sub(r"\$\((\w+)\)", lambda m: os.environ.get(m.group(1), m.group(0)), f.read())
         for n, batch in enumerate(tsql.split_go(script)):
             try:
                 session.run_batch(batch, Discard())
