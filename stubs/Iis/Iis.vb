@@ -286,7 +286,8 @@ End Class
 ''' <summary>
 ''' WCF's part for *.svc: the operation named by the path after .svc (its WebInvoke/WebGet UriTemplate,
 ''' else its name) is called on a new instance of the .svc file's Service class with the members of the
-''' wrapped JSON body as parameters; the answer is {"&lt;Operation&gt;Result": …}, an exception HTTP 500.
+''' wrapped JSON body as parameters (a lone Stream parameter: the body itself); the answer is
+''' {"&lt;Operation&gt;Result": …}, an exception HTTP 500.
 ''' </summary>
 Public Class SvcHandler
     Implements IHttpHandler, System.Web.SessionState.IRequiresSessionState
@@ -397,6 +398,8 @@ Public Class SvcHandler
 
     ''' <summary>Parameters from the members of a wrapped JSON body; missing ones get their type's default.</summary>
     Private Shared Function ReadArgs(ps As ParameterInfo(), body As Byte()) As Object()
+        ' A lone Stream parameter takes the body itself, as WCF hands it to such an operation.
+        If ps.Length = 1 AndAlso ps(0).ParameterType Is GetType(Stream) Then Return {New MemoryStream(body)}
         Dim args(ps.Length - 1) As Object
         For i = 0 To ps.Length - 1
             If ps(i).ParameterType.IsValueType Then args(i) = Activator.CreateInstance(ps(i).ParameterType)
