@@ -16,7 +16,7 @@ Public Class LoginJobTests
 
     <Fact>
     Public Sub J01_EveryServiceAnswersItsVersion()
-        For Each service In {"WcfLogin", "WcfUXManager", "WcfUtil", "WcfDataManager", "WcfReportManager", "WcfSchedulerManager"}
+        For Each service In {"WcfLogin", "WcfUXManager", "WcfUtil", "WcfDataManager", "WcfReportManager", "WcfSchedulerManager", "WcfFileManager"}
             Assert.Equal(Tuple.Create(200, "{""getVersionResult"":""1.0.C""}"), app.Post(service, "getVersion", "{}"))
         Next
         Assert.Equal(Tuple.Create(200, "{""getVersionResult"":""0.1""}"), app.Post("WcfDatiInLingua", "getVersion", "{}"))
