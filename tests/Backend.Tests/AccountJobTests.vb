@@ -2,7 +2,7 @@ Imports System.Web.Script.Serialization
 
 'Account jobs through the program's start: passwords (J04), access log and OTP (J05), sign-up (J06),
 'settings (J07), client error log (J08), cache reset (J09), navigation menu (J15), e-mail (J36).
-'No SMTP server runs here: the mails fail, are logged in CRM_LOG, and the operations answer as the code does.
+'The mails go to the SMTP stand-in, which keeps them in DATA_DIR/smtp (StartFixture.LastMail).
 'Users and rows come from db/030_account.sql (SIDs ACC0…01–05, passwords secret1–secret5).
 <Collection("start")>
 Public Class AccountJobTests
@@ -64,11 +64,13 @@ Public Class AccountJobTests
         Assert.Equal("ERR: Wrong user/mail", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "other@account.test", "Otp", "", "OtpMode", ""))
         Assert.Equal("ERR:OtpNotFound", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "1", "OtpMode", "DEBUG"))
         Assert.NotNull(Sid("acct.byname", "secret3"))
-        'The mail with the new password fails without an SMTP server; the reset stands and answers the password.
         Dim psw As String = Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "", "OtpMode", "")
         Assert.Equal(15, psw.Length)
         Assert.NotNull(Sid("acct.byname", psw))
         Assert.Null(Sid("acct.byname", "secret3"))
+        Dim mail As String = app.LastMail("byname@account.test")
+        Assert.Contains("Subject: Recupero Password Drake", mail)
+        Assert.Contains("per l'utente <b>acct.byname</b> è stata resettata come richiesto.<br/>La tua nuova password è la seguente: <b>" & psw & "</b>", mail)
     End Sub
 
     <Fact>
@@ -112,6 +114,9 @@ Public Class AccountJobTests
         Dim user As String = app.Post("WcfLogin", "getDatiUtenteBySID", "{""UserSID"":""" & newSid & """}").Item2
         Assert.Contains("""USER_EMAIL"":""sara@signup.test""", user)
         Assert.Matches("""USER_DOMINIO"":([2-9]|\d\d+),", user)
+        Dim mail As String = app.LastMail("sara@signup.test")
+        Assert.Contains("To: sara@signup.test" & vbCrLf & "Subject: Benvenuto", mail)
+        Assert.Contains("Gentile Sara Nuova,<br/>la registrazione di Nuova Srl (P.IVA 11111111111, C.F. NVOSRA80A01H501X) è avvenuta: accedi con sara@signup.test.", mail)
         Assert.Equal("EMAILERR", SignUp("sara@signup.test", "33333333333"))
     End Sub
 
@@ -173,11 +178,19 @@ Public Class AccountJobTests
     End Sub
 
     <Fact>
-    Public Sub J36_InviaEmailAnswersFalseWithoutAMailServer()
-        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", AdminSid, "MailFrom", "crm@localhost", "MailTO", "a@example.com", "MailCC", "", "MailCCN", "",
+    Public Sub J36_InviaEmailSendsToCcAndBccWithTheAttachment()
+        Dim allegato As String = IO.Path.Combine(IO.Path.GetTempPath(), "listino-" & Guid.NewGuid.ToString("N") & ".txt")
+        IO.File.WriteAllText(allegato, "Listino 2027")
+        Assert.True(Call_("WcfUtil", "InviaEmail", "UserSid", AdminSid, "MailFrom", "vendite@localhost", "MailTO", "anna@j36.test;bruno@j36.test", "MailCC", "carla@j36.test",
+                          "MailCCN", "dario@j36.test", "Oggetto", "Listino", "Messaggio", "<p>Ecco il <b>listino</b></p>", "Attachment", True, "Allegato", allegato))
+        Dim mail As String = app.LastMail("dario@j36.test")
+        Assert.Contains("X-RcptTo: anna@j36.test, bruno@j36.test, carla@j36.test, dario@j36.test" & vbCrLf, mail)
+        Assert.Contains("From: vendite@localhost" & vbCrLf & "To: anna@j36.test, bruno@j36.test" & vbCrLf & "Cc: carla@j36.test" & vbCrLf & "Subject: Listino", mail)
+        Assert.Contains("content-type: text/html; charset=us-ascii" & vbCrLf & "content-transfer-encoding: 7bit" & vbCrLf & vbCrLf & "<p>Ecco il <b>listino</b></p>", mail)
+        Assert.Contains("content-disposition: attachment; filename=" & IO.Path.GetFileName(allegato) & vbCrLf & vbCrLf & "Listino 2027", mail)
+        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", "unknown", "MailFrom", "crm@localhost", "MailTO", "nessuno@j36.test", "MailCC", "", "MailCCN", "",
                            "Oggetto", "Prova", "Messaggio", "<p>ciao</p>", "Attachment", False, "Allegato", ""))
-        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", "unknown", "MailFrom", "crm@localhost", "MailTO", "a@example.com", "MailCC", "", "MailCCN", "",
-                           "Oggetto", "Prova", "Messaggio", "<p>ciao</p>", "Attachment", False, "Allegato", ""))
+        Assert.Null(app.LastMail("nessuno@j36.test"))
     End Sub
 
 End Class

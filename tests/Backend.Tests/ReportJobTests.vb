@@ -50,6 +50,21 @@ Public Class ReportJobTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub J33_DocumentByMailGoesWithThePdfAttached()
+        For Each service In {"WcfDataManager", "WcfDatiInLingua"}
+            Dim address As String = service.ToLower & "@j33.test"
+            Dim opzioni As String = ",""opzioni"":{""smtpServer"":""127.0.0.1"",""mailFrom"":""ordini@localhost"",""mailTo"":""" & address & """,""mailCC"":"""",""mailCCN"":"""",""oggetto"":""Ordine ORD-4001""," &
+                """messaggio"":""<p>In allegato</p>"",""aperturaMail"":"""",""chiusuraMail"":"""",""myUserSMTP"":""crm@localhost"",""myPswSMTP"":""crm-smtp""}}"
+            'the mail branch answers no report, sent or not
+            Assert.Null(Result(service, "GetDocument", Document(Sid, 4001, 0, 1).TrimEnd("}"c) & opzioni, "GetReport"))
+            Dim mail As String = app.LastMail(address)
+            Assert.Contains("Subject: Ordine ORD-4001", mail)
+            Assert.Matches("content-type: application/pdf; name=ordine_\d+\.pdf\r\ncontent-transfer-encoding: base64\r\ncontent-disposition: attachment; filename=ordine_\d+\.pdf\r\n\r\n%PDF-", mail)
+            Assert.Contains("(ORD-4001 | Vite M6 | 100 | 0.05) Tj", mail)
+        Next
+    End Sub
+
     Private Shared Function Export(sid As String, idReport As String, myFilter As String, dir As String, type As Integer, Optional dt As String = Nothing) As String
         Return "{""UserSID"":""" & sid & """,""idReport"":""" & idReport & """,""myFilter"":""" & myFilter & """,""path"":""" & dir & """,""fileName"":""pv"",""type"":" & type & If(dt Is Nothing, "", ",""dt"":" & dt) & "}"
     End Function

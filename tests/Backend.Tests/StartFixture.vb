@@ -1,12 +1,15 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Text
+Imports System.Text.RegularExpressions
 
 'Runs the program as its users do: stubs/start on free ports with a fresh database, then POSTs JSON.
 Public Class StartFixture
     Implements IDisposable
 
     Public ReadOnly Url As String
+    Public ReadOnly DataDir As String = Path.Combine(Path.GetTempPath(), "backend-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly start As Process
 
     Public Sub New()
@@ -15,7 +18,8 @@ Public Class StartFixture
         Dim psi As New ProcessStartInfo("bash", Path.Combine(root, "stubs", "start")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("HTTP_PORT") = httpPort.ToString
         psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
-        psi.EnvironmentVariables("DATA_DIR") = Path.Combine(Path.GetTempPath(), "backend-" & Guid.NewGuid.ToString("N"))
+        psi.EnvironmentVariables("SMTP_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("DATA_DIR") = DataDir
         start = Process.Start(psi)
         Dim line As String
         Do
@@ -44,6 +48,15 @@ Public Class StartFixture
         Dim r As Tuple(Of Integer, String) = Post(service, operation, json)
         Assert.True(r.Item1 = 200, r.Item2)
         Return CType(New Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.DeserializeObject(r.Item2), Dictionary(Of String, Object))(If(resultName, operation) & "Result")
+    End Function
+
+    'The last mail the SMTP stand-in kept (DATA_DIR/smtp/*.eml) for the address (X-RcptTo), its base64 parts decoded.
+    Public Function LastMail(address As String) As String
+        Dim kept As String = Directory.GetFiles(Path.Combine(DataDir, "smtp"), "*.eml").OrderBy(Function(f) f).Select(Function(f) File.ReadAllText(f)).
+            LastOrDefault(Function(m) Regex.IsMatch(m, "^X-RcptTo:.*\b" & Regex.Escape(address) & "\b", RegexOptions.Multiline))
+        If kept Is Nothing Then Return Nothing
+        Return Regex.Replace(kept, "(?im)^content-transfer-encoding: base64\r\n(?:.+\r\n)*\r\n([A-Za-z0-9+/=\r\n]+)",
+                             Function(m) m.Value.Substring(0, m.Groups(1).Index - m.Index) & Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value)))
     End Function
 
     Public Shared Function RepoRoot() As String
