@@ -621,6 +621,8 @@ Public Class General
             ScriviLog(MessageType.Errore, "InviaEmail", ex.Message.ToString & " - " & smtpServer & " - " & myUserSMTP & " - " & MailFrom & " - " & MailTO, pagina.ToString, sessione.ToString)
             returnMsg = "Function InviaEmail:" & ex.Message.ToString
             Return False
+        Finally
+            myMailMessage.Dispose()
         End Try
     End Function
 
