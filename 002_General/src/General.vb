@@ -622,7 +622,8 @@ Public Class General
             returnMsg = "Function InviaEmail:" & ex.Message.ToString
             Return False
         Finally
-            myMailMessage.Dispose()
+            'releases the attached files (Mono's MailMessage.Dispose leaves them open)
+            myMailMessage.Attachments.Dispose()
         End Try
     End Function
 
