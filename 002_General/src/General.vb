@@ -621,6 +621,9 @@ Public Class General
             ScriviLog(MessageType.Errore, "InviaEmail", ex.Message.ToString & " - " & smtpServer & " - " & myUserSMTP & " - " & MailFrom & " - " & MailTO, pagina.ToString, sessione.ToString)
             returnMsg = "Function InviaEmail:" & ex.Message.ToString
             Return False
+        Finally
+            'releases the attached files (Mono's MailMessage.Dispose leaves them open)
+            myMailMessage.Attachments.Dispose()
         End Try
     End Function
 
