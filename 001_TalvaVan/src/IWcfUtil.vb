@@ -83,11 +83,11 @@ Public Interface IWcfUtil
 #Region "GestionePermessi"
 
     ''' <summary>
-    ''' Unlike the String-returning GetReadOnlyFieldsUX in IWcfUXManager, this one takes the fields
-    ''' as one serialized string and returns a Boolean.
+    ''' Unlike GetReadOnlyFieldsUX in IWcfUXManager, this one takes the fields as one serialized
+    ''' string; both return JSON {field: read-only}.
     ''' </summary>
     <OperationContract()>
-    Function GetReadOnlyFieldsUX(ByVal UserSID As String, ByVal serializedFields As String, ByVal recordKey As String, ByVal ambito As String, dominioRecord As String) As Boolean
+    Function GetReadOnlyFieldsUX(ByVal UserSID As String, ByVal serializedFields As String, ByVal recordKey As String, ByVal ambito As String, dominioRecord As String) As String
 
 #End Region
 

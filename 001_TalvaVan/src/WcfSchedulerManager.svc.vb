@@ -498,6 +498,7 @@ Public Class WcfSchedulerManager
                 Dim commandText As String = "EXEC [dbo].[DeleteSchedule] @id = '" + chiaveRec.ToString + "'"
                 Me.MyUtil.ExecuteSQLCommand(commandText, "WcfSchedulerManager.svc.vb", "", CommandType.Text, "")
         End Select
+        Return GetResourcesInGrid(startTimeId, endTimeId, idTechArea, New List(Of String) From {sort}, Nothing, Nothing, Nothing, Nothing, schedMode, userId, "", "").FirstOrDefault(Function(r) r.Id = idResource.ToString)
     End Function
 
     <WebInvoke(UriTemplate:="/GetJsConversions", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>

@@ -31,6 +31,7 @@ Partial Public Class WcfUXManager
                         For Each oRow As DataRow In oDS.Tables(0).Rows
                             Dim oItem As New DrakeTipoVisua
                             oItem.IDWork = oRow.Item("IDWORK")
+                            oItem.Codice = oItem.IDWork
                             oItem.DescWork = oRow.Item("DESCOW")
                             oItem.TabellaOggetto = oRow.Item("TABELLAOW")
                             oItem.ChiaveOggetto = oRow.Item("CHIAVEOW")
@@ -63,7 +64,7 @@ Partial Public Class WcfUXManager
                     Dim sSql As String
 
                     sSql = "Select UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA,  " &
-                            "UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA " &
+                            "UTCODAMBITO, UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA, OBBLIGATORIA " &
                             "from TBUXGRID_GRIDCOLUMNS " &
                             "Where UTCODAMBITO = '" & Replace(Ambito, "'", "''") & "' And UTCODMODULO = '" & Replace(Modulo, "'", "''") & "' " &
                             "And UTCODVISUALIZZAZIONE = '" & Replace(idACL, "'", "''") & "' "
@@ -81,6 +82,7 @@ Partial Public Class WcfUXManager
                             oItem.codModulo = oRow.Item("UTCODMODULO")
                             oItem.codVisualizzazione = oRow.Item("UTCODVISUALIZZAZIONE")
                             oItem.posizioneColonna = oRow.Item("POSIZIONECOLONNA")
+                            oItem.Obbligatoria = oRow.Item("OBBLIGATORIA") = "S"
                             oListColonne.Add(oItem)
                         Next
                     End If
@@ -185,7 +187,7 @@ Partial Public Class WcfUXManager
     Private Async Function GetDettaglioGriglia(userID As String, idGriglia As String) As Task(Of DrakeGrid)
         Return Await Task.Run(
             Function()
-                Dim oDett As New DrakeGrid
+                Dim oDett As DrakeGrid = getGridById(idGriglia, "", "", "", False)
 
 
                 Return oDett
@@ -195,7 +197,13 @@ Partial Public Class WcfUXManager
     Private Async Function SaveDettaglioACL(idACL As String, DettACL As DrakeVisualizzazione, ColonneACL As List(Of DrakeGridColumn)) As Task(Of Boolean)
         Return Await Task.Run(
             Function()
-                Dim ret As Boolean = False
+                ' The columns read by GetDatiVista hold the field, header and position under their UX names.
+                For Each c As DrakeGridColumn In ColonneACL
+                    c.campodb = If(c.campodb, c.nomeColonna)
+                    c.testoheader = If(c.testoheader, c.visualNameColumn)
+                    c.ordine = If(c.ordine, c.posizioneColonna)
+                Next
+                Dim ret As Boolean = saveFiltroACL(idACL, DettACL, ColonneACL, "")
                 Return ret
             End Function
         )

@@ -33,14 +33,14 @@ Partial Public Class WcfUtil
 	Implements IWcfUtil
 
 
-	Private Class DrakeFormatoVisua
+	Friend Class DrakeFormatoVisua
 		Public Property Valore As String
 		Public Property Testo As String
 		Public Property IdVisua As String
 		Public Property Ordine As String
 	End Class
 
-	Private Class DrakeTipoVisua
+	Friend Class DrakeTipoVisua
 		Public Property Codice As String
 		Public Property Descrizione As String
 		Public Property Selezionabile As String
@@ -54,7 +54,7 @@ Partial Public Class WcfUtil
 	End Class
 	
 
-	Private Class DrakeGrid
+	Friend Class DrakeGrid
 		Public Property id As String
 		Public Property cod As String
 		Public Property menugriglia As String
@@ -87,10 +87,10 @@ Partial Public Class WcfUtil
    	   ResponseFormat:=ServiceModel.Web.WebMessageFormat.Json,
 	   RequestFormat:=ServiceModel.Web.WebMessageFormat.Json,
 	   BodyStyle:=WebMessageBodyStyle.Wrapped)>
-	Function GetReadOnlyFieldsUX(UserSID As String, serializedFields As String, recordKey As String, ambito As String, dominioRecord As String) As Boolean Implements IWcfUtil.GetReadOnlyFieldsUX
+	Function GetReadOnlyFieldsUX(UserSID As String, serializedFields As String, recordKey As String, ambito As String, dominioRecord As String) As String Implements IWcfUtil.GetReadOnlyFieldsUX
 		Dim utente As Utente = WcfLogin.getDatiUtenteBySID(UserSID)
 		If utente Is Nothing Then
-			Return False
+			Return Nothing
 		End If
 
 		Dim fields As List(Of Dictionary(Of String, String)) = JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, String)))(serializedFields)
@@ -126,10 +126,10 @@ Partial Public Class WcfUtil
 			End If
 
 			If Not ambiti(tabella) Is Nothing AndAlso readonlyAmbiti.ContainsKey(ambiti(tabella)) AndAlso readonlyAmbiti(ambiti(tabella)) = False Then
-				readonlyAmbiti(ambiti(tabella)) = IsAmbitoReadonly(utente, dtSchedaDataTable, MyUtil.QueryScalar(CommandType.Text, "SELECT * FROM CRM_AMBITI WHERE CodiceAmbito = '" & Replace(ambiti(tabella), "'", "''") & "'", "dtAmbiti", "Domini.vb r12", "WsSoapDranoBex").Rows(0), dominioRecord)
+				readonlyAmbiti(ambiti(tabella)) = IsAmbitoReadonly(utente, dtSchedaDataTable, MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_AMBITI WHERE CodiceAmbito = '" & Replace(ambiti(tabella), "'", "''") & "'", "dtAmbiti", "Domini.vb r12", "WsSoapDranoBex", "").Rows(0), dominioRecord)
 			End If
 
-			Dim dr As DataRow = dtTabelle.Select("NomeTabella = '" & Replace(tabella, "'", "''") & "'")("editablegruppimodulo")
+			Dim dr As DataRow = dtTabelle.Select("NomeTabella = '" & Replace(tabella, "'", "''") & "'").FirstOrDefault()
 
 		Next
 
@@ -164,7 +164,7 @@ Partial Public Class WcfUtil
 
 
 		Next
-
+		Return JsonConvert.SerializeObject(allowReadOnly)
     End Function
 	
 	Private Function IsAmbitoReadonly(User As Utente, dtSchedaDataTable As DataTable, ambito As DataRow, dominioRecord As String) As Boolean
@@ -211,7 +211,7 @@ Partial Public Class WcfUtil
 				accessExists = True
 			End If
 		End If
-
+		Return accessExists
 	End Function
 
 	

@@ -168,7 +168,12 @@ Partial Public Class WcfUtil
         ' As in SaveACLChanges, Nothing in a Boolean task means the caller receives False.
         If utente Is Nothing Then Return Nothing
 
-
+        ' The contract names no scope or view: the view is the one whose description is ViewName (also
+        ' the sheet's name, as in the UX import), and its grid gives the scope.
+        Dim vista As DataSet = DBDataset.LoadDataSet("sp_escape_default_GetACLByDescrizione", errori, ViewName)
+        If vista Is Nothing OrElse vista.Tables(0).Rows.Count = 0 Then Return False
+        Dim esito As List(Of String) = Await New ImportAmbito(GridSettings, MyUtil).StartTask(UserSID, File, vista.Tables(0).Rows(0)("menugriglia"), vista.Tables(0).Rows(0)("id"), DropdownField, ViewName)
+        Return esito.All(Function(e) e = "")
     End Function
 
 #End Region
@@ -201,7 +206,7 @@ Partial Public Class WcfUtil
                                                                          & "WHERE User_Id = '{0}' AND Id_Drake_Tipo_Visualizzaz = '{1}'"
                                                                      'Define a list DrakeFormatoVisua with all the Properties type verified
 
-                                                                     Dim ListaFormatoVisualizzazione As New List(Of DrakeFormatoVisua)
+                                                                     Dim ListaFormatoVisualizzazione As List(Of DrakeFormatoVisua) = New ct With {.abh = Me, .abg = "", .abf = listaVisualizzazioni}.CaricaFormatiVisua()
 
                                                                      Return ListaFormatoVisualizzazione
 
@@ -220,7 +225,10 @@ Partial Public Class WcfUtil
 
                                                                   ' Task.Run keeps this synchronous getDataSet call
                                                                   ' off the calling thread.
-                                                                  Dim ds As DataSet = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua", "WcfUtil.5.svc.vb GetTipoVisualizzazioni")
+                                                                  Dim ds As DataSet
+                                                                  SyncLock Me.MyUtil
+                                                                      ds = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua", "WcfUtil.5.svc.vb GetTipoVisualizzazioni")
+                                                                  End SyncLock
 
                                                                   Dim resultQuery As String = "No Results Received "
 
@@ -235,7 +243,7 @@ Partial Public Class WcfUtil
                                                                   Dim dato As String = ds.Tables(0).Rows(0).Item(0).ToString
 
                                                                   'Return a list of DrakeTipoVisua with the result of the query
-                                                                  Dim ListaVisua As New List(Of DrakeTipoVisua)
+                                                                  Dim ListaVisua As List(Of DrakeTipoVisua) = New TipoVisuaLoader(Nothing) With {.owner = Me, .aliasDb = ""}.CaricaTipiVisua()
 
                                                                   Return ListaVisua
                                                               End Function)

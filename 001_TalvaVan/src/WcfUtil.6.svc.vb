@@ -213,7 +213,7 @@ Partial Public Class WcfUtil
                                   DBDataset.FillDataset(DtsWeb.sp_escape_default_gap_GetACLList, "sp_escape_default_gap_GetACLList", errori, userID)
                                   DBDataset.FillDataset(DtsWeb.sp_escape_default_gap_GetPerfezionamentoList, "sp_escape_default_gap_GetPerfezionamentoList", errori)
 
-                                  Dim drakeGrid As New DrakeGrid
+                                  Dim drakeGrid As DrakeGrid = New LetturaGriglia With {.CodGriglia = idGriglia, .NomeConn = "", .Parent = Me}.ReadGridLayout()
                                   Dim companyList As List(Of DrakeCompany) = New List(Of DrakeCompany)
                                   Dim ACLList As List(Of DrakeACL) = New List(Of DrakeACL)
                                   Dim PerfezionamentoList As List(Of DrakePerfezionamento) = New List(Of DrakePerfezionamento)
@@ -249,20 +249,18 @@ Partial Public Class WcfUtil
     End Function
 
     ''' <summary>
-    ''' Returns True whenever the procedure call returns without an exception.
+    ''' Writes the general data of the view; True when the update went through.
     ''' </summary>
     Private Async Function SaveDettaglioACL(idACL As String, DettACL As DrakeVisualizzazione) As Threading.Tasks.Task(Of Boolean)
         Return Await Task.Run(Of Object)(Function()
 
-                                             DBDataset.LoadDataSet("sp_escape_default_general_updateDettACL", errori, idACL)
-
-                                             Return True
+                                             Return New ApplicaAcl With {.AclOptions = DettACL, .CodGriglia = idACL, .Parent = Me}.ApplyAclSetting()
                                          End Function)
     End Function
 
     Private Async Function GetDatiACL(userID As String, idACL As String) As Threading.Tasks.Task(Of DrakeVisualizzazione)
         Return Await Task.Run(Function()
-                                  Return New DrakeVisualizzazione
+                                  Return New AclScelta With {.CodGriglia = idACL, .NomeConn = "", .Parent = Me}.GetACLChoiced()
                               End Function).ConfigureAwait(False)
     End Function
 End Class

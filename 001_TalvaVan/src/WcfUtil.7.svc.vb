@@ -9,7 +9,7 @@ Partial Public Class WcfUtil
         ''' from abf when abf has entries. A missing or empty result gives an empty list, never
         ''' Nothing.
         ''' </summary>
-        Private Function CaricaFormatiVisua() As List(Of DrakeFormatoVisua)
+        Friend Function CaricaFormatiVisua() As List(Of DrakeFormatoVisua)
             Dim sql As String = FormatiVisuaSql(abf?.Select(Function(t) t.Codice).ToList())
             Dim listaFormati As List(Of DrakeFormatoVisua)
             Dim dt As DataTable
@@ -81,7 +81,7 @@ Partial Public Class WcfUtil
             End If
         End Sub
 
-        Private Function CaricaTipiVisua() As List(Of DrakeTipoVisua)
+        Friend Function CaricaTipiVisua() As List(Of DrakeTipoVisua)
 
             ' Only types with Selezionabile = 1 are returned, sorted by description.
             Dim sql As String = "select * from TabGriglieTipoVisua where Selezionabile=1 order by descrizione"

@@ -186,7 +186,7 @@ Partial Public Class WcfUtil
         Public NomeConn As String
         Public Parent As WcfUtil
 
-        Private Function ReadGridLayout() As WcfUtil.DrakeGrid
+        Friend Function ReadGridLayout() As WcfUtil.DrakeGrid
 
             SqlText = "SELECT * FROM TabGriglie WHERE (id = '" & EscapeSqlValue(CodGriglia) & "')"
 
@@ -279,7 +279,7 @@ Partial Public Class WcfUtil
         Public NomeConn As String
         Public Parent As WcfUtil
 
-        Private Function GetACLChoiced() As WcfUtil.DrakeVisualizzazione
+        Friend Function GetACLChoiced() As WcfUtil.DrakeVisualizzazione
 
             SelectItem = "Select * From TabGriglieACL Where (id ='" & EscapeSqlValue(CodGriglia) & "')"
 

@@ -37,7 +37,7 @@ Partial Public Class WcfUtil
         ''' <summary>
         ''' The display types whose formats CaricaFormatiVisua loads.
         ''' </summary>
-        Private abf As List(Of DrakeTipoVisua)
+        Friend abf As List(Of DrakeTipoVisua)
     End Class
 
     Partial Friend NotInheritable Class cx

@@ -58,7 +58,7 @@ Partial Public Class WcfUXManager
             Return visua
         Else
             Dim v As DrakeVisualizzazione = Await Task.Run(Function()
-                                                               Return visua
+                                                               Return getFiltroACL(idACL, "", "")
                                                            End Function).ConfigureAwait(False)
             Return v
         End If

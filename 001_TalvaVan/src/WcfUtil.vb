@@ -115,7 +115,7 @@ Partial Public Class WcfUtil
     ''' <summary>
     ''' An access profile offered for a grid: its numeric code and description.
     ''' </summary>
-    Private Class DrakeACL
+    Friend Class DrakeACL
         Property codAcl As Integer
         Property descrizione As String
     End Class
@@ -123,7 +123,7 @@ Partial Public Class WcfUtil
     ''' <summary>
     ''' A refinement option offered for a grid: its numeric code and description.
     ''' </summary>
-    Private Class DrakePerfezionamento
+    Friend Class DrakePerfezionamento
         Property codice As Integer
         Property descrizione As String
     End Class
