@@ -2,7 +2,7 @@ Imports System.Web.Script.Serialization
 
 'Jobs J17-J19, J29 through the program's start, on the demo scope CONTATTI (grid 1) with the views,
 'searches and grid tables of db/060_gridviews.sql: views 2001 (admin's private one),
-'2002 (domain), 2009 (deleted by a test).
+'2002 (domain), 2009 (deleted by a test); 2101 and 2102 of db/111_gridviews_detail.sql (saved by a test).
 <Collection("start")>
 Public Class GridViewJobTests
 
@@ -46,13 +46,19 @@ Public Class GridViewJobTests
             Assert.Contains("2002", list.Select(Function(v) CStr(v("id"))))
             Assert.Equal({"3", "2", "1"}, Values(Json(service, "GetValoriProprietario", ""), "valore"))
         Next
-        Dim parts = Rows(Json("WcfUXManager", "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""")).ToDictionary(Function(p) CStr(p("Name")), Function(p) js.DeserializeObject(CStr(p("Value"))))
+        Dim parts = Vista("WcfUXManager", "2001")
+        Assert.Equal({"Vista privata admin", "CONTATTI"}, {parts("ACL")("Descrizione"), parts("Griglia")("menugriglia")})
         Assert.Equal({"CONTATTI.EMAIL"}, Values(parts("ColumnACL"), "nomeColonna"))
-        Assert.Equal({"CONTATTI.NOME", "CONTATTI.EMAIL", "CONTATTI.CITTA"}, Values(parts("CampiDisponibili"), "nomeColonna"))
+        'CONTATTI.NOME is required (OBBLIGATORIA 'S'), so it is not offered.
+        Assert.Equal({"CONTATTI.EMAIL", "CONTATTI.CITTA"}, Values(parts("CampiDisponibili"), "nomeColonna"))
         Assert.Equal({"Griglia", "Mappa"}, Values(parts("TipoVisualizzazioni"), "DescWork"))
+        Assert.Equal({"Griglia compatta"}, Values(parts("FormatoVisualizzazioni"), "Testo"))
 
         'The other service reads the view through its stored procedures.
-        parts = Rows(Json("WcfUtil", "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""")).ToDictionary(Function(p) CStr(p("Name")), Function(p) js.DeserializeObject(CStr(p("Value"))))
+        parts = Vista("WcfUtil", "2001")
+        Assert.Equal({"Vista privata admin", "1", "Contatti"}, {parts("ACL")("Descrizione"), parts("ACL")("grInsert"), parts("Griglia")("testogriglia")})
+        Assert.Equal({"Casella di spunta", "Data", "Numero", "Testo"}, Values(parts("TipoVisualizzazioni"), "Descrizione"))
+        Assert.Equal({"Data breve", "Data e ora"}, Values(parts("FormatoVisualizzazioni"), "Testo"))
         Assert.Equal({"CONTATTI.NOME", "CONTATTI.EMAIL"}, Values(parts("ColumnACL"), "fieldName"))
         Assert.Equal({"150", "200"}, Values(parts("ColumnACL"), "width"))
         Dim fields = Values(parts("CampiDisponibili"), "fieldName")
@@ -63,15 +69,33 @@ Public Class GridViewJobTests
         Assert.Contains("Contatti di Roma", Values(grid("PerfezionamentoList"), "descrizione"))
     End Sub
 
+    'The parts of GetDatiVista of a view, each parsed.
+    Private Function Vista(service As String, idAcl As String) As Dictionary(Of String, Object)
+        Return Rows(Json(service, "GetDatiVista", """IdACL"":""" & idAcl & """,""Ambito"":""CONTATTI""")).ToDictionary(Function(p) CStr(p("Name")), Function(p) js.DeserializeObject(CStr(p("Value"))))
+    End Function
+
+    Private Function SaveBody(idAcl As String, descrizione As String, cols As String) As String
+        Dim dett As String = "{""Descrizione"":""" & descrizione & """,""Categoria"":"""",""utenti"":""|1|"",""Standard"":""0"",""grInsert"":""0"",""grEdit"":""1"",""grDelete"":""0"",""grCestino"":""0"",""grEsporta"":""1"",""grReport"":""0"",""grMenu"":""0"",""grFiltro"":"""",""Proprietario"":""3"",""idDomini"":"""",""idUtente"":""1"",""CRM_DOMINIO"":""1"",""grPrint"":""0""}"
+        Return """Ambito"":""CONTATTI"",""IdACL"":""" & idAcl & """,""ColACL"":" & js.Serialize(cols) & ",""DettACL"":" & js.Serialize(dett)
+    End Function
+
     <Fact>
-    Public Sub J17_SaveColumnsOfAViewAndDeleteAView()
-        Dim cols As String = "[{""id"":""CONTATTI.CITTA"",""width"":""90"",""sortOrder"":2,""visible"":""1""}]"
-        Dim body As String = """Ambito"":""CONTATTI"",""IdACL"":""2002"",""ColACL"":" & js.Serialize(cols) & ",""DettACL"":""{}"""
+    Public Sub J17_SaveAViewReadItBackAndDeleteAView()
+        Dim body As String = SaveBody("2102", "Vista UT salvata", "[{""ID"":""CONTATTI.CITTA"",""width"":""90"",""sortOrder"":2,""visible"":true}]")
         Assert.Equal(True, Result("WcfUtil", "SaveACLChanges", body))
-        Dim read As String = """Ambito"":""CONTATTI"",""IdAcl"":2002,""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""1"""
+        Dim parts = Vista("WcfUtil", "2102")
+        Assert.Equal({"Vista UT salvata", "1", "1"}, {parts("ACL")("Descrizione"), parts("ACL")("grEdit"), parts("ACL")("grEsporta")})
+        Assert.Equal({"CONTATTI.NOME", "CONTATTI.CITTA"}, Values(parts("ColumnACL"), "fieldName"))
+        Assert.Equal({"150", "90"}, Values(parts("ColumnACL"), "width"))
+        Dim read As String = """Ambito"":""CONTATTI"",""IdAcl"":2102,""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""1"""
         Assert.Equal("Roma", Rows(Json("WcfDataManager", "GetDatiByAclJson", read)).Single()("CITTA"))
-        'The UX save's detail writer is an empty stub of the first commit: always False.
-        Assert.Equal(False, Result("WcfUXManager", "SaveACLChanges", body & ",""Proprietario"":""3"""))
+
+        'The UX save takes the owner type apart and the columns as its GetDatiVista gives them; it replaces them all.
+        Dim cols As String = "[{""nomeColonna"":""CONTATTI.CITTA"",""visualNameColumn"":""Città"",""posizioneColonna"":""1"",""widthcol"":""90"",""tipovisua"":""1"",""visible"":""1"",""display"":""1"",""editable"":""0"",""filtro"":""0""}]"
+        Assert.Equal(True, Result("WcfUXManager", "SaveACLChanges", SaveBody("2101", "Vista UX salvata", cols) & ",""Proprietario"":""2"""))
+        Dim acl = Vista("WcfUXManager", "2101")("ACL")
+        Assert.Equal({"Vista UX salvata", "1", "2", "1"}, {acl("Descrizione"), acl("grEdit"), acl("Proprietario"), acl("idUtente")})
+        Assert.Equal({"Città"}, Values(Vista("WcfUtil", "2101")("ColumnACL"), "hdrText"))
 
         Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009""", Nothing))
         Assert.DoesNotContain("2009", Values(Json("WcfUXManager", "GetGridACL", Views), "id"))
@@ -86,6 +110,22 @@ Public Class GridViewJobTests
             Assert.Null(Result(service, "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""", "sconosciuto"))
             Assert.Equal(False, Result(service, "SaveACLChanges", """Ambito"":""CONTATTI"",""IdACL"":""2001"",""ColACL"":""[]"",""DettACL"":""{}""", "sconosciuto"))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub J32_ImportIntoTheScopeOfTheViewNamedAsTheSheet()
+        Dim file As String
+        Using p As New OfficeOpenXml.ExcelPackage()
+            Dim sheet = p.Workbook.Worksheets.Add("Clienti da Excel")
+            sheet.Cells(1, 1).Value = "Clienti"
+            sheet.Cells("A2:C2").LoadFromArrays({New Object() {"Ragione sociale", "Città", "CRM_CHIAVETAB"}, New Object() {"Omega Srl", "Lecce"}})
+            file = Convert.ToBase64String(p.GetAsByteArray())
+        End Using
+        Dim body As String = """DropdownField"":""VAL"",""ViewName"":""Clienti da Excel"",""File"":""" & file & """"
+        Assert.Equal(True, Result("WcfUtil", "ImportExcel", body))
+        Dim read As String = """Ambito"":""MXCLIENTI"",""Fields"":""MXCLIENTI.RAGSOC,MXCLIENTI.CITTA"",""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":"""""
+        Assert.Equal("Lecce", Rows(Json("WcfDataManager", "GetDatiByFieldsJson", read)).Single(Function(r) CStr(r("RAGSOC")) = "Omega Srl")("CITTA"))
+        Assert.Equal(False, Result("WcfUtil", "ImportExcel", body.Replace("Clienti da Excel", "Nessuna vista")))
     End Sub
 
     'The titles of the children of the toolbar group titled group.
@@ -135,7 +175,12 @@ Public Class GridViewJobTests
         Assert.All(locked.Values, Sub(v) Assert.Equal(True, v))
 
         Assert.Null(Result("WcfUXManager", "GetReadOnlyFieldsUX", record, "sconosciuto"))
-        Assert.Equal(False, Result("WcfUtil", "GetReadOnlyFieldsUX", """serializedFields"":""[]"",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1""", "sconosciuto"))
+
+        'The other service takes the fields of the form.
+        Dim fields As String = """serializedFields"":" & js.Serialize("[{""fieldName"":""[CONTATTI.NOME]"",""TIPOLOGIA"":""1"",""TABELLA"":""CONTATTI""}]") & ",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1"""
+        Assert.Equal("{""[CONTATTI.NOME]"":false}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields))
+        Assert.Equal("{""[CONTATTI.NOME]"":true}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields, "GRV00000000000000000000000000001"))
+        Assert.Null(Result("WcfUtil", "GetReadOnlyFieldsUX", fields, "sconosciuto"))
     End Sub
 
     'The saved searches and lists of CONTATTI the admin sees, by name.

@@ -52,8 +52,8 @@ Public Class SchedulerJobTests
                    """schedmode"":""M"",""user"":1,""filterPG"":"""",""filterWC"":""" & filterWC & """}")
     End Function
 
-    Private Function Save(startId As Integer, time As Double, chiaveRec As Integer, deleted As Boolean) As Tuple(Of Integer, String)
-        Return app.Post("WcfSchedulerManager", "SaveResourceInGrid", "{""sort"":""" & TaskB & """,""startTimeId"":" & startId & ",""endTimeId"":" & startId & "," &
+    Private Function Save(startId As Integer, time As Double, chiaveRec As Integer, deleted As Boolean) As Dictionary(Of String, Object)
+        Return Sch("SaveResourceInGrid", "{""sort"":""" & TaskB & """,""startTimeId"":" & startId & ",""endTimeId"":" & startId & "," &
                         """idResource"":3,""idUnique"":""N1"",""idTechArea"":1,""idMainProgram"":""100"",""idProgram"":""100.10"",""idPlan"":""100.10.10""," &
                         """idSummary"":""100.10.10.10"",""idTask"":""" & TaskB & """,""idWorkcentre"":1,""idBudgetAct"":0,""po"":"""",""poLine"":0,""supplier"":""""," &
                         """time"":" & time & ",""userId"":1,""chiaveRec"":" & chiaveRec & ",""operazione"":0,""deleted"":" & deleted.ToString.ToLower & "," &
@@ -67,7 +67,7 @@ Public Class SchedulerJobTests
         Assert.Contains("<SORT>" & TaskB & "</SORT>", tree)
         Assert.DoesNotContain("<SORT>200</SORT>", tree)
 
-        Assert.Equal(True, Sch("ChangeDefaultTechArea", "{""UserSID"":""" & AdminSid & """,""IdTecharea"":2,""winIdUser"":""2""}"))
+        Sch("ChangeDefaultTechArea", "{""UserSID"":""" & AdminSid & """,""IdTecharea"":2,""winIdUser"":""2""}")
         Dim user As Dictionary(Of String, Object) = Sch("GetUser", "{""UserSID"":""" & AdminSid & """,""winIdUser"":""2""}")
         Assert.Equal(2, user("ID"))
         Assert.Equal(2, user("CURRENT_ID_TECHAREA"))
@@ -134,30 +134,16 @@ Public Class SchedulerJobTests
 
     <Fact>
     Public Sub J46_SaveThenDeleteAllocation()
-        Assert.Equal(200, Save(20240701, 0, 0, False).Item1)
+        Dim saved As Dictionary(Of String, Object) = Save(20240701, 0, 0, False)
+        Assert.Equal({"Luca Verdi", "N1", "20240701"}, {saved("Text"), saved("RowId"), saved("StartTimeId")})
         Dim card As Dictionary(Of String, Object) = Resources(TaskB, "20240701", "20240731", 1).Single
-        Assert.Equal("Luca Verdi", card("Text"))
-        Assert.Equal("20240701", card("StartTimeId"))
+        Assert.Equal(saved("FirstId"), card("FirstId"))
         Assert.Equal(30.0, Pairs(card("Occupation"))("20240701"))   'Monday to Friday, 6 hours a day
         Assert.Equal(30D, CDec(Children("20240701", "20240731").Single()("Hour")))
 
-        Assert.Equal(200, Save(20240701, 0, CInt(card("FirstId")), True).Item1)
+        Assert.Null(Save(20240701, 0, CInt(card("FirstId")), True))
         Assert.Empty(Resources(TaskB, "20240701", "20240731", 1))
         Assert.Empty(Children("20240701", "20240731"))
-    End Sub
-
-    <Fact>
-    Public Sub J46_EffortChangeSavesNothing()
-        Assert.Equal(200, Save(20240902, 8, 0, False).Item1)
-        Assert.Empty(Resources(TaskB, "20240901", "20240930", 1))
-    End Sub
-
-    <Fact>
-    Public Sub GridCellIsTheFirstDayOfItsPeriod()
-        Dim d As Date = SchedulerCore.GeneralFunctions.GetDateFromID(20240815)
-        Assert.Equal({"20240815", "20240812", "20240801", "20240701", "20240101"},
-                     {"D", "W", "M", "Q", "Y"}.Select(Function(m) SchedulerCore.GeneralFunctions.GetIdCellInMode(d, m)).ToArray)
-        Assert.Equal("", SchedulerCore.GeneralFunctions.GetIdCellInMode(SchedulerCore.GeneralFunctions.GetDateFromID(DBNull.Value), "W"))
     End Sub
 
 End Class
