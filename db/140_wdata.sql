@@ -1,0 +1,82 @@
+-- Scope FORNITORI (suppliers): its grid read, the drop-down of CATEGORIA and its saves (custom SQL) go through the
+-- GetWData SOAP service (tipoconn W, GetWData.asmx); its table is full-text searched (isFullText 1, read through the
+-- view vFORNITORI: IsEstesa 1). The InternalUtility service answers the record key of a full-text table from
+-- CampiChiave below (CHIAVETAB for the value tables of custom fields).
+CREATE TABLE FORNITORI (
+    CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
+    CRM_DOMINIO int NOT NULL DEFAULT 1,
+    RAGSOC nvarchar(100) NULL,
+    CATEGORIA nvarchar(10) NULL,
+    DESCRIZIONE nvarchar(max) NULL,
+    ELIMINATO int NOT NULL DEFAULT 0,
+    UTENTEMODIFICA nvarchar(50) NULL,
+    DATAMODIFICA datetime NULL
+)
+GO
+CREATE VIEW vFORNITORI AS SELECT * FROM FORNITORI
+GO
+CREATE TABLE CATEGORIEFORNITORI (
+    CODICE nvarchar(10) NOT NULL PRIMARY KEY,
+    DESCRIZIONE nvarchar(100) NOT NULL
+)
+GO
+INSERT INTO CATEGORIEFORNITORI (CODICE, DESCRIZIONE) VALUES (N'EDI', N'Edilizia')
+GO
+INSERT INTO CATEGORIEFORNITORI (CODICE, DESCRIZIONE) VALUES (N'MEC', N'Meccanica')
+GO
+
+INSERT INTO CRM_AMBITI (CodiceAmbito, DescAmbito, Misto, ReadOnlyFromGSA, Newsletter, Liste, Trust) VALUES (N'FORNITORI', N'Fornitori', 0, 0, 0, 0, 0)
+GO
+INSERT INTO CRM_MODULI (MODULO, DESCRIZIONE, TABPRINCIPALE, TabPrincipaleEstesa) VALUES (N'FORNITORI', N'Fornitori', N'FORNITORI', N'vFORNITORI')
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave, IsEstesa, isFullText)
+VALUES (N'FORNITORI', N'FORNITORI', N'FORNITORI,0', N'FORNITORI', N'CRM_CHIAVETAB', 1, 1)
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave, IsEstesa, isFullText)
+VALUES (N'CRM_ATTRIBUTIVALORE', N'', N'', N'', N'CHIAVETAB', 0, 0)
+GO
+INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave, IsEstesa, isFullText)
+VALUES (N'CRM_ATTRIBUTIMATVALORE', N'', N'', N'', N'CHIAVETAB', 0, 0)
+GO
+INSERT INTO TabGriglie (cod, menugriglia, testogriglia, tplscheda, tpledit, sqlgriglia, tipoconn, tipoDb, strconn, colchiave, numrecord, paginatura)
+VALUES (N'mygriglia', N'FORNITORI', N'Fornitori', N'FORNITORI', N'FORNITORI', N'{WFORNITORI}', N'W', 1, N'', N'CRM_CHIAVETAB', 50, 1)
+GO
+INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'FORNITORI',
+N'DECLARE @sql nvarchar(max)
+SET @sql = ''SELECT vFORNITORI.CRM_CHIAVETAB, vFORNITORI.CRM_DOMINIO{@valore} FROM vFORNITORI WHERE vFORNITORI.ELIMINATO = 0 AND vFORNITORI.CRM_DOMINIO = {SUserDom} {QFILTROGRIGLIA} ORDER BY vFORNITORI.CRM_CHIAVETAB''
+EXEC(@sql)')
+GO
+INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, Proprietario, CRM_DOMINIO)
+SELECT id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 0 FROM TabGriglie WHERE menugriglia = N'FORNITORI'
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine)
+SELECT id, N'vFORNITORI.RAGSOC', 1, N'Ragione sociale', 200, N'', 1 FROM TabGriglieACL WHERE idGriglia = (SELECT id FROM TabGriglie WHERE menugriglia = N'FORNITORI')
+GO
+INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
+VALUES (1401, N'FORNITORI', N'RAGSOC', 1, N'Ragione sociale', N'Ragione sociale', N'NVARCHAR', 100, N'TEXTBOX', 200)
+GO
+INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
+VALUES (1402, N'FORNITORI', N'CATEGORIA', 1, N'Categoria', N'Categoria', N'NVARCHAR', 10, N'DROPDOWNLIST', 120)
+GO
+INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
+VALUES (1403, N'FORNITORI', N'DESCRIZIONE', 2, N'Descrizione', N'Descrizione', N'NVARCHAR', 0, N'TEXTAREA', 300)
+GO
+-- The categories, read through GetWData from the table CATEGORIEFORNITORI.
+INSERT INTO crm_daticombo (ID_ATTRIBUTO, TIPOCONN, CONNECTION_STRING, TIPODB, [SQL], DOMINI) VALUES (1402, N'W', N'', 1,
+    N'SELECT DESCRIZIONE AS TESTO, CODICE AS VALORE FROM CATEGORIEFORNITORI ORDER BY CODICE', N'*')
+GO
+-- Saves run as custom SQL through GetWData: a new record with the key it is given, an edit of the fields given
+-- (a field not given keeps its value).
+INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR, ESCAPE_WITH) VALUES (N'FORNITORI', N'INSERT',
+N'INSERT INTO FORNITORI (CRM_CHIAVETAB, CRM_DOMINIO, RAGSOC, CATEGORIA, DESCRIZIONE, DATAMODIFICA) VALUES ({FORNITORI.CRM_CHIAVETAB}, 1, {FORNITORI.RAGSOC}, {FORNITORI.CATEGORIA}, {FORNITORI.DESCRIZIONE}, GETDATE())', N'''', N'''''')
+GO
+INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR, ESCAPE_WITH) VALUES (N'FORNITORI', N'UPDATE',
+N'UPDATE FORNITORI SET RAGSOC = {FORNITORI.RAGSOC}, CATEGORIA = {FORNITORI.CATEGORIA}, DESCRIZIONE = {FORNITORI.DESCRIZIONE}, DATAMODIFICA = GETDATE() WHERE CRM_CHIAVETAB = ''{KEY}''', N'''', N'''''')
+GO
+
+INSERT INTO FORNITORI (CRM_CHIAVETAB, CRM_DOMINIO, RAGSOC, CATEGORIA, DESCRIZIONE, ELIMINATO, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'F1', 1, N'Calcestruzzi Adriatica', N'EDI', N'Forniture di cemento e inerti per cantieri', 0, N'1', '2024-01-01')
+GO
+INSERT INTO FORNITORI (CRM_CHIAVETAB, CRM_DOMINIO, RAGSOC, CATEGORIA, DESCRIZIONE, ELIMINATO, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'F2', 1, N'Officine Lombarde', N'MEC', N'Ingranaggi, torni e pezzi di ricambio', 0, N'1', '2024-01-01')
+GO
