@@ -988,7 +988,7 @@ Public Class WcfDatiInLingua
 
         If user Is Nothing Then Return Nothing
         Dim Dominio As String = user.USER_DOMINIO
-        Dim dtBack As DataTable = GetDatiByFieldsFullTextDataset(UserSID, Ambito, Fields, SearchString, Page, PageSize, useCache, lingua).Tables(0)
+        Dim dtBack As DataTable = GetDatiByFieldsFullTextDataset(UserSID, Ambito, Fields, SearchString, Page, PageSize, useCache, lingua)?.Tables(0)
 
         If dtBack IsNot Nothing Then
             Dim jsSerializer As JavaScriptSerializer = New JavaScriptSerializer

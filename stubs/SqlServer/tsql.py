@@ -694,6 +694,79 @@ def _f_geo_distance(a, b):
     return 2 * 6371008.8 * math.asin(min(1.0, math.sqrt(h)))
 
 
+# full-text search (CONTAINSTABLE / FREETEXTTABLE): the words of a text are its runs of letters and digits, compared
+# case-insensitively; the rank of a row is how often the query's terms occur in its text columns (0 = no match)
+def _ft_words(text):
+    return re.findall(r"\w+", (text or "").lower())
+
+
+def _ft_hits(term, cols):
+    """Occurrences of a term ("a phrase", a word, or a prefix*) in the word lists of the columns."""
+    words = _ft_words(term)
+    if not words:
+        return 0
+    prefix = term.strip().strip('"').endswith("*")
+    n = 0
+    for ws in cols:
+        for i in range(len(ws) - len(words) + 1):
+            last = len(words) - 1
+            if ws[i:i + last] == words[:last] and (ws[i + last].startswith(words[last]) if prefix else ws[i + last] == words[last]):
+                n += 1
+    return n
+
+
+FT_TOKEN_RE = re.compile(r'\s*("[^"]*"|\(|\)|&!|&|\||!|[^\s()&|!"]+)')
+
+
+def _ft_contains(query, cols):
+    """A CONTAINS condition: terms with AND (&), OR (|), AND NOT (&!), NOT and parentheses; answers its rank."""
+    toks = [m.group(1) for m in FT_TOKEN_RE.finditer(query)]
+    pos = [0]
+
+    def peek():
+        return toks[pos[0]].upper() if pos[0] < len(toks) else None
+
+    def term():
+        t = toks[pos[0]]
+        pos[0] += 1
+        if t == "(":
+            r = disj()
+            pos[0] += 1
+            return r
+        if t.upper() in ("NOT", "!"):
+            return 0 if term() else 1
+        return _ft_hits(t, cols)
+
+    def conj():
+        r = term()
+        while peek() in ("AND", "&", "&!"):
+            neg = toks[pos[0]] == "&!"
+            pos[0] += 1
+            if peek() == "NOT":
+                neg = True
+                pos[0] += 1
+            b = term()
+            r = (r if not b else 0) if neg else (r + b if r and b else 0)
+        return r
+
+    def disj():
+        r = conj()
+        while peek() in ("OR", "|"):
+            pos[0] += 1
+            r += conj()
+        return r
+
+    return disj() if toks else 0
+
+
+def _f_fulltext(kind, query, *texts):
+    cols = [_ft_words(to_text(t)) for t in texts]
+    if kind == "C":
+        return _ft_contains(query or "", cols)
+    return sum(_ft_hits(w, cols) for w in set(_ft_words(query)))
+
+
+
 UDF_ERROR = threading.local()
 
 
@@ -721,7 +794,7 @@ FUNCTIONS = [
     ("nchar", 1, lambda n: None if n is None else chr(int(n)), True),
     ("geography_point", -1, _f_geo_point, True), ("geography_stpointfromtext", -1, _f_geo_text, True),
     ("geography_stgeomfromtext", -1, _f_geo_text, True), ("geography_parse", 1, _f_geo_text, True),
-    ("geography_stdistance", 2, _f_geo_distance, True),
+    ("geography_stdistance", 2, _f_geo_distance, True), ("t_fulltext", -1, _f_fulltext, True),
     ("geography_lat", 1, lambda g: None if g is None else _geo_parse(g)[1], True),
     ("geography_long", 1, lambda g: None if g is None else _geo_parse(g)[0], True),
 ]
@@ -969,7 +1042,7 @@ class Rewriter(object):
         self.tables = []
 
     def rewrite(self, toks):
-        toks = self.table_functions(list(toks))
+        toks = self.fulltext(self.table_functions(list(toks)))
         self.tables = tables_of(toks)
         self.session.schema.refresh(self.session.conn)
         toks = self.basic(list(toks))
@@ -978,6 +1051,33 @@ class Rewriter(object):
         toks = self.tops(toks)
         toks = self.concat(toks)
         return self.nocase(toks)
+
+    # CONTAINSTABLE/FREETEXTTABLE(T, * | col | (cols), 'query' [, LANGUAGE l] [, top n]): the rows of T whose text
+    # columns match, as ([KEY] = T's primary key, [RANK])
+    def fulltext(self, toks):
+        out = []
+        i = 0
+        while i < len(toks):
+            t = toks[i]
+            kind = {"CONTAINSTABLE": "C", "FREETEXTTABLE": "F"}.get(t.up)
+            if kind is None or not is_op(toks[i + 1] if i + 1 < len(toks) else None, "("):
+                out.append(t)
+                i += 1
+                continue
+            close = match_paren(toks, i + 1)
+            args = split_commas(toks[i + 2:close])
+            table = bare_name(args[0][-1])
+            info = self.session.conn.execute("PRAGMA table_info(%s)" % quote_ident(table)).fetchall()
+            if not info:
+                raise TsqlError(208, "Invalid object name '%s'." % table)
+            key = next((r[1] for r in info if r[5] == 1), "rowid")
+            named = [bare_name(c) for c in args[1] if c.kind in ("id", "qid")]
+            cols = named or [r[1] for r in info if is_text_decl(r[2])]
+            rank = "t_fulltext('%s', %s, %s)" % (kind, join_sql(args[2]), ", ".join(quote_ident(c) for c in cols))
+            out.extend(tokenize("(SELECT %s AS [KEY], %s AS [RANK] FROM %s WHERE %s > 0)"
+                                % (quote_ident(key), rank, quote_ident(table), rank)))
+            i = close + 1
+        return out
 
     # inline table-valued functions: name(args) in FROM becomes the function's SELECT on those args
     def table_functions(self, toks, depth=0):
@@ -1906,6 +2006,15 @@ class Session(object):
         out.done(None if self.nocount else len(cols), 0xC1)
         return 0, {}, []
 
+    def sp_pkeys(self, table, out):
+        """The system procedure sp_pkeys: the primary key columns of a table, in key order."""
+        info = self.conn.execute("PRAGMA table_info(%s)" % quote_ident(table)).fetchall()
+        rows = [["CRM", "dbo", table, r[1], r[5], "PK_" + table] for r in sorted(info, key=lambda r: r[5]) if r[5]]
+        out.result(Result([("TABLE_QUALIFIER", ("nvarchar",)), ("TABLE_OWNER", ("nvarchar",)), ("TABLE_NAME", ("nvarchar",)),
+                           ("COLUMN_NAME", ("nvarchar",)), ("KEY_SEQ", ("int",)), ("PK_NAME", ("nvarchar",))], rows))
+        out.done(None if self.nocount else len(rows), 0xC1)
+        return 0, {}, []
+
     def load_proc(self, name):
         self.ensure_proc_table()
         row = self.conn.execute("SELECT name, source FROM %s WHERE name = ?" % PROC_TABLE, (name,)).fetchone()
@@ -1982,6 +2091,8 @@ class Session(object):
         """Runs a kept procedure; args are (name or None, value, output var); returns (status, outputs)."""
         if name.lower() == "sp_help" and args:
             return self.sp_help(to_text(args[0][1]) or "", out)
+        if name.lower() == "sp_pkeys" and args:
+            return self.sp_pkeys(to_text(args[0][1]) or "", out)
         params, body = self.load_proc(name)
         scope = {}
         positional = [a for a in args if a[0] is None]
