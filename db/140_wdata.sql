@@ -1,7 +1,7 @@
 -- Scope FORNITORI (suppliers): its grid read, the drop-down of CATEGORIA and its saves (custom SQL) go through the
--- GetWData SOAP service (tipoconn W, GetWData.asmx); its table is full-text searched (isFullText 1, read through the
--- view vFORNITORI: IsEstesa 1). The InternalUtility service answers the record key of a full-text table from
--- CampiChiave below (CHIAVETAB for the value tables of custom fields).
+-- GetWData SOAP service (tipoconn W, GetWData.asmx); its table is full-text searched (isFullText 1, read through
+-- the view vFORNITORI: IsEstesa 1); its grid view 1401 shows RAGSOC. The InternalUtility service answers the
+-- record key of a full-text table from CampiChiave below (CHIAVETAB for the value tables of custom fields).
 CREATE TABLE FORNITORI (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
     CRM_DOMINIO int NOT NULL DEFAULT 1,
@@ -46,11 +46,12 @@ N'DECLARE @sql nvarchar(max)
 SET @sql = ''SELECT vFORNITORI.CRM_CHIAVETAB, vFORNITORI.CRM_DOMINIO{@valore} FROM vFORNITORI WHERE vFORNITORI.ELIMINATO = 0 AND vFORNITORI.CRM_DOMINIO = {SUserDom} {QFILTROGRIGLIA} ORDER BY vFORNITORI.CRM_CHIAVETAB''
 EXEC(@sql)')
 GO
-INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, Proprietario, CRM_DOMINIO)
-SELECT id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 0 FROM TabGriglie WHERE menugriglia = N'FORNITORI'
+SET IDENTITY_INSERT TabGriglieACL ON
+INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, Proprietario, CRM_DOMINIO)
+SELECT 1401, id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 0 FROM TabGriglie WHERE menugriglia = N'FORNITORI'
+SET IDENTITY_INSERT TabGriglieACL OFF
 GO
-INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine)
-SELECT id, N'vFORNITORI.RAGSOC', 1, N'Ragione sociale', 200, N'', 1 FROM TabGriglieACL WHERE idGriglia = (SELECT id FROM TabGriglie WHERE menugriglia = N'FORNITORI')
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (1401, N'vFORNITORI.RAGSOC', 1, N'Ragione sociale', 200, N'', 1)
 GO
 INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
 VALUES (1401, N'FORNITORI', N'RAGSOC', 1, N'Ragione sociale', N'Ragione sociale', N'NVARCHAR', 100, N'TEXTBOX', 200)
