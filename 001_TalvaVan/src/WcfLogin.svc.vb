@@ -378,7 +378,7 @@ Partial Public Class WcfLogin
                 If (challenge.Status = ChallengeResource.ChallengeStatusesEnum.Approved) Then
                     'codice giusto, è stato approvato
                     'verifichiamo se esiste, ancora non utilizzato e segnamolo come utilizzato
-                    MyUtil.ExecuteSQLCommand(String.Format("UPDATE TOP 1 CRM_UX_LOG_ACCESSI SET OtpUsed = 1 WHERE UserSid = '{0}' AND OTPUsed = 0", EscapeSql(UserSid)), "WcfLogin.svc 425", 1, CommandType.Text, "")
+                    MyUtil.ExecuteSQLCommand(String.Format("UPDATE TOP (1) CRM_UX_LOG_ACCESSI SET OtpUsed = 1 WHERE UserSid = '{0}' AND OTPUsed = 0", EscapeSql(UserSid)), "WcfLogin.svc 425", 1, CommandType.Text, "")
 
                     Return "OK"
 
@@ -423,7 +423,7 @@ Partial Public Class WcfLogin
                 If (challenge.Status = ChallengeResource.ChallengeStatusesEnum.Approved) Then
                     'codice giusto, è stato approvato
                     'verifichiamo se esiste, ancora non utilizzato e segnamolo come utilizzato
-                    MyUtil.ExecuteSQLCommand(String.Format("UPDATE TOP 1 CRM_UX_LOG_ACCESSI SET OtpUsed = 1 WHERE UserSid = '{0}' AND OTPUsed = 0", EscapeSql(UserSid)), "WcfLogin.svc 425", 1, CommandType.Text, "")
+                    MyUtil.ExecuteSQLCommand(String.Format("UPDATE TOP (1) CRM_UX_LOG_ACCESSI SET OtpUsed = 1 WHERE UserSid = '{0}' AND OTPUsed = 0", EscapeSql(UserSid)), "WcfLogin.svc 425", 1, CommandType.Text, "")
 
                     MyUtil.ExecuteSQLCommand("UPDATE CRM_UTENTI SET USER_ATTIVO = 1, USER_NOTE = '', USER_GOOGLE_LOGIN = '', USER_GOOGLE_PASSWORD = '' WHERE USER_SID = '" & EscapeSql(UserSid) & "'", "", "", CommandType.Text, "")
 

@@ -1713,6 +1713,8 @@ class Session(object):
             first = "DELETE"
         if first == "DELETE":
             toks = delete_from_tokens(toks)
+        if first == "UPDATE":
+            toks = update_top_tokens(toks)
         rw = Rewriter(self, scope)
         sqltoks = rw.rewrite(toks)
         sql = join_sql(sqltoks)
@@ -2115,6 +2117,23 @@ def delete_from_tokens(toks):
     return [Tok("id", "DELETE"), Tok("id", "FROM"), Tok("qid", quote_ident(table)), Tok("id", "WHERE"),
             Tok("id", "rowid"), Tok("id", "IN"), Tok("op", "("), Tok("id", "SELECT"), Tok("qid", quote_ident(target)),
             Tok("op", "."), Tok("id", "rowid"), Tok("id", "FROM")] + rest + [Tok("op", ")")]
+
+
+def update_top_tokens(toks):
+    """UPDATE TOP (n) t SET ... [WHERE c] -> UPDATE t SET ... WHERE rowid IN (SELECT rowid FROM t [WHERE c] LIMIT n)."""
+    if len(toks) < 4 or not is_kw(toks[1], "TOP") or not is_op(toks[2], "("):
+        return toks
+    close = match_paren(toks, 2)
+    target, _ = qualified_name(toks, close + 1)
+    depth, w = 0, len(toks)
+    for k in range(close + 1, len(toks)):
+        depth += is_op(toks[k], "(") - is_op(toks[k], ")")
+        if depth == 0 and is_kw(toks[k], "WHERE"):
+            w = k
+            break
+    return [toks[0]] + toks[close + 1:w] + [Tok("id", "WHERE"), Tok("id", "rowid"), Tok("id", "IN"), Tok("op", "("),
+            Tok("id", "SELECT"), Tok("id", "rowid"), Tok("id", "FROM"), Tok("qid", quote_ident(target))] + \
+        toks[w:] + [Tok("id", "LIMIT")] + toks[3:close] + [Tok("op", ")")]
 
 
 TEXT_TYPES = ("char", "text", "uniqueidentifier", "sysname", "xml")

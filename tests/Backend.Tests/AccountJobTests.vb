@@ -87,7 +87,57 @@ Public Class AccountJobTests
             Assert.Equal("OK", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", after, "OtpMode", "DEBUG"))
         End If
         Assert.Equal("ERR:OtpAlreadyUsed", Call_("WcfLogin", "ValidateOtp", "UserSid", OtpSid, "UserName", "acct.otp", "Otp", otp, "OtpMode", "DEBUG"))
-        Assert.Equal("OK", Call_("WcfLogin", "VerifyOtp", "OtpMode", "DEBUG", "UserSid", OtpSid, "FactorSid", "", "Otp", otp))
+    End Sub
+
+    'RFC 6238 TOTP of a base32 secret now: HMAC-SHA1 of the 30-second step, 6 digits.
+    Private Shared Function Totp(secret As String) As String
+        Dim key As New List(Of Byte), bits As Integer, count As Integer
+        For Each c As Char In secret.TrimEnd("="c)
+            bits = ((bits << 5) Or "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567".IndexOf(c)) And &HFFFF
+            count += 5
+            If count >= 8 Then
+                count -= 8
+                key.Add(CByte((bits >> count) And &HFF))
+            End If
+        Next
+        Dim stepBytes() As Byte = BitConverter.GetBytes(DateTimeOffset.UtcNow.ToUnixTimeSeconds() \ 30)
+        Array.Reverse(stepBytes)
+        Dim mac() As Byte = New Security.Cryptography.HMACSHA1(key.ToArray()).ComputeHash(stepBytes)
+        Dim o As Integer = mac(19) And 15
+        Dim bin As Integer = ((CInt(mac(o)) And &H7F) << 24) Or (CInt(mac(o + 1)) << 16) Or (CInt(mac(o + 2)) << 8) Or CInt(mac(o + 3))
+        Return (bin Mod 1000000).ToString("000000")
+    End Function
+
+    'Twilio Verify (stubs/WebApis): the factor RegisterTotp makes, with a code computed here from its secret, activates
+    'the user (VerifyOtp) and passes ValidateOtp and the password reset (TWILIO, then RESET, which drops the factor).
+    <Fact>
+    Public Sub J05_TotpFactorVerifiesValidatesAndResets()
+        Const TotpSid As String = "TOTP0000000000000000000000000013"
+        Dim reg = json.DeserializeObject(Call_("WcfLogin", "RegisterTotp", "OtpMode", "TWILIO", "UserSid", TotpSid, "Username", "acct.totp"))
+        Dim factor As String = reg("FactorSid")
+        Dim secret As String = reg("Binding")("secret")
+        Dim code As String = Totp(secret)
+        Dim wrong As String = ((CInt(code) + 500000) Mod 1000000).ToString("000000")
+        Dim verify = Function(otp As String) Call_("WcfLogin", "VerifyOtp", "OtpMode", "TWILIO", "UserSid", TotpSid, "FactorSid", factor, "Otp", otp)
+        Dim validate = Function(otp As String) Call_("WcfLogin", "ValidateOtp", "UserSid", TotpSid, "UserName", "acct.totp", "Otp", otp, "OtpMode", "TWILIO")
+        Dim reset = Function(otp As String, mode As String) Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.totp", "Mail", "totp@account.test", "Otp", otp, "OtpMode", mode)
+        Dim user = Function() app.Post("WcfLogin", "getDatiUtenteBySID", "{""UserSID"":""" & TotpSid & """}").Item2
+
+        Assert.Equal("ERR:TwilioVerifyError", verify(wrong))
+        Assert.Null(Sid("acct.totp", "secret4"))
+        Assert.Equal("OK", verify(code))
+        Assert.Equal(TotpSid, Sid("acct.totp", "secret4"))
+        Assert.Equal("OK", Call_("WcfLogin", "LogAccess", "UserSid", TotpSid, "UserName", "acct.totp", "OtpMode", "twilio", "IpAddress", "10.0.0.3"))
+        Assert.Equal("ERR:TwilioError", validate(wrong))
+        Assert.Equal("OK", validate(code))
+        Assert.Equal("ERR:TwilioError", reset(wrong, "TWILIO"))
+        Assert.Equal(TotpSid, Sid("acct.totp", reset(code, "TWILIO")))
+        Assert.Contains("""USER_GOOGLE_LOGIN"":""VERIFICATO"",", user())
+        Assert.Contains("""USER_NOTE"":""" & factor & """,", user())
+        Assert.Equal("ERR:TwilioVerifyError", reset(wrong, "RESET"))
+        Assert.Equal(TotpSid, Sid("acct.totp", reset(code, "RESET")))
+        Assert.Contains("""USER_GOOGLE_LOGIN"":"""",", user())
+        Assert.Contains("""USER_NOTE"":"""",", user())
     End Sub
 
     <Fact>

@@ -107,6 +107,20 @@ Public Class ReportJobTests
         Assert.Null(Result("xmlgeolocation", "RetriveObjectLocalization", "{""UserSID"":""sconosciuto""," & body & "}"))
     End Sub
 
+    'An object not yet in Obj_GeoMap: its address is geocoded (stubs/WebApis through the proxy of web.config), stored,
+    'and read from the table the next time whatever address comes; an address the service doesn't know stores nothing.
+    <Fact>
+    Public Sub J42_NewAddressGeocodedThenReadFromTheTable()
+        Dim locate = Function(id As String, address As String) CType(js.DeserializeObject(CStr(Result("xmlgeolocation", "RetriveObjectLocalization",
+            "{""UserSID"":""" & Sid & """,""TableObj"":""PUNTIVENDITA"",""IdObject"":""" & id & """,""Indirizzo"":""" & address & """}"))), Object())
+        Dim place = CType(locate("4204", "Via Brera 10, Milano").Single(), Dictionary(Of String, Object))
+        Assert.Equal({"4204", "45.4719", "9.1881", "Via Brera, 10, 20121 Milano MI, Italia"}, {place("IdObject"), place("Latitudine"), place("Longitudine"), place("Extra1")})
+        Assert.Equal(place("Id"), CType(locate("4204", "Piazza del Colosseo 1, Roma").Single(), Dictionary(Of String, Object))("Id"))
+        Assert.Empty(locate("4205", "Via che non esiste 99, Atlantide"))
+        Assert.Contains("<IdObject>4206</IdObject><TableObject>PUNTIVENDITA</TableObject><Latitudine>45.4515</Latitudine><Longitudine>9.1695</Longitudine>",
+            CStr(Result("xmlgeolocation", "RetriveObjectLocalizationDatatable", "{""UserSID"":"""",""TableObj"":""PUNTIVENDITA"",""IdObject"":""4206"",""Indirizzo"":""Alzaia Naviglio Grande 4, Milano""}")))
+    End Sub
+
     Private Shared Function Around(lat As Double, lng As Double, range As Integer) As String
         Return "{""UserSID"":""" & Sid & """,""ambito"":""PUNTIVENDITA"",""myLat"":" & lat & ",""myLng"":" & lng & ",""range"":" & range & "}"
     End Function
