@@ -19,6 +19,7 @@ Public Class StartFixture
         psi.EnvironmentVariables("HTTP_PORT") = httpPort.ToString
         psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
         psi.EnvironmentVariables("SMTP_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("PROXY_PORT") = FreePort().ToString
         psi.EnvironmentVariables("DATA_DIR") = DataDir
         start = Process.Start(psi)
         Dim line As String
