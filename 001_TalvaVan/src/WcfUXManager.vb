@@ -37,8 +37,8 @@ Partial Public Class WcfUXManager
                 Dim k() As String = p.Split("|")
                 Dim idGrid As Decimal = k(0)
 
-                rowGriglia = (From m In tbAttributi Where m("Id1") = idGrid).FirstOrDefault
-                rowAttributi = (From m In tbAttributi Where m("Id1") = idGrid).FirstOrDefault
+                rowGriglia = (From m In tbAttributi Where m("ID") = idGrid).FirstOrDefault
+                rowAttributi = (From m In tbAttributi Where m("ID") = idGrid).FirstOrDefault
 
                 nomeCampo = rowGriglia("fieldName").ToString.Replace("[", "").Replace("]", "")
                 If dtAmbito.Rows(0)("Misto") = 1 Then
@@ -79,7 +79,7 @@ Partial Public Class WcfUXManager
                             sValore2 = ""
                         End Try
                 End Select
-                Dim vis As String = "false"
+                Dim vis As String = "False"
 
 
                 If DataTableGrid.Rows(0)("tipoconn") = "N" Then

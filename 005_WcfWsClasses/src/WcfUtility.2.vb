@@ -169,7 +169,7 @@ Partial Public Class WcfUtility
                 If dtTemp.Rows.Count = 0 Then
                     dtFinal = dtTemp.Clone()
                 Else
-                    If PageSize > 0 Then
+                    If PageSize > 0 AndAlso ds.Tables("Griglia").Rows(0)("tipoconn") <> "N" Then
                         Dim rigaInizio As Integer = PageSize * Page
                         Dim rigaFine As Integer = PageSize * (Page + 1)
                         dtFinal = dtTemp.AsEnumerable().Skip(rigaInizio).Take(rigaFine - rigaInizio).CopyToDataTable()

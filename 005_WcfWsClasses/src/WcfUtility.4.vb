@@ -182,7 +182,7 @@ Partial Public Class WcfUtility
                         output = output + "," + fld.Split(" "c)(0) + " AS " + tmpFld
                         ' 17-01-2024 ES-211: modifica dei field per il ripristno del nome originale dopo l'estrazione dei dati dal DB
                         fieldMapping.Add(tmpFld + "|" + fld.Split(" "c)(0))
-                    ElseIf tiopConn = "D" Then
+                    ElseIf tiopConn = "D" OrElse tiopConn = "N" Then
                         ' Other connection types add nothing, so their fields are left out of the
                         ' output.
                         output = output + "," + fld

@@ -15,6 +15,7 @@ Public Class StartFixture
         Dim psi As New ProcessStartInfo("bash", Path.Combine(root, "stubs", "start")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("HTTP_PORT") = httpPort.ToString
         psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("MONGO_PORT") = FreePort().ToString
         psi.EnvironmentVariables("DATA_DIR") = Path.Combine(Path.GetTempPath(), "backend-" & Guid.NewGuid.ToString("N"))
         start = Process.Start(psi)
         Dim line As String
