@@ -1,7 +1,7 @@
 Imports System.Web.Script.Serialization
 Imports OfficeOpenXml
 
-'Jobs J24, J31, J41, J32 through the program's start, on the scopes of db/070_mixed.sql: customers
+'Jobs J24, J31, J41, J32 through the program's start, on the scopes of db/070_mixed.sql (the chat's messages: db/115_mongo.sql): customers
 'MXCLIENTI (MX1-MX3 of domain 1, MX4 of domain 2), their orders MXORDINI (OR1, OR2 of MX1, OR3 of MX2)
 'and the mixed scope MXMISTO joining them.
 <Collection("start")>
@@ -159,13 +159,31 @@ Public Class MixedJobTests
         Assert.Equal({"Ordini Alfa", Sid}, {chat("vCMS_UXCHAT$_Title"), chat("vCMS_UXCHAT$_Owner")})
         Assert.True(ChatsOf(Sid).ContainsKey(key))
         Assert.Empty(ChatsOf("MEMBRO" & Guid.NewGuid.ToString("N")))
-        'a message updates the chat; the message itself goes to the document-store scope UXCHATMESSAGES (MongoDB, not had here)
-        Dim sent As String = CStr(Result("WcfUXManager", "SendChatMessage", """ChatId"":""" & key & """,""MessageId"":""M" & key & """,""Title"":"""",""MessageContent"":""Ciao"",""SendDate"":""2030-01-02 10:30:00"",""FileId"":"""",""FileName"":"""",""AttachmentAmbito"":"""",""AttachmentId"":"""",""Recipients"":[""" & member & """],""IsNew"":false"))
-        Assert.StartsWith("ERR:", sent)
+        'a message of the member Bruno to the admin updates the chat and goes with its recipients to the document store
+        Dim bruno As String = "CHT00000000000000000000000000001"
+        Dim messageId As String = "M" & Guid.NewGuid.ToString("N")
+        Dim sent As Object = Result("WcfUXManager", "SendChatMessage", """ChatId"":""" & key & """,""MessageId"":""" & messageId & """,""Title"":"""",""MessageContent"":""Ciao"",""SendDate"":""2030-01-02 10:30:00"",""FileId"":"""",""FileName"":"""",""AttachmentAmbito"":"""",""AttachmentId"":"""",""Recipients"":[""" & Sid & """,""" & bruno & """],""IsNew"":false", bruno)
+        Assert.Equal("OK", sent)
         Dim lastUpdate As String = CStr(ChatsOf(member)(key)("vCMS_UXCHAT$_LastUpdate"))
         Assert.Contains("2030", lastUpdate)
         Assert.Contains("10:30", lastUpdate)
+        Dim message = MessageOf(key)
+        Assert.Equal({messageId, "Ciao", bruno, "Bruno Chat"}, {message("Id"), message("MessageContent"), message("Sender"), message("SenderName")})
+        Assert.Equal(New Dictionary(Of String, Object) From {{Sid, False}, {bruno, True}}, ReadBy(message))
+        'the admin marks the chat read
+        Assert.Equal("OK", Result("WcfUXManager", "SetChatRead", """Mode"":""CHAT"",""ItemId"":""" & key & """"))
+        Assert.Equal(New Dictionary(Of String, Object) From {{Sid, True}, {bruno, True}}, ReadBy(MessageOf(key)))
     End Sub
+
+    'The one message of a chat of the admin as GetChats gives it.
+    Private Function MessageOf(chat As String) As Dictionary(Of String, Object)
+        Dim chats = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetChats", """x"":0"))), Object()).Cast(Of Dictionary(Of String, Object))
+        Return CType(CType(chats.Single(Function(c) CStr(c("Id")) = chat)("Messages"), Object()).Single(), Dictionary(Of String, Object))
+    End Function
+
+    Private Shared Function ReadBy(message As Dictionary(Of String, Object)) As Dictionary(Of String, Object)
+        Return CType(message("Recipients"), Object()).Cast(Of Dictionary(Of String, Object)).ToDictionary(Function(r) CStr(r("Recipient")), Function(r) r("Read"))
+    End Function
 
     <Fact>
     Public Sub J41_UnknownSidGetsNothing()
