@@ -20,6 +20,7 @@ Public Class StartFixture
         psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
         psi.EnvironmentVariables("SMTP_PORT") = FreePort().ToString
         psi.EnvironmentVariables("PROXY_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("MONGO_PORT") = FreePort().ToString
         psi.EnvironmentVariables("DATA_DIR") = DataDir
         start = Process.Start(psi)
         Dim line As String
