@@ -177,8 +177,8 @@ GO
 
 -- J47 promotion workflows. PROMOANA: the promos (a date range, the process _IdProcesso "<code>;<text>");
 -- PROMOPROCESSI: the processes and their parameters (vmCMS_TabPromoProcessi); PROMODETTPROC: the steps of
--- a process with the library method each runs (vCMS_TabPromoLibraries). The promo filters carry their own
--- ORDER BY, so the grid SQL ends with {QFILTROGRIGLIA}.
+-- a process with the library method each runs (vCMS_TabPromoLibraries). The promo filters (and the queue
+-- step's of TorreZo's DoNextStep) carry their own ORDER BY, so the grid SQL ends with {QFILTROGRIGLIA}.
 CREATE TABLE CMS_TabPromozioni (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
     CRM_DOMINIO int NOT NULL,
@@ -328,7 +328,7 @@ EXEC(@sql)')
 GO
 INSERT INTO OBJ_SQL (Nome, [SQL]) VALUES (N'QUEUESTEPS',
 N'DECLARE @sql nvarchar(max)
-SET @sql = ''SELECT vCRM_QUEUE_STEPS.CRM_CHIAVETAB, vCRM_QUEUE_STEPS.CRM_DOMINIO{@valore} FROM vCRM_QUEUE_STEPS WHERE vCRM_QUEUE_STEPS.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA} ORDER BY vCRM_QUEUE_STEPS.Type, vCRM_QUEUE_STEPS.Step''
+SET @sql = ''SELECT vCRM_QUEUE_STEPS.CRM_CHIAVETAB, vCRM_QUEUE_STEPS.CRM_DOMINIO{@valore} FROM vCRM_QUEUE_STEPS WHERE vCRM_QUEUE_STEPS.ELIMINATO = 0 {@FILTROTRUST} {@FILTRORICERCHE} {QFILTROGRIGLIA}''
 EXEC(@sql)')
 GO
 INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR, ESCAPE_WITH) VALUES (N'QUEUESTEPS', N'INSERT',
@@ -354,21 +354,33 @@ INSERT INTO CMS_TabPromoProcessi (CRM_CHIAVETAB, CRM_DOMINIO, CODICE, _NomeProce
 GO
 INSERT INTO CMS_TabPromoProcessiParam (ID, CHIAVETAB, _Nome, _Valore) VALUES (4001, N'4001', N'Percentuale', N'10')
 GO
-INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4001', N';Interna', N'PROMO', N'StartPromo')
+INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4001', N';Interna', N'PROMO', N'OperazioneVariabili')
 GO
-INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4002', N';Interna', N'PROMO', N'ClosePromo')
+INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4002', N';Interna', N'PROMO', N'SaveInAmbito')
 GO
-INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
-VALUES (N'4001', 1, N'PRC4001', 1, N'LIB4001', N'CONTATTI;Contatti', N'', N'{"Sconto":10}', 2, 2, N'1', GETDATE())
+INSERT INTO CMS_TabPromoLibraries (CODICE, _Libreria, _Classe, _Metodo) VALUES (N'LIB4003', N';Interna', N'PROMO', N'SendSignalRMessage')
 GO
-INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
-VALUES (N'4002', 1, N'PRC4001', 2, N'LIB4002', N'', N'', N'', -1, -1, N'1', GETDATE())
+-- The steps of each process, from 0; the last hands on to the shared closing step 99 (db/117_gui.sql).
+-- PRC4001: the discount is twice the process parameter Percentuale, saved as a promo request named after
+-- the workflow's Richiesta, and sent to the user who started it. PRC4002: points are a tenth of the
+-- workflow's Importo, saved likewise. PRC4003: renames the request CrmChiavetab after the workflow's Origine.
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4001', 1, N'PRC4001', 0, N'LIB4001', N'', N'{P:Percentuale} * 2', N'Sconto', N'Double', N'', 1, 1, N'1', GETDATE())
 GO
-INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
-VALUES (N'4003', 1, N'PRC4002', 1, N'LIB4001', N'', N'', N'', -1, -1, N'1', GETDATE())
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4002', 1, N'PRC4001', 1, N'LIB4002', N'RICHIESTEPROMO;Richieste', N'', N'', N'', N'{"0":"Modulo§RICHIESTEPROMO","1":"DataToSave§RICHIESTEPROMO.NOME;{W:Richiesta} sconto {W:Sconto}","2":"HandleWF§false"}', 2, 2, N'1', GETDATE())
 GO
-INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _Operazione, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
-VALUES (N'4004', 1, N'PRC4003', 1, N'LIB4001', N'', N'', N'', -1, -1, N'1', GETDATE())
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4003', 1, N'PRC4001', 2, N'LIB4003', N'', N'', N'', N'', N'{"0":"Recipients§","1":"Message§Sconto {W:Sconto} per {W:Richiesta}","2":"Type§1"}', 99, 99, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4004', 1, N'PRC4002', 0, N'LIB4001', N'', N'{W:Importo} / 10', N'Punti', N'Double', N'', 1, 1, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4005', 1, N'PRC4002', 1, N'LIB4002', N'RICHIESTEPROMO;Richieste', N'', N'', N'', N'{"0":"Modulo§RICHIESTEPROMO","1":"DataToSave§RICHIESTEPROMO.NOME;{W:Richiesta} punti {W:Punti}","2":"HandleWF§false"}', 99, 99, N'1', GETDATE())
+GO
+INSERT INTO CMS_TabPromoProcessiDett (CRM_CHIAVETAB, CRM_DOMINIO, _IdProcesso, _StepCode, _IdLibreria, _Ambito, _ValoreVariabile, _VariabileResult, _VariabileTipo, _JsonParametriCustom, _NextStep1, _NextStep2, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (N'4006', 1, N'PRC4003', 0, N'LIB4002', N'RICHIESTEPROMO;Richieste', N'', N'', N'', N'{"0":"Modulo§RICHIESTEPROMO","1":"Chiave§{W:CrmChiavetab}","2":"DataToSave§RICHIESTEPROMO.NOME;{W:Origine} buono","3":"HandleWF§false"}', 99, 99, N'1', GETDATE())
 GO
 
 -- Workflows started by saving a record (scope WFEVENTI): on event _Evento (I insert, U update) of scope

@@ -712,10 +712,12 @@ End Class
 End Class
 
 Public Class Domini
-    Dim GridSettings As New General.ParamGriglie
-    Dim MyUtil As New General.General(GridSettings)
+    Dim GridSettings As General.ParamGriglie
+    Dim MyUtil As General.General
 
     Public Sub New()
+        GridSettings = New General.ParamGriglie
+        MyUtil = New General.General(GridSettings)
         MyUtil.ConnectionString = GridSettings.DataConn
         MyUtil.DataBase = GridSettings.dbTypeData
     End Sub
