@@ -149,41 +149,88 @@ Public Class ReportJobTests
         Return Runs(process).Where(Function(r) Not before.Contains(r.Key)).Single().Value
     End Function
 
+    'Waits up to a minute for what a run of the front end's hub (stubs/Gui) leaves.
+    Private Shared Function Eventually(Of T As Class)(probe As Func(Of T)) As T
+        For i As Integer = 1 To 300
+            Dim found = probe()
+            If found IsNot Nothing Then Return found
+            Threading.Thread.Sleep(200)
+        Next
+        Return Nothing
+    End Function
+
+    'The end of the run whose workflow JSON names the marker, as the hub logs it (scope PROMOLOG): its status,
+    'step list (one step a line) and the run's parameters with the variables its steps set.
+    Private Function RunEnd(marker As String) As Dictionary(Of String, Object)
+        Dim body As String = "{""UserSID"":""" & Sid & """,""Ambito"":""PROMOLOG"",""Fields"":[""vCMS_TabPromoLog._JsonParams"",""vCMS_TabPromoLog._StepList""]," &
+            """Filter"":""AND vCMS_TabPromoLog._JsonParams LIKE ''%" & marker & "%''"",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""}"
+        Dim row = Eventually(Function() CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByFieldsJson", body))), Object()).Cast(Of Dictionary(Of String, Object)).FirstOrDefault())
+        Assert.NotNull(row)
+        Dim ended = CType(js.DeserializeObject(CStr(row("vCMS_TabPromoLog$_JsonParams"))), Dictionary(Of String, Object))
+        ended("Steps") = CStr(row("vCMS_TabPromoLog$_StepList")).Replace(vbCrLf, " ").Trim()
+        Return ended
+    End Function
+
+    'The names of the promo requests (RICHIESTEPROMO) with the key or name given.
+    Private Function Requests(filter As String) As List(Of String)
+        Dim body As String = "{""UserSID"":""" & Sid & """,""Ambito"":""RICHIESTEPROMO"",""Fields"":[""RICHIESTEPROMO.NOME""],""Filter"":""AND " & filter & """,""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""}"
+        Return CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByFieldsJson", body))), Object()).Cast(Of Dictionary(Of String, Object)).Select(Function(r) CStr(r("RICHIESTEPROMO$NOME"))).ToList()
+    End Function
+
+    Private Function Start(operation As String, codes As String, jsonParam As String) As Boolean
+        Return CBool(Result("WcfPromozioni", operation, "{""UserSid"":""" & Sid & """,""JsonParam"":""" & jsonParam.Replace("""", "\""") & """,""ProcessCodes"":[" & codes & "]}"))
+    End Function
+
+    'The promos running at the date given (4001, process PRC4001) queued and handed to the hub, which runs
+    'StartPromo (0), the process's steps 0-2 and the shared closing steps ClosePromo (99) and Close (100).
     <Fact>
-    Public Sub J47_PromoWorkflowsQueueTheStepsOfEachPromosProcess()
-        'plain: the promos running at the date given first (4001 in June 2030 on process PRC4001, two steps)
-        Dim run = NewRun("StartPromoWorkflow", """2030-06-15""", "PRC4001")
-        Assert.Equal({"1", "2"}, run.Select(Function(r) CStr(r("vCRM_QUEUE_STEPS$Step"))))
-        Assert.Equal({"StartPromo", "ClosePromo"}, run.Select(Function(r) CStr(r("vCRM_QUEUE_STEPS$Operazione"))))
-        Assert.Equal("PROMO", run(0)("vCRM_QUEUE_STEPS$Classe"))
-        'Parametri: a JSON array holding the step's JSON; lookup values keep the text before ";"
-        Dim stepJson = CType(js.DeserializeObject(CStr(CType(js.DeserializeObject(CStr(run(0)("vCRM_QUEUE_STEPS$Parametri"))), Object())(0))), Dictionary(Of String, Object))
-        Assert.Equal({"StartPromo", "CONTATTI", "{""Sconto"":10}", "2"}, {stepJson("Metodo"), stepJson("Ambito"), stepJson("ParametriCustom"), CStr(stepJson("NextStep1"))})
-        'debug: the promos by CODICE whatever their dates; by codes: by _CodPromo too
-        Assert.Equal("StartPromo", NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002").Single()("vCRM_QUEUE_STEPS$Operazione"))
-        Assert.Equal("1", NewRun("StartPromoWorkflowByCodes", """CP4003""", "PRC4003").Single()("vCRM_QUEUE_STEPS$Step"))
+    Public Sub J47_APromoRunsItsStepsThroughTheHub()
+        Dim marker As String = "J47-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.True(Start("StartPromoWorkflow", """2030-06-15""", "{""Richiesta"":""" & marker & """}"))
+        Dim ended = RunEnd(marker)
+        Assert.Equal({"EndSuccessfully", "0 1 2 99 100 1000"}, {ended("Status"), ended("Steps")})
+        'the discount is twice the process's Percentuale; the request it saved; the run's queued steps closed
+        Dim params = CType(ended("Parameters"), Dictionary(Of String, Object))
+        Assert.Equal(20.0, CDbl(params("Sconto")))
+        Assert.Single(Requests("RICHIESTEPROMO.NOME = ''" & marker & " sconto 20''"))
+        Dim runType As String = CType(params("ProcessArgsList"), Dictionary(Of String, Object)).Keys.Single()
+        Assert.StartsWith("PROCESS_PRC4001_", runType)
+        Assert.False(Runs("PRC4001").ContainsKey(runType))
+    End Sub
+
+    'Debug: the promos by CODICE whatever their dates (4002, PRC4002: points a tenth of Importo). A failing step
+    'ends its run with the error, and the run's queued steps stay.
+    <Fact>
+    Public Sub J47_DebugRunEndsOnTheErrorOfAFailingStep()
+        Dim marker As String = "J47-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.True(Start("StartPromoWorkflowDebug", """PROMO4002""", "{""Richiesta"":""" & marker & """,""Importo"":250}"))
+        Assert.Equal("EndSuccessfully", RunEnd(marker)("Status"))
+        Assert.Single(Requests("RICHIESTEPROMO.NOME = ''" & marker & " punti 25''"))
+        Assert.True(Start("StartPromoWorkflowDebug", """PROMO4002""", "{""Richiesta"":""" & marker & "x"",""Importo"":""abc""}"))
+        Dim failed = RunEnd(marker & "x")
+        Assert.Equal({"EndOnError", "0 -1 [Cannot find column [abc].]"}, {failed("Status"), failed("Steps")})
+        Assert.Empty(Requests("RICHIESTEPROMO.NOME LIKE ''" & marker & "x%''"))
+        Dim runType As String = CType(CType(failed("Parameters"), Dictionary(Of String, Object))("ProcessArgsList"), Dictionary(Of String, Object)).Keys.Single()
+        Assert.Equal(2, Runs("PRC4002")(runType).Count)
     End Sub
 
     <Fact>
     Public Sub J47_UnknownSidOrAJsonParamThatIsNoObjectGivesFalse()
         Assert.Equal(False, Result("WcfPromozioni", "StartPromoWorkflowDebug", "{""UserSid"":""sconosciuto"",""JsonParam"":""{}"",""ProcessCodes"":[""PROMO4002""]}"))
         'the steps are queued before JsonParam is read, and stay
-        Assert.Single(NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002", "[1]", False))
+        Assert.Equal(2, NewRun("StartPromoWorkflowDebug", """PROMO4002""", "PRC4002", "[1]", False).Count)
     End Sub
 
-    'WFEVENTI: adding a RICHIESTEPROMO record starts promo CP4003 (process PRC4003), in the background.
+    'WFEVENTI: adding a RICHIESTEPROMO record starts promo CP4003 (PRC4003) with the event's parameters and the
+    'record's key, in the background; its run renames the record. By codes: the promos by _CodPromo too.
     <Fact>
     Public Sub J47_SavingARecordStartsTheWorkflowsOfItsEvent()
-        Dim before = Runs("PRC4003").Keys.ToList()
         Dim key As String = CStr(Result("WcfDatiInLingua", "SaveData", "{""UserSID"":""" & Sid & """,""Ambito"":""RICHIESTEPROMO"",""Modulo"":""RICHIESTEPROMO"",""Chiave"":"""",""DataToSave"":[[""RICHIESTEPROMO.NOME"",""Richiesta buono""]],""SessionID"":""t""}"))
         Assert.True(CInt(key) > 4000, key)
-        Dim started As List(Of String) = Nothing
-        For i As Integer = 1 To 50
-            started = Runs("PRC4003").Keys.Except(before).ToList()
-            If started.Count > 0 Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.Single(started)
+        Dim named = Function(name As String) Eventually(Function() If(Requests("RICHIESTEPROMO.CRM_CHIAVETAB = ''" & key & "''").Single() = name, name, Nothing))
+        Assert.Equal("richiesta buono", named("richiesta buono"))
+        Assert.True(Start("StartPromoWorkflowByCodes", """CP4003""", "{""CrmChiavetab"":""" & key & """,""Origine"":""codice""}"))
+        Assert.Equal("codice buono", named("codice buono"))
     End Sub
 
 End Class

@@ -49,4 +49,13 @@ Public Class SchedaJobTests
         Next
     End Sub
 
+    'DIL.getHtmlScheda: logged in at the front end (stubs/Gui at GUIAppURL), its form EVENTIMOD of TabEventi record 13.
+    <Fact>
+    Public Sub J14_GetHtmlSchedaIsTheFrontEndsFormOfTheRecord()
+        Dim page = CStr(app.Result("WcfDatiInLingua", "getHtmlScheda", "{""UserSID"":""" & Sid & """,""path"":""""}"))
+        Assert.Contains("<form id=""EVENTIMOD""", page)
+        Assert.Contains("name=""TITOLO"" value=""Fiera del mobile""", page)
+        Assert.Contains("name=""DATAEVENTO"" value=""2030-04-08 09:30:00""", page)
+    End Sub
+
 End Class

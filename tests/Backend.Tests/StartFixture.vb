@@ -15,6 +15,7 @@ Public Class StartFixture
         Dim psi As New ProcessStartInfo("bash", Path.Combine(root, "stubs", "start")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("HTTP_PORT") = httpPort.ToString
         psi.EnvironmentVariables("SQL_PORT") = FreePort().ToString
+        psi.EnvironmentVariables("GUI_ADDR") = FreeAddress()
         psi.EnvironmentVariables("DATA_DIR") = Path.Combine(Path.GetTempPath(), "backend-" & Guid.NewGuid.ToString("N"))
         start = Process.Start(psi)
         Dim line As String
@@ -60,6 +61,21 @@ Public Class StartFixture
         Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return port
+    End Function
+
+    'A loopback address of its own whose port 80 is free, for the front end's stand-in (its URL carries no port).
+    Public Shared Function FreeAddress() As String
+        Dim rnd As New Random()
+        Do
+            Dim addr As New IPAddress({127, CByte(rnd.Next(1, 255)), CByte(rnd.Next(0, 256)), CByte(rnd.Next(2, 255))})
+            Try
+                Dim l As New TcpListener(addr, 80)
+                l.Start()
+                l.Stop()
+                Return addr.ToString()
+            Catch ex As SocketException
+            End Try
+        Loop
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
