@@ -25,7 +25,7 @@ END
 GO
 
 -- Customers and their orders (key CRM_CHIAVETAB, owner domain CRM_DOMINIO, logical delete ELIMINATO). A saved new
--- customer is first inserted with its key alone, so its domain may be null.
+-- customer or order is first inserted with its key alone, so its domain may be null.
 CREATE TABLE MXCLIENTI (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
     CRM_DOMINIO int NULL,
@@ -40,7 +40,7 @@ GO
 
 CREATE TABLE MXORDINI (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
-    CRM_DOMINIO int NOT NULL,
+    CRM_DOMINIO int NULL,
     CLIENTE nvarchar(50) NULL,
     DESCRIZIONE nvarchar(255) NULL,
     ELIMINATO int NOT NULL DEFAULT 0,

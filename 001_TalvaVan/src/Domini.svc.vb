@@ -300,7 +300,7 @@ Partial Public Class WcfUXManager
                 filtroRicerche = ""
             End If
 
-            strFromXmlFile = strFromXmlFile.Replace("{QFILTROGRIGLIA}", FiltroGriglia.ToString())
+            strFromXmlFile = strFromXmlFile.Replace("{QFILTROGRIGLIA}", FiltroGriglia.ToString().Replace("'", "''"))
             strFromXmlFile = strFromXmlFile.Replace("{@FILTRORICERCHE}", filtroRicerche.ToString().Replace("'", "''"))
             Dim p_Sql As String = myFromParser.getSqlFromString(strFromXmlFile, Nothing, Nothing, Nothing, strFilterApplication.Replace("#%#False", "").Replace("#%#True", "").Replace("'", "''"))
             Dim ds As DataSet = MyUtil.getDataSet(CommandType.Text, p_Sql, "XML", "GeneraLista.aspx.vb R.245", "WCF", "")

@@ -82,7 +82,7 @@ Partial Public Class WcfUXManager
 
 
         If Not campo.Contains("[") Then
-            Dim dr1 = wsAttributi.getAllAttributiByAmbito(ambito, False).AsEnumerable.First(Function(r) r("FieldFullName") = campo)
+            Dim dr1 = wsAttributi.getAllAttributiByAmbito(ambito, False).AsEnumerable.First(Function(r) r("fieldName").Replace("[", "").Replace("]", "") = campo)
             campo = CType(dr1("fieldName"), String)
         End If
         campo = campo.TrimEnd("]"c).TrimStart("["c)
@@ -107,11 +107,11 @@ Partial Public Class WcfUXManager
                         dsLetto.ReadXml(xmlpath)
                         Dim lstCodicitab = dsLetto.Tables("XML").AsEnumerable().Select(Function(p) p.Field(Of String)("CRM_CHIAVETAB")).ToList()
                         Dim dsLista = objWcf.GetDatiByFieldsDataSet(UserSID, ambito, New List(Of String) From {tabella & ".CRM_CHIAVETAB", campo}, "", 0, 0, "", False, "it-IT")
-                        lstIdRec = dsLista.Tables(0).AsEnumerable().Where(Function(pp) lstCodicitab.Contains(pp(tabella & ".CRM_CHIAVETAB"))) _
-                            .Select(Function(p) p.Field(Of String)(campo)).ToList()
+                        lstIdRec.AddRange(dsLista.Tables(0).AsEnumerable().Where(Function(pp) lstCodicitab.Contains(pp(tabella & ".CRM_CHIAVETAB"))) _
+                            .Select(Function(p) p.Field(Of String)(campo)))
                     Case 1
                         Dim dsListaFiltro = objWcf.GetDatiByFieldsDataSet(UserSID, ambito, New List(Of String) From {tabella & ".CRM_CHIAVETAB", campo}, dr.Field(Of String)("Filtro").TrimStart.Replace("#%#False", "").Replace("'", "''"), 0, 0, "", False, "it-IT")
-                        lstIdRec = dsListaFiltro.Tables(0).AsEnumerable().Select(Function(p) p.Field(Of String)(campo)).ToList()
+                        lstIdRec.AddRange(dsListaFiltro.Tables(0).AsEnumerable().Select(Function(p) p.Field(Of String)(campo)))
                 End Select
             Next
         End If

@@ -79,10 +79,6 @@ Partial Public Class WcfUXManager
             End If
             If Not MyUtil.ExecuteSQLCommand(Query, "ScriviMail.ascx.vb R.177", "UX", CommandType.Text, "") Then
                 Return "Errore durante la schedulazione della newsletter!"
-            Else
-                If sIdBozza = "NULL" Then
-                    LstAllegati.Clear()
-                End If
             End If
 
             Dim linktext As String

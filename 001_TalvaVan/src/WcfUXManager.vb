@@ -37,8 +37,8 @@ Partial Public Class WcfUXManager
                 Dim k() As String = p.Split("|")
                 Dim idGrid As Decimal = k(0)
 
-                rowGriglia = (From m In tbAttributi Where m("Id1") = idGrid).FirstOrDefault
-                rowAttributi = (From m In tbAttributi Where m("Id1") = idGrid).FirstOrDefault
+                rowGriglia = (From m In tbAttributi Where m("ID") = idGrid).FirstOrDefault
+                rowAttributi = (From m In tbAttributi Where m("ID") = idGrid).FirstOrDefault
 
                 nomeCampo = rowGriglia("fieldName").ToString.Replace("[", "").Replace("]", "")
                 If dtAmbito.Rows(0)("Misto") = 1 Then

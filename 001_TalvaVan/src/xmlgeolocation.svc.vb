@@ -64,7 +64,7 @@ Public Class WcfGeoLocation
         MyUtil.ConnectionString = GridSettings.DataConnOBJ
         MyUtil.DataBase = GridSettings.dbTypeData
         Dim sql As String = "SELECT CRM_CHIAVETAB, Tipo FROM OBJ_GEOAROUNDME WHERE Ambito = '" & Replace(ambito, "'", "''") & "' AND " &
-                            "COORDINATE.STDistance(geography::STPointFromText('POINT(" & myLat.ToString.Replace(",", ".") & " " & myLng.ToString.Replace(",", ".") & ")', 4326))/1000<" & range.ToString
+                            "COORDINATE.STDistance(geography::STPointFromText('POINT(" & myLng.ToString.Replace(",", ".") & " " & myLat.ToString.Replace(",", ".") & ")', 4326))/1000<" & range.ToString
         Dim dt As DataTable = MyUtil.getDataTable(CommandType.Text, sql, "dtDati", "AroundMe.vb r23", "", "")
         Dim Xml As New XDocument
         Xml.Declaration = New XDeclaration("1.0", "UTF-8", "yes")
@@ -114,7 +114,7 @@ Public Class WcfGeoLocation
                                        ByVal Chiave As String, Type As String) As DataTable Implements IWcfGeoLocation.GetCoordinate
         MyUtil.ConnectionString = GridSettings.DataConnOBJ
         MyUtil.DataBase = GridSettings.dbTypeData
-        Dim sql As String = "SELECT Coordinate.Lat AS Lon, Coordinate.Long AS Lat FROM OBJ_GEOAROUNDME" &
+        Dim sql As String = "SELECT Coordinate.Lat AS Lat, Coordinate.Long AS Lon FROM OBJ_GEOAROUNDME" &
         " WHERE AMBITO = '" & Replace(ambito, "'", "''") & "' AND CRM_CHIAVETAB = '" & Replace(Chiave, "'", "''") & "' AND Tipo = '" & Replace(Type, "'", "''") & "'"
 
         Dim dt As DataTable = MyUtil.getDataTable(CommandType.Text, sql, "dtCoord", "AroundMe.vb r76", "", "")

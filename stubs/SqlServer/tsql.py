@@ -975,6 +975,7 @@ class Rewriter(object):
         toks = self.basic(list(toks))
         toks = self.geography(toks)
         toks = self.functions(toks)
+        toks = self.dates(toks)
         toks = self.tops(toks)
         toks = self.concat(toks)
         return self.nocase(toks)
@@ -1199,6 +1200,38 @@ class Rewriter(object):
             i += 1
         return out
 
+    # a text literal compared with a datetime is read as a datetime, as SQL Server converts it ('2024-3-5 9:7:0' too)
+    def dates(self, toks):
+        for i, t in enumerate(toks):
+            if t.kind != "str":
+                continue
+            other = None
+            if i >= 2 and is_op(toks[i - 1], *COMPARISONS):
+                s = operand_start(toks, i - 2)
+                other = toks[s:i - 1] if s is not None else None
+            if not other and i + 2 < len(toks) and is_op(toks[i + 1], *COMPARISONS):
+                e = operand_end(toks, i + 2)
+                other = toks[i + 2:e] if e is not None else None
+            if other and self.is_datetime(other):
+                try:
+                    toks[i] = Tok("str", fmt_dt(parse_dt(t.text)))
+                except ValueError:
+                    pass
+        return toks
+
+    def is_datetime(self, toks):
+        if all(x.kind in ("id", "qid") or is_op(x, ".") for x in toks):
+            return sql_kind(self.session.schema.decl(bare_name(toks[-1]), self.tables)) == ("datetime",)
+        if is_op(toks[0], "(") and match_paren(toks, 0) == len(toks) - 1:
+            return self.is_datetime(toks[1:-1])
+        if toks[0].kind == "id" and len(toks) > 2 and is_op(toks[1], "("):
+            name = toks[0].text.lower()
+            if name in ("getdate", "dateadd"):
+                return True
+            if name in ("ifnull", "coalesce"):
+                return any(a and self.is_datetime(a) for a in split_commas(toks[2:-1]))
+        return False
+
     # TOP n -> LIMIT n
     def tops(self, toks):
         i = 0
@@ -1361,6 +1394,8 @@ def operand_end(toks, i):
         return k + 1
     return None
 
+
+COMPARISONS = ("=", "<>", "!=", "<", ">", "<=", ">=")
 
 SQL_WORDS = ("SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "ON", "AS", "THEN", "ELSE", "WHEN", "CASE", "END",
              "IN", "IS", "NULL", "LIKE", "BETWEEN", "SET", "VALUES", "BY", "ORDER", "GROUP", "HAVING", "EXISTS",

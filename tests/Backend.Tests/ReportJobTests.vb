@@ -117,11 +117,10 @@ Public Class ReportJobTests
         Assert.Equal("'4001','4002'|NEGOZIO,NEGOZIO", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(45.46, 9.19, 10)))
         Assert.Equal("'4001','4002','4003'|NEGOZIO,NEGOZIO,NEGOZIO", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(45.46, 9.19, 500)))
         Assert.Equal("0|X", Result("xmlgeolocation", "GetResultsInRangeNoXml", Around(44.4, 8.9, 10)))
-        Dim xml As String = Latin1(CType(Result("xmlgeolocation", "GetResultsInRange", Around(45.46, 9.19, 10000)), Object()).Select(Function(b) CByte(b)))
-        Assert.Equal("<CHIAVI Elenco=""'4001','4002','4003'"" />", xml)
-        'the columns are named as the query aliases them: Lon holds the latitude
+        Dim xml As String = Latin1(CType(Result("xmlgeolocation", "GetResultsInRange", Around(45.46, 9.19, 10)), Object()).Select(Function(b) CByte(b)))
+        Assert.Equal("<CHIAVI Elenco=""'4001','4002'"" />", xml)
         Dim coord As String = CStr(Result("xmlgeolocation", "GetCoordinate", "{""UserSID"":""" & Sid & """,""ambito"":""PUNTIVENDITA"",""Chiave"":""4001"",""Type"":""NEGOZIO""}"))
-        Assert.Contains("<Lon>45.4641</Lon><Lat>9.1919</Lat>", coord)
+        Assert.Contains("<Lat>45.4641</Lat><Lon>9.1919</Lon>", coord)
         'markers of the scope's records of the caller's domain (4004 is of domain 2), then only those in range
         Dim map = Function(lat As Double, lng As Double) "{""UserSID"":""" & Sid & """,""Ambito"":""PUNTIVENDITA"",""IdSearches"":[],""Filtro"":"""",""Lat"":" & lat & ",""Lng"":" & lng & ",""Range"":10}"
         Dim all As String = CStr(Result("xmlgeolocation", "GetMapXmlData", map(0, 0)))
