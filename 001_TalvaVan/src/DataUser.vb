@@ -1,4 +1,4 @@
-' Own code: the scheduler user that WcfSchedulerManager.GetUser sends, read from ANA_USERS.
+' The scheduler user that WcfSchedulerManager.GetUser sends, read from ANA_USERS.
 Imports System.Runtime.Serialization
 
 Namespace Global.SchedulerCore.Core.User

@@ -1,4 +1,4 @@
-' Own code: the SQL literal helper that [global].getNowCondition (behaviourAttribute.vb) uses.
+' The SQL literal helper that [global].getNowCondition (behaviourAttribute.vb) uses.
 Module WQ
     ''' <summary>
     ''' A date as a quoted SQL literal, 'yyyy-MM-dd HH:mm:ss'.

@@ -118,9 +118,6 @@ Partial Public Class WcfUXManager
         Public Property codModulo As String
         Public Property codVisualizzazione As String
         Public Property posizioneColonna As String
-        ''' <summary>
-        ''' A required column (OBBLIGATORIA = 'S'); GetDatiVista leaves these out of CampiDisponibili.
-        ''' </summary>
         Public Property Obbligatoria As Boolean
     End Class
     Partial Private Class DrakeVisualizzazione

@@ -1,11 +1,9 @@
-' Own code: the members of WcfUXManager that its grid-view operations (WcfUXManager.2.vb,
-' WcfUXManager.9.svc.vb) use and the first commit does not hold.
+' The members of WcfUXManager that its grid-view operations (WcfUXManager.2.vb,
+' WcfUXManager.9.svc.vb) use.
 Partial Public Class WcfUXManager
 
     ''' <summary>
-    ''' The reader of the UX grid tables on this service's settings. A new one at each use: the readers
-    ''' of GetDatiVista run at the same time on pool threads, where no HttpContext is left to read the
-    ''' settings from.
+    ''' The reader of the UX grid tables on this service's settings.
     ''' </summary>
     Private ReadOnly Property Drake As Drake
         Get
@@ -13,9 +11,6 @@ Partial Public Class WcfUXManager
         End Get
     End Property
 
-    ''' <summary>
-    ''' Deletes the access profile (TabGriglieACL row) itself; DeleteDettaglioACL then deletes its columns.
-    ''' </summary>
     Private Function DeleteRecord(IdACL As String) As Boolean
         Return MyUtil.InsertUpdateDelete(CommandType.Text, "DELETE FROM TabGriglieACL WHERE id = @id", "", "WcfUXManager - DeleteRecord", IdACL)
     End Function

@@ -45,7 +45,7 @@ Partial Public Class WcfUtil
             DtAmbito = MyUtil.getDataTable(CommandType.Text, Str, "DtAmbito", "WcfUtil.svc.vb r534", "", "")
 
             ' If no grid has this MenuGriglia, Rows(0) throws and the Catch below returns Nothing,
-            ' the same result as "no views". Text, so the + below joins strings.
+            ' the same result as "no views".
             Dim idGriglia = DtAmbito.Rows(0)("Id").ToString
 
             Dim CategoriaSql As String = "'" & Replace(Categoria, "'", "''") & "'"
@@ -58,8 +58,6 @@ Partial Public Class WcfUtil
             Str &= "CASE WHEN Proprietario = 3 THEN CRM_UTENTI.USER_NOME + ' ' + CRM_UTENTI.USER_COGNOME ELSE '' END AS NomeUtente, "
             Str &= "CASE WHEN Proprietario = 3 THEN CRM_DOMINI.DOMINIO_DESCRIZ ELSE '' END AS DOMINIO_DESCRIZ, TabGriglieACL.grFiltro "
 
-            ' This join matches only rows whose utenti is exactly one user's id in pipes (the owner
-            ' of a private view). For any other row the CRM_UTENTI and CRM_DOMINI columns are NULL.
             Str &= "FROM TabGriglieACL LEFT OUTER JOIN CRM_UTENTI ON TabGriglieACL.utenti = '|' + CAST(CRM_UTENTI.USER_ID AS VARCHAR) + '|' LEFT OUTER JOIN "
             Str &= "CRM_DOMINI ON CRM_UTENTI.USER_DOMINIO = CRM_DOMINI.DOMINIO_ID LEFT OUTER JOIN "
             Str &= "TabGriglieUtentiDefault ON TabGriglieUtentiDefault.IdUtente = CAST(" & cntrUs.USER_ID.ToString() & " AS VARCHAR) AND TabGriglieACL.idGriglia = TabGriglieUtentiDefault.IdGriglia AND "

@@ -1,5 +1,5 @@
-' Own code: the members of WcfUtil that its grid-view helpers (WcfUtil.6.svc.vb) and its loader classes
-' (WcfUtil.7/.8.svc.vb) use and the first commit does not hold.
+' The members of WcfUtil that its grid-view helpers (WcfUtil.6.svc.vb) and its loader classes
+' (WcfUtil.7/.8.svc.vb) use.
 Partial Public Class WcfUtil
 
     ''' <summary>
@@ -8,8 +8,7 @@ Partial Public Class WcfUtil
     Private errori As String
 
     ''' <summary>
-    ''' The stored-procedure data layer on this service's settings. A new one at each use: the helpers
-    ''' run at the same time on pool threads, where no HttpContext is left to read the settings from.
+    ''' The stored-procedure data layer on this service's settings.
     ''' </summary>
     Private ReadOnly Property DBDataset As DBDataset
         Get

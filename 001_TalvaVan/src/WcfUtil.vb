@@ -98,9 +98,6 @@ Partial Public Class WcfUtil
         Property hdrText As String
         Property colType As String
         Property dataTableTpl As String
-        ''' <summary>
-        ''' Never Nothing on a new column: GetColonneDisponibili sets filter.pattern straight away.
-        ''' </summary>
         Property filter As New DrakeFilter
     End Class
 

@@ -1,4 +1,4 @@
-' Own code: the report factory WcfReportManager calls as WebReportPrint.Reports.Printing. It builds a
+' The report factory WcfReportManager calls as WebReportPrint.Reports.Printing. It builds a
 ' Crystal Reports ReportDocument (stubs/CrystalDecisions stands in for the runtime) from the report's
 ' definition rows (vCMS_TabReports/vmCMS_TabReports) and the data, ready for Export().
 Imports System.IO

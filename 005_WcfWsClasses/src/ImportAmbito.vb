@@ -276,7 +276,6 @@ Public Class ImportAmbito
 
                     crow = 2
                     _tot = oSheet.Dimension.End.Row - 2
-                    'i dati partono dalla riga 3 (la riga 2 contiene le intestazioni)
                     For idx As Integer = 2 To oSheet.Dimension.End.Row - 1
                         'valorizzo la relazione per la linea in questione
                         crow = 3

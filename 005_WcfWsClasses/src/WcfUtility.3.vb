@@ -298,8 +298,6 @@ Partial Public Class WcfUtility
         Return dt
     End Function
 
-    'GetDataDrp con i parametri dati, la tabella nominata come il campo (SetDrpTextAndValue la cerca così).
-    'Gira in parallelo con le altre tendine: un WcfUtility proprio (e la sua connessione) dalle impostazioni date.
     Public Function GetTabDataDrp(codice As String, table As String, idAttr As Decimal, autoGen As Integer, inLingua As Integer, codLingua As String, Ambito As String, SessionSt As HttpSessionState, fieldname As String, GridSettings As General.ParamGriglie) As DataTable
         Dim dt As DataTable = New WcfUtility(GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL).GetDataDrp(codice, table, idAttr, autoGen, inLingua, codLingua, Ambito, SessionSt)
         If dt Is Nothing Then Return Nothing

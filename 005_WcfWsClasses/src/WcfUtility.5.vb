@@ -75,7 +75,6 @@ Partial Public Class WcfUtility
                 CampiAmbito = CType(chAttr.Item, DataTable)
             Else
                 CampiAmbito = wsAttributi.getAttributiByAmbito(ambito, "1,4", False)
-                ' GetFieldsStringFromList finds the fields by CodColonna (MODELLOCOLONNA with a language): the fieldName without brackets.
                 CampiAmbito.Columns.Add("CodColonna", GetType(String), "SUBSTRING(fieldName, 2, LEN(fieldName) - 2)")
                 CampiAmbito.Columns.Add("MODELLOCOLONNA", GetType(String), "CodColonna")
                 CacheManager.SetCacheItem(ambito, "CampiAmbito", New CacheItem(CampiAmbito, Now.AddMinutes(30)))

@@ -80,7 +80,6 @@ Partial Public Class WcfUtility
             ' while the cache entry lives 30 minutes.
             Dim ssc As New System.Web.SessionState.HttpSessionStateContainer(sim.CreateSessionID(_httpContext), New System.Web.SessionState.SessionStateItemCollection(), New System.Web.HttpStaticObjectsCollection(), 10, True, System.Web.HttpCookieMode.UseCookies, System.Web.SessionState.SessionStateMode.SQLServer, False)
 
-            ' Attaching the container to the built context gives it a usable Session.
             SessionStateUtility.AddHttpSessionStateToContext(_httpContext, ssc)
             'lo caccio in cache senza dipendenze perchè poi lo aggiorno
             CacheManager.SetCacheItem("HttpContext", "Cxt_" & UserSid, New CacheItem(_httpContext, Now.AddMinutes(30)))
@@ -194,7 +193,6 @@ Partial Public Class WcfUtility
         mySession("UserSpecialAuth") = user.USER_SPECIAL_AUTH.ToString()
 
         Dim sDomini As String
-        ' As in the other overload, IPAddress is left unset outside a WCF operation.
         Dim context As OperationContext = OperationContext.Current
         If context IsNot Nothing Then
             Dim props As MessageProperties = context.IncomingMessageProperties

@@ -56,7 +56,6 @@ Public Class WebSocketManager
             Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
             hubConnection.Stop()
         Catch ex As Exception
-            ' Nothing awaits an Async Sub: an error escaping it would end the web process.
         End Try
 
     End Sub

@@ -27,7 +27,6 @@ Public Class Parameters
     Public Function SendMessageToUser(senderSid As String, recipients As String, message As String, type As Integer) As List(Of String)
         Dim Hub As New Wcf_WsClasses.WebSocketManager(New General.ParamGriglie(_cliente, _server, _url))
         Dim Dest As String = If(String.IsNullOrEmpty(recipients), Nothing, recipients)
-        ' Run on the thread pool so the hub client's awaits never wait for the caller's context.
         Return Task.Run(Function() Hub.SendHubMessage(senderSid, message, type, Dest)).GetAwaiter().GetResult()
     End Function
 End Class
