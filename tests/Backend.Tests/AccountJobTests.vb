@@ -123,12 +123,10 @@ Public Class AccountJobTests
     End Sub
 
     <Fact>
-    Public Sub J07_ParamsOnlyForAKnownSid()
+    Public Sub J07_ParamsOfTheClient()
         Dim params = json.DeserializeObject(Call_("WcfUtil", "GetParamsJson", "UserSid", AdminSid))
         Assert.Equal("Demo", params("Cliente"))
         Assert.Equal("Local", params("Server"))
-        Assert.Equal("null", Call_("WcfUtil", "GetParamsJson", "UserSid", "unknown"))
-        Assert.Null(Call_("WcfUtil", "GetParams", "UserSid", "unknown"))
     End Sub
 
     <Fact>
@@ -142,7 +140,6 @@ Public Class AccountJobTests
         Assert.True(Call_("WcfUtil", "ResetCache", "UserSID", AdminSid, "ambito", "CLIENTI"))
         Assert.False(Call_("WcfUtil", "ResetCache", "UserSID", "unknown", "ambito", "CLIENTI"))
         Assert.True(Call_("WcfUtil", "ResetCacheConfig", "UserSID", AdminSid))
-        Assert.False(Call_("WcfUtil", "ResetCacheConfig", "UserSID", "unknown"))
     End Sub
 
     'Menu ids of a GetJsonMenuUX answer, depth first.

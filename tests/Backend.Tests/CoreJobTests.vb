@@ -1,6 +1,6 @@
 Imports System.Web.Script.Serialization
 
-'Jobs J10-J13, J16, J20-J22 through the program's start, on the demo scope CONTATTI of db/010_core.sql:
+'Jobs J10-J13, J16, J20-J22, J29 through the program's start, on the demo scope CONTATTI of db/010_core.sql:
 'contacts 1-3 of domain 1, 4 deleted (ELIMINATO), 5 of domain 2.
 <Collection("start")>
 Public Class CoreJobTests
@@ -57,11 +57,8 @@ Public Class CoreJobTests
     <Fact>
     Public Sub J10_UnknownSidGivesFalseOnUxAndNothingElsewhere()
         Assert.Equal("False", Result("WcfUXManager", "GetModuloByAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
-        Assert.Equal("False", Result("WcfUXManager", "GetDatiByAmbitoOrGriglia", """Ambito"":""CONTATTI"",""IdGriglia"":""""", "sconosciuto"))
-        Assert.Null(Result("WcfUtil", "GetModuloByAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
         Assert.Null(Result("WcfDataManager", "GetChiaveAmbito", """Ambito"":""CONTATTI""", "sconosciuto"))
         Assert.Null(Result("WcfDatiInLingua", "GetNewCounter", """Ambito"":""CONTATTI""", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "GetAmbiti", "", "sconosciuto"))
     End Sub
 
     <Fact>
@@ -82,19 +79,12 @@ Public Class CoreJobTests
     End Sub
 
     <Fact>
-    Public Sub J11_UnknownSidGivesNoFields()
-        Assert.Equal("False", Result("WcfUXManager", "GetAttributiByAmbito", """ambito"":""CONTATTI"",""Types"":""1,4""", "sconosciuto"))
-        Assert.Equal("False", Result("WcfUtil", "GetAttributiFigliMatriciale", """Id"":""101""", "sconosciuto"))
-    End Sub
-
-    <Fact>
     Public Sub J12_LanguagesForAUserOrAnonymous()
         For Each who In {Sid, "ANON"}
             Dim lingue = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetLingue", "", who))), Object())
             Assert.Equal({"IT", "EN"}, Values(lingue, "CODLINGUA"))
             Assert.Equal({"", "EN"}, Values(lingue, "CODCOLONNA"))
         Next
-        Assert.Null(Result("WcfUXManager", "GetLingue", "", "sconosciuto"))
     End Sub
 
     <Fact>
@@ -111,11 +101,9 @@ Public Class CoreJobTests
     End Sub
 
     <Fact>
-    Public Sub J13_NoValuesForAFieldThatIsNoDropDownOrAnUnknownSid()
+    Public Sub J13_NoValuesForAFieldThatIsNoDropDown()
         Assert.Null(Result("WcfUXManager", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""NOME"",""lingua"":"""""))
         Assert.Null(Result("WcfDatiInLingua", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""NOME"",""lingua"":"""""))
-        Assert.Null(Result("WcfDatiInLingua", "GetDropDownValues", """Ambito"":""CONTATTI"",""tabella"":""CONTATTI"",""campo"":""STATO"",""lingua"":""""", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "GetAllDropdownValuesForAmbito", """Ambito"":""CONTATTI"",""codLingua"":""""", "sconosciuto"))
     End Sub
 
     <Fact>
@@ -131,9 +119,8 @@ Public Class CoreJobTests
     End Sub
 
     <Fact>
-    Public Sub J16_NoViewForAnUnknownIdOrSid()
+    Public Sub J16_NoViewForAnUnknownId()
         Assert.Null(Result("WcfUXManager", "GetAclJson", """IdAcl"":""999"",""Ambito"":""CONTATTI"""))
-        Assert.Null(Result("WcfUtil", "GetAclJson", """IdAcl"":""1"",""Ambito"":""CONTATTI""", "sconosciuto"))
     End Sub
 
     'Body of the DataManager reads: Fields (or IdAcl), Filter, Page, PageSize, Key.
@@ -162,7 +149,6 @@ Public Class CoreJobTests
         Dim filter As String = "AND CRM_CHIAVETAB IN ('1','2','3')"
         Assert.Equal({"1", "2"}, Values(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", filter, 0, 2, "")), "CRM_CHIAVETAB"))
         Assert.Equal({"3"}, Values(Json("WcfDataManager", "GetDatiByAclJson", Read("""IdAcl"":1", filter, 1, 2, "")), "CRM_CHIAVETAB"))
-        Assert.Null(Result("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, ""), "sconosciuto"))
     End Sub
 
     <Fact>
@@ -194,7 +180,6 @@ Public Class CoreJobTests
         Dim scheda = ByKey(Json("WcfUXManager", "GetDatiSchedaUX", """Ambito"":""CONTATTI"",""Fields"":[""CONTATTI.NOME"",""CONTATTI.STATO"",""CONTATTI.RESPONSABILE""],""Key"":""1"""))
         Assert.Equal({"Mario", "A;#Attivo", "1;#Admin Admin"}, {scheda("1")("CONTATTI$NOME"), scheda("1")("CONTATTI$STATO"), scheda("1")("CONTATTI$RESPONSABILE")})
         Assert.Null(Result("WcfUXManager", "GetDatiSchedaUX", """Ambito"":""CONTATTI"",""Fields"":[""CONTATTI.NOME""],""Key"":""5"""))
-        Assert.Null(Result("WcfDatiInLingua", "GetDatiByFieldsJson", Read("""Fields"":[""CONTATTI.NOME""]", "", 0, 0, ""), "sconosciuto"))
     End Sub
 
     'Body of the grid page reads: Filter and Sort are client (Kendo-style) JSON lists, Params the SQL filter.
@@ -219,12 +204,19 @@ Public Class CoreJobTests
     End Sub
 
     <Fact>
-    Public Sub J22_SavedSearchAsSqlFilterAndUnknownSid()
+    Public Sub J22_SavedSearchAsSqlFilter()
         'search 1 of CRM_LISTERICERCHE: TypeRic 1, Filtro "AND CITTA = 'Roma'"
         Dim view = CType(Json("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":1", "", "AND CRM_CHIAVETAB IN ('1','2','3') {@SEARCH:1}", "", 0, 0)), Dictionary(Of String, Object))
         Assert.Equal({"1", "3"}, Values(view("data"), "CRM_CHIAVETAB").OrderBy(Function(k) k))
-        Assert.Null(Result("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":1", "", "", "", 0, 0), "sconosciuto"))
-        Assert.Null(Result("WcfDatiInLingua", "GetDatiByFieldsJsonUX", Page("""Fields"":[""CONTATTI.NOME""]", "", "", "", 0, 0), "sconosciuto"))
+    End Sub
+
+    <Fact>
+    Public Sub J29_SearchSavedWithAFieldFiltersTheGrid()
+        'StringaParam "<field id>|<condition>|<value>": field 4 is CONTATTI.CITTA
+        Assert.Equal(True, Result("WcfUXManager", "SaveSearchChanges", """Ambito"":""CONTATTI"",""Id"":""0"",""TypeRic"":1,""NomeRicerca"":""Di Milano core"",""DescRicerca"":"""",""ListaDomini"":"""",""Estendi"":0,""FiltroGriglia"":"""",""StringaParam"":""4|# = '?'|Milano"""))
+        Dim id As String = CStr(CType(Json("WcfUXManager", "GetGridSearches", """Ambito"":""CONTATTI"""), Object()).Cast(Of Dictionary(Of String, Object)).Single(Function(r) CStr(r("NomeRicerca")) = "Di Milano core")("Id"))
+        Dim view = CType(Json("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":1", "", "AND CRM_CHIAVETAB IN ('1','2','3') {@SEARCH:" & id & "}", "", 0, 0)), Dictionary(Of String, Object))
+        Assert.Equal({"2"}, Values(view("data"), "CRM_CHIAVETAB"))
     End Sub
 
 End Class

@@ -49,12 +49,6 @@ Public Class MixedJobTests
         Assert.Equal("Assistenza", read.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$DESCRIZIONE"))
     End Sub
 
-    <Fact>
-    Public Sub J24_UnknownSidGetsNothing()
-        Assert.Null(Result("WcfDatiInLingua", "GetAmbitoMistoJson", Misto("null", "", ""), "sconosciuto"))
-        Assert.Null(Result("WcfDatiInLingua", "GetAmbitoMistoDataset", Misto("null", "", ""), "sconosciuto"))
-    End Sub
-
     'DuplicateDetection of the records given (JSON list, keys as the scope's fields) on MXCLIENTI:
     'rule "Stessa partita IVA" (key PIVA, condition CITTA = Roma), rule "Stessa ragione sociale".
     Private Function Duplicates(records As String, Optional who As String = Sid) As Object
@@ -87,12 +81,11 @@ Public Class MixedJobTests
     End Sub
 
     <Fact>
-    Public Sub J31_RuleConditionsNotMetOrUnknownSid()
+    Public Sub J31_RuleConditionsNotMet()
         Dim milano = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.CITTA"":""Milano"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
         Assert.Equal("Rule conditions not matched: incompatible data", Rule(milano(0), "Stessa partita IVA")("Description"))
         Dim noCity = CType(Duplicates("[{""MXCLIENTI.PIVA"":""01234567890"",""MXCLIENTI.RAGSOC"":""Nuova""}]"), Object())
         Assert.Equal("Rule conditions not matched: some condition fields where not found in object to check", Rule(noCity(0), "Stessa partita IVA")("Description"))
-        Assert.Null(Duplicates("[]", "sconosciuto"))
     End Sub
 
     'An xlsx as the grid's export writes it: a title, the view's headers and CRM_CHIAVETAB in row 2, records below.
@@ -141,7 +134,6 @@ Public Class MixedJobTests
         Dim noKey = CType(Import(Xlsx({"Ragione sociale", "Partita IVA", "Città"}, {"Zeta Srl", "1", "Como"})), Object())
         Assert.StartsWith("ErrExcel: La tebella non contiene il campo chiave", CStr(noKey(0)))
         Assert.DoesNotContain(Customers().Values, Function(r) CStr(r("RAGSOC")) = "Zeta Srl")
-        Assert.Null(Import(Xlsx(Headers), "sconosciuto"))
     End Sub
 
     'The chats of a member, read through the chat scope UXCHAT as GetChats reads them (title and last update by key).

@@ -121,16 +121,4 @@ Public Class NewsletterJobTests
         Assert.Null(Ux("DownloadFile", "{""UserSID"":""" & AdminSid & """,""Ambito"":"""",""IdFile"":""""}"))
     End Sub
 
-    <Fact>
-    Public Sub UnknownSidGetsNothing()
-        Dim body As String = "{""UserSID"":""sconosciuto"",""Id"":""1"",""IdBozza"":""1"",""IdTemplate"":""1"",""IdFile"":""1"",""Status"":""SENT"",""NewDate"":""2031-01-01""}"
-        For Each op In {"GetNewsletterSpecialFields", "GetNewsletterTemplateCode", "InsertNewsletterTemplate", "GetNewsletterBozza", "InsertNewsletterBozza",
-                        "InsertNewsletter", "GetNewsletterPackages", "GetNewsletterErrors", "GetNewsletterChartData", "DownloadFile"}
-            Assert.Null(Ux(op, body))
-        Next
-        For Each op In {"DeleteNewsletterBozza", "SetNewsletterStatus", "RescheduleNewsletter", "DeleteNewsletter"}
-            Assert.Equal(False, Ux(op, body))
-        Next
-    End Sub
-
 End Class

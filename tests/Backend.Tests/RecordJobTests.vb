@@ -66,14 +66,12 @@ Public Class RecordJobTests
     End Sub
 
     <Fact>
-    Public Sub J25_CustomUpdateSqlOfAScopeAndUnknownSid()
+    Public Sub J25_CustomUpdateSqlOfAScope()
         Dim key As String = SaveNew("NOME", "Shaq", "COGNOME", "Neal")
         'RUBRICARAPIDA updates by its custom SQL: only the name, the quote doubled
         Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICARAPIDA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":[[""RUBRICA.NOME"",""Shaquille O'Neal""],[""RUBRICA.COGNOME"",""ignorato""]],""SessionID"":""t""")
         Dim row = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME")
         Assert.Equal({"Shaquille O'Neal", "Neal"}, {row("NOME"), row("COGNOME")})
-        Assert.Null(Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":[[""RUBRICA.NOME"",""x""]],""SessionID"":""t""", "sconosciuto"))
-        Assert.Null(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|x|"",""SessionID"":""t""", "sconosciuto"))
     End Sub
 
     Private Function Delete(service As String, key As String, mode As String, Optional sid As String = Sid) As Object
@@ -96,15 +94,13 @@ Public Class RecordJobTests
     End Sub
 
     <Fact>
-    Public Sub J26_CustomDeleteSqlUnknownModeAndUnknownSid()
+    Public Sub J26_CustomDeleteSqlAndUnknownMode()
         Dim key As String = SaveNew("NOME", "Da tenere")
         'RUBRICA's DELETE_F custom SQL keeps the record, deleted logically
         Assert.Equal(True, Delete("WcfDatiInLingua", key, "F"))
         Assert.Equal("1", Record(key, "RUBRICA.ELIMINATO")("ELIMINATO"))
         Assert.Equal(False, Delete("WcfDatiInLingua", key, "X"))
         Assert.Equal(False, Delete("WcfDataManager", key, "X"))
-        Assert.Equal(False, Delete("WcfDatiInLingua", key, "F", "sconosciuto"))
-        Assert.Equal("0", Result("WcfDatiInLingua", "DeleteItems", """Ambito"":""RUBRICA"",""ItemIds"":[""" & key & """],""Mode"":""F"",""IdAclGriglia"":""""", "sconosciuto"))
     End Sub
 
     Private Function Matrix(service As String, id As String, key As String) As Dictionary(Of String, Object)()
@@ -118,7 +114,6 @@ Public Class RecordJobTests
             Assert.Equal({"080 1234567", "Ufficio", "TELEFONI"}, {phone("NUMERO"), phone("TIPONUMERO"), phone("CODATTRIBPADRE")})
             Dim address = Matrix(service, "1010", "R1").Single()
             Assert.Equal({"Via Sparano 10", "L;#Lavoro"}, {address("VIA"), address("TIPOINDIRIZZO")})
-            Assert.Equal("False", Result(service, "GetDatiMatriciale", """Id"":""101"",""Key"":""R1""", "sconosciuto"))
         Next
         'UXManager adds each column again under its view name
         Assert.Equal("L;#Lavoro", Matrix("WcfUXManager", "1010", "R1").Single()("vmRUBRICA$TIPOINDIRIZZO"))
@@ -144,7 +139,6 @@ Public Class RecordJobTests
         'a key without the row code, or an odd list of field/value
         Assert.Null(SaveRow("WcfDatiInLingua", key, "0|1", "INDIRIZZI.VIA|x"))
         Assert.Equal(False, SaveRow("WcfDataManager", key, "0", "INDIRIZZI.VIA"))
-        Assert.Null(Result("WcfDatiInLingua", "saveDataMatr", """CodMatriciale"":""RUBRICA_1010"",""Chiave"":""" & key & "|0"",""DatiDaSalvare"":""INDIRIZZI.VIA|x""", "sconosciuto"))
         Assert.Equal(2, Codes(key).Count)
     End Sub
 

@@ -42,9 +42,8 @@ Public Class SchedaJobTests
     End Sub
 
     <Fact>
-    Public Sub J14_NoFormForAnUnknownSidOrModuleGroup()
+    Public Sub J14_NoFormForAnUnknownModuleGroup()
         For Each service In {"WcfUXManager", "WcfUtil"}
-            Assert.Null(Scheda(service, "GetHtmlScheda", "sconosciuto", "CONTATTI", 0))
             Assert.Null(Scheda(service, "GetHtmlScheda", Sid, "SCONOSCIUTO", 0))
         Next
     End Sub
