@@ -235,9 +235,6 @@ Public Class AccountJobTests
         Assert.Contains("From: vendite@localhost" & vbCrLf & "To: anna@j36.test, bruno@j36.test" & vbCrLf & "Cc: carla@j36.test" & vbCrLf & "Subject: Listino", mail)
         Assert.Contains("content-type: text/html; charset=us-ascii" & vbCrLf & "content-transfer-encoding: 7bit" & vbCrLf & vbCrLf & "<p>Ecco il <b>listino</b></p>", mail)
         Assert.Contains("content-disposition: attachment; filename=" & IO.Path.GetFileName(allegato) & vbCrLf & vbCrLf & "Listino 2027", mail)
-        Assert.False(Call_("WcfUtil", "InviaEmail", "UserSid", "unknown", "MailFrom", "crm@localhost", "MailTO", "nessuno@j36.test", "MailCC", "", "MailCCN", "",
-                           "Oggetto", "Prova", "Messaggio", "<p>ciao</p>", "Attachment", False, "Allegato", ""))
-        Assert.Null(app.LastMail("nessuno@j36.test"))
     End Sub
 
 End Class

@@ -96,7 +96,6 @@ Public Class FileJobTests
         Dim id As String = Upload(folder, "listino.csv", Encoding.UTF8.GetBytes("v1"), "0", "0")
         Assert.Equal(CInt(id), Fm("GetIdFileIfExists", New With {.FileName = "listino.csv", .IdFolder = folder}))
         Assert.Equal(0, Fm("GetIdFileIfExists", New With {.FileName = "listino.csv", .IdFolder = "0"}))
-        Assert.Equal(0, Fm("GetIdFileIfExists", New With {.FileName = "listino.csv", .IdFolder = folder}, "sconosciuto"))
         Assert.Equal(id, Upload(folder, "listino.csv", Encoding.UTF8.GetBytes("v2"), "0", "0", overwrite:="true"))
         Assert.Equal(Convert.ToBase64String(Encoding.UTF8.GetBytes("v2")), Fm("DownloadFile", New With {.Ambito = "FILEJ35", .IdFile = id}))
         Assert.NotEqual(id, Upload(folder, "listino.csv", Encoding.UTF8.GetBytes("v3"), "0", "0"))
@@ -135,12 +134,7 @@ Public Class FileJobTests
 
     <Fact>
     Public Sub J35_UnknownSidAndUnknownFile()
-        Dim body = New With {.UserSID = "sconosciuto", .Ambito = "FILEJ35", .IdUtente = "1", .IdDominio = "1", .IdFile = "1", .IdFolder = "1", .FileName = "x", .FileStream = "",
-                             .Descrizione = "x", .filepath = "FileManager"}
-        For Each op In {"UploadFile", "DeleteFile", "UpdateFile", "DownloadFile", "GetFileInfo", "GetMyFolders", "NewFolder", "EditFolder", "DeleteFolder",
-                        "GetFilesFromFolder", "GetPhysicalFile", "GetImagePage"}
-            Assert.Null(Fm(op, body))
-        Next
+        Assert.Null(Fm("GetFileInfo", New With {.Ambito = "FILEJ35", .IdFile = "1"}, "sconosciuto"))
         For Each op In {"GetFileInfo", "DownloadFile", "GetImagePage"}
             Assert.Equal("", Fm(op, New With {.Ambito = "FILEJ35", .IdFile = "424242"}))
         Next

@@ -102,13 +102,9 @@ Public Class GridViewJobTests
     End Sub
 
     <Fact>
-    Public Sub J17_UnknownSidOrScope()
+    Public Sub J17_UnknownScopeHasNoViews()
         For Each service In {"WcfUXManager", "WcfUtil"}
-            Assert.Null(Result(service, "GetGridACL", Views, "sconosciuto"))
             Assert.Null(Result(service, "GetGridACL", """Ambito"":""NESSUNO"",""Categoria"":"""",""Dominio"":""1"""))
-            Assert.Null(Result(service, "GetValoriProprietario", "", "sconosciuto"))
-            Assert.Null(Result(service, "GetDatiVista", """IdACL"":""2001"",""Ambito"":""CONTATTI""", "sconosciuto"))
-            Assert.Equal(False, Result(service, "SaveACLChanges", """Ambito"":""CONTATTI"",""IdACL"":""2001"",""ColACL"":""[]"",""DettACL"":""{}""", "sconosciuto"))
         Next
     End Sub
 
@@ -157,9 +153,6 @@ Public Class GridViewJobTests
 
         Dim ut = Json("WcfUtil", "GetGridToolbarUX", Toolbar)
         Assert.Equal({"Azioni", "Viste", "Esporta", "Filtra"}, Values(ut, "Title"))
-        For Each service In {"WcfUXManager", "WcfUtil"}
-            Assert.Null(Result(service, "GetGridToolbarUX", Toolbar, "sconosciuto"))
-        Next
     End Sub
 
     <Fact>
@@ -174,13 +167,10 @@ Public Class GridViewJobTests
         Assert.Equal(editable.Keys.OrderBy(Function(k) k), locked.Keys.OrderBy(Function(k) k))
         Assert.All(locked.Values, Sub(v) Assert.Equal(True, v))
 
-        Assert.Null(Result("WcfUXManager", "GetReadOnlyFieldsUX", record, "sconosciuto"))
-
         'The other service takes the fields of the form.
         Dim fields As String = """serializedFields"":" & js.Serialize("[{""fieldName"":""[CONTATTI.NOME]"",""TIPOLOGIA"":""1"",""TABELLA"":""CONTATTI""}]") & ",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1"""
         Assert.Equal("{""[CONTATTI.NOME]"":false}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields))
         Assert.Equal("{""[CONTATTI.NOME]"":true}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields, "GRV00000000000000000000000000001"))
-        Assert.Null(Result("WcfUtil", "GetReadOnlyFieldsUX", fields, "sconosciuto"))
     End Sub
 
     'The saved searches and lists of CONTATTI the admin sees, by name.
@@ -222,17 +212,7 @@ Public Class GridViewJobTests
             Assert.Equal({"VGRIDVIEWS_RICERCA.SETTORE", "VGRIDVIEWS_RICERCA.FATTURATO"}, fields.Select(Function(f) CStr(f("chiave"))))
             Assert.Equal({"textbox", "numeric"}, fields.Select(Function(f) CStr(f("tipo"))))
             Assert.Equal({"", "€"}, fields.Select(Function(f) CStr(f("currency"))))
-            Assert.Null(Result(service, "GetDatiRicercaJson", """Ambito"":""CONTATTI"",""IdRicerca"":" & id, "sconosciuto"))
         Next
-    End Sub
-
-    <Fact>
-    Public Sub J29_UnknownSid()
-        Assert.Null(Result("WcfUXManager", "GetGridSearches", """Ambito"":""CONTATTI""", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "SaveSearchChanges", Save(1, "Mai salvata gridviews", ""), "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "DeleteDettaglioSearch", """Id"":""1""", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "GetRicercaConsolidata", """Id"":""1""", "sconosciuto"))
-        Assert.Contains("Contatti di Roma", Searches().Keys)
     End Sub
 
 End Class

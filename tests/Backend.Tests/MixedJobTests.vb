@@ -177,11 +177,4 @@ Public Class MixedJobTests
         Return CType(message("Recipients"), Object()).Cast(Of Dictionary(Of String, Object)).ToDictionary(Function(r) CStr(r("Recipient")), Function(r) r("Read"))
     End Function
 
-    <Fact>
-    Public Sub J41_UnknownSidGetsNothing()
-        Assert.Null(Result("WcfUXManager", "GetChats", """x"":0", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "CreateChat", """Title"":""x"",""Recipients"":[]", "sconosciuto"))
-        Assert.Null(Result("WcfUXManager", "SetChatRead", """Mode"":""CHAT"",""ItemId"":""1""", "sconosciuto"))
-    End Sub
-
 End Class

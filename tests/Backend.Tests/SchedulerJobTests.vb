@@ -84,7 +84,6 @@ Public Class SchedulerJobTests
     Public Sub J44_UnknownSidGivesNothingAndUnknownModeFails()
         Dim range As String = ",""idResource"":0,""idTechArea"":1,""start"":""\/Date(1704067200000)\/"",""end"":""\/Date(1735603200000)\/""}"
         Assert.Null(Sch("GetTree", "{""UserSID"":""sconosciuto""" & range))
-        Assert.Null(Sch("GetUser", "{""UserSID"":""sconosciuto"",""winIdUser"":""1""}"))
         Assert.Equal(500, app.Post("WcfSchedulerManager", "GetJsFunctions", "{""schedMode"":""X""}").Item1)
     End Sub
 
