@@ -116,3 +116,12 @@ GO
 INSERT INTO crm_daticombo (ID_ATTRIBUTO, TIPOCONN, CONNECTION_STRING, TIPODB, [SQL], DOMINI) VALUES (15056, N'N', N'mongodb://127.0.0.1:$(MONGO_PORT)/crm', 0,
     N'{"TABELLA":"SEGNALAZIONI","TESTO":"_Titolo","VALORE":"CRM_CHIAVETAB","FILTRO":""}', N'*')
 GO
+
+-- The standard view of the reports' grid, which the grid read (GetDatiByAclJsonUX) takes with a saved search.
+SET IDENTITY_INSERT TabGriglieACL ON
+INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, Proprietario, CRM_DOMINIO)
+SELECT 1501, id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 0 FROM TabGriglie WHERE menugriglia = N'SEGNALAZIONI'
+SET IDENTITY_INSERT TabGriglieACL OFF
+GO
+INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (1501, N'vSEGNALAZIONI._Titolo', 1, N'Titolo', 200, N'', 1)
+GO

@@ -221,7 +221,8 @@ Partial Public Class WcfUXManager
 
         StringaParam = StringaParam.Trim("\")
 
-        Dim filtroRicerche As String = " AND " & RecoverSQLSearchAndGridValue(UserSID, Ambito, StringaParam)
+        Dim filtroRicerche As String = RecoverSQLSearchAndGridValue(UserSID, Ambito, StringaParam)
+        If Not filtroRicerche.StartsWith("&&") Then filtroRicerche = " AND " & filtroRicerche
 
         Dim idValue As Long
         If Not String.IsNullOrEmpty(Id) AndAlso Id <> "0" AndAlso Long.TryParse(Id, idValue) Then

@@ -196,7 +196,7 @@ Public Class WcfDataManager
         Dim strCache As String = UserSID & Ambito & IdAcl.ToString & SearchString & Page.ToString & PageSize.ToString & "GetDatiByAclFullTextJson"
 #End Region
         Dim listColonne() As String = wcfUtil.GetColonneByAcl(IdAcl)
-        Dim strFields As String = String.Join(",", listColonne).TrimEnd(",")
+        Dim strFields As String = String.Join(",", listColonne.Select(Function(c) c & " AS [" & c & "]")).TrimEnd(",")
 
         Dim JSON As String = GetDatiByFieldsFullTextJson(UserSID, Ambito, strFields, SearchString, Page, PageSize, useCache)
         Return JSON

@@ -154,7 +154,7 @@ Partial Public Class WcfUtility
                         For Each fieldMongo In Fields.Split(",")
                             fieldList2.Add(fieldMongo.Split(" ")(0))
                         Next
-                        Filter = sqlString.Split(vbCr)(2).Split(":")(1)
+                        Filter = sqlString.Split(vbCr)(2).Split(":".ToCharArray(), 2)(1)
                         Dim dtAttributi As DataTable = wsAttributi.getAttributiByAmbito(Ambito, "1,4", False)
                         Dim MongoClient As New MongoDrake.MongoConnector(ds.Tables("Griglia").Rows(0)("strconn").ToString(), SessoneAttiva("UserDom"), dtAttributi)
                         MongoClient.Trusts = SessoneAttiva("AllowDom")

@@ -46,7 +46,7 @@ def main():
     account = (a.user.encode(), a.password.encode())
 
     def authenticate(server, session, envelope, mechanism, auth_data):
-        return AuthResult(success=(auth_data.login, auth_data.password) == account)
+        return AuthResult(success=(auth_data.login, auth_data.password) == account, handled=False)
 
     smtp = Controller(Keep(a.dir), hostname="127.0.0.1", port=a.port, authenticator=authenticate,
                       auth_require_tls=False)

@@ -1251,6 +1251,10 @@ class Rewriter(object):
                     out.append(Tok("id", "ifnull"))
                     i += 1
                     continue
+                if u == "STRING_AGG":
+                    out.append(Tok("id", "group_concat"))
+                    i += 1
+                    continue
                 if u in ("LEFT", "RIGHT"):
                     out.append(Tok("id", "t_" + u.lower()))
                     i += 1

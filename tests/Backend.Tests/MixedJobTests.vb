@@ -150,6 +150,7 @@ Public Class MixedJobTests
         Dim chat = ChatsOf(member)(key)
         Assert.Equal({"Ordini Alfa", Sid}, {chat("vCMS_UXCHAT$_Title"), chat("vCMS_UXCHAT$_Owner")})
         Assert.True(ChatsOf(Sid).ContainsKey(key))
+        Assert.Equal({member, Sid}.OrderBy(Function(m) m), CType(ChatOf(key)("Members"), Object()).Cast(Of String).OrderBy(Function(m) m))
         Assert.Empty(ChatsOf("MEMBRO" & Guid.NewGuid.ToString("N")))
         'a message of the member Bruno to the admin updates the chat and goes with its recipients to the document store
         Dim bruno As String = "CHT00000000000000000000000000001"
@@ -167,10 +168,14 @@ Public Class MixedJobTests
         Assert.Equal(New Dictionary(Of String, Object) From {{Sid, True}, {bruno, True}}, ReadBy(MessageOf(key)))
     End Sub
 
-    'The one message of a chat of the admin as GetChats gives it.
-    Private Function MessageOf(chat As String) As Dictionary(Of String, Object)
+    'A chat of the admin as GetChats gives it, and its one message.
+    Private Function ChatOf(chat As String) As Dictionary(Of String, Object)
         Dim chats = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetChats", """x"":0"))), Object()).Cast(Of Dictionary(Of String, Object))
-        Return CType(CType(chats.Single(Function(c) CStr(c("Id")) = chat)("Messages"), Object()).Single(), Dictionary(Of String, Object))
+        Return chats.Single(Function(c) CStr(c("Id")) = chat)
+    End Function
+
+    Private Function MessageOf(chat As String) As Dictionary(Of String, Object)
+        Return CType(CType(ChatOf(chat)("Messages"), Object()).Single(), Dictionary(Of String, Object))
     End Function
 
     Private Shared Function ReadBy(message As Dictionary(Of String, Object)) As Dictionary(Of String, Object)

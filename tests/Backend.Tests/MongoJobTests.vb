@@ -82,12 +82,18 @@ Public Class MongoJobTests
     End Sub
 
     <Fact>
-    Public Sub J29_SavedSearchKeepsADocumentStoreFilter()
-        'StringaParam: field id|operator|value, "\" between conditions (_Stato 15054, _Priorita 15055)
-        Dim body As String = """Ambito"":""SEGNALAZIONI"",""Id"":""0"",""TypeRic"":1,""NomeRicerca"":""Urgenti aperte"",""DescRicerca"":"""",""ListaDomini"":"""",""Estendi"":0,""FiltroGriglia"":"""",""StringaParam"":""15054|# = ?|Aperta\\15055|# >= ?|3"""
+    Public Sub J29_SavedSearchOfTheDocumentStoreUsedByTheGrid()
+        'StringaParam: field id|operator|value, "\" between conditions (_Titolo 15053, _Stato 15054, _Priorita 15055)
+        Dim title As String = Guid.NewGuid.ToString("N") & " turno 10:30"
+        Dim urgent As String = SaveNew(title, "Aperta", 4)
+        SaveNew(title, "Aperta", 2)
+        SaveNew(title, "Chiusa", 5)
+        Dim body As String = """Ambito"":""SEGNALAZIONI"",""Id"":""0"",""TypeRic"":1,""NomeRicerca"":""" & title & """,""DescRicerca"":"""",""ListaDomini"":"""",""Estendi"":0,""FiltroGriglia"":"""",""StringaParam"":""15053|# = ?|" & title & "\\15054|# = ?|Aperta\\15055|# >= ?|3"""
         Assert.Equal(True, Result("WcfUXManager", "SaveSearchChanges", body))
-        Dim saved = Rows("WcfUXManager", "GetGridSearches", """Ambito"":""SEGNALAZIONI""").Single(Function(r) CStr(r("NomeRicerca")) = "Urgenti aperte")
-        Assert.EndsWith("&&§vSEGNALAZIONI._Stato§=§Aperta§&&§vSEGNALAZIONI._Priorita§>=§3§", CStr(saved("Filtro")))
+        Dim saved = Rows("WcfUXManager", "GetGridSearches", """Ambito"":""SEGNALAZIONI""").Single(Function(r) CStr(r("NomeRicerca")) = title)
+        Dim read As String = """Ambito"":""SEGNALAZIONI"",""IdAcl"":1501,""Filter"":"""",""Params"":""{@SEARCH:" & CStr(saved("Id")) & "}"",""Sort"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":"""""
+        Dim grid = CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByAclJsonUX", read))), Dictionary(Of String, Object))
+        Assert.Equal({urgent}, Keys(CType(grid("data"), Object()).Cast(Of Dictionary(Of String, Object))))
     End Sub
 
 End Class
