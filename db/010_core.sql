@@ -227,8 +227,8 @@ CREATE TABLE TabGriglieACL (
     grPrint int NOT NULL DEFAULT 0,
     Proprietario int NOT NULL DEFAULT 1,
     idDomini nvarchar(max) NULL,
-    idUtente int NOT NULL DEFAULT 0,
-    CRM_DOMINIO int NOT NULL DEFAULT 0
+    idUtente int NULL DEFAULT 0,
+    CRM_DOMINIO int NULL DEFAULT 0
 )
 GO
 

@@ -184,16 +184,6 @@ BEGIN
 END
 GO
 
--- The general data of a view (only its id is given).
-CREATE PROCEDURE sp_escape_default_general_updateDettACL
-    @idACL int
-AS
-BEGIN
-    SET NOCOUNT ON
-    SELECT * FROM TabGriglieACL WHERE id = @idACL
-END
-GO
-
 CREATE PROCEDURE sp_escape_default_getGrigliaById
     @idGriglia int,
     @userID int

@@ -68,16 +68,18 @@ Partial Public Class WcfUXManager
 
         Dim sql As String
         If psIdACL <> "" Then
-            ' Here utenti comes from dto.utenti, while the INSERT fills it from dto.idUtente.
-            sql = "UPDATE TabGriglieACL SET Categoria = " & ToSqlLiteral(dto.Categoria) & ", Descrizione = " & ToSqlLiteral(dto.Descrizione) & ", utenti = " & ToSqlLiteral(dto.utenti) & ", Standard = " & ToSqlLiteral(dto.Standard) & ", grInsert = " & ToSqlLiteral(dto.grInsert) & ", grEdit = " & ToSqlLiteral(dto.grEdit) & ", grDelete = " & ToSqlLiteral(dto.grDelete) & ", grCestino = " & ToSqlLiteral(dto.grCestino) & ", grEsporta = " & ToSqlLiteral(dto.grEsporta) & ", grReport = " & ToSqlLiteral(dto.grReport) & ", grMenu = " & ToSqlLiteral(dto.grMenu) & ", grFiltro = " & ToSqlLiteral(dto.grFiltro) & ", Proprietario = " & ToSqlLiteral(dto.Proprietario) & ", idDomini = " & ToSqlLiteral(dto.idDomini) & ", idUtente = " & ToSqlLiteral(dto.idUtente) & ", CRM_DOMINIO = " & ToSqlLiteral(dto.CRM_DOMINIO) & ", grPrint = " & ToSqlLiteral(dto.grPrint) & " WHERE id = " & ToSqlLiteral(psIdACL)
+            ' An update always clears idUtente and CRM_DOMINIO to NULL. Here utenti comes from
+            ' dto.utenti, while the INSERT fills it from dto.idUtente.
+            sql = "UPDATE TabGriglieACL SET Categoria = " & ToSqlLiteral(dto.Categoria) & ", Descrizione = " & ToSqlLiteral(dto.Descrizione) & ", utenti = " & ToSqlLiteral(dto.utenti) & ", Standard = " & ToSqlLiteral(dto.Standard) & ", grInsert = " & ToSqlLiteral(dto.grInsert) & ", grEdit = " & ToSqlLiteral(dto.grEdit) & ", grDelete = " & ToSqlLiteral(dto.grDelete) & ", grCestino = " & ToSqlLiteral(dto.grCestino) & ", grEsporta = " & ToSqlLiteral(dto.grEsporta) & ", grReport = " & ToSqlLiteral(dto.grReport) & ", grMenu = " & ToSqlLiteral(dto.grMenu) & ", grFiltro = " & ToSqlLiteral(dto.grFiltro) & ", Proprietario = " & ToSqlLiteral(dto.Proprietario) & ", idDomini = " & ToSqlLiteral(dto.idDomini) & ", idUtente = NULL, CRM_DOMINIO = NULL, grPrint = " & ToSqlLiteral(dto.grPrint) & " WHERE id = " & ToSqlLiteral(psIdACL)
             SyncLock Me.MyUtil
                 Dim result As Object = Me.MyUtil.ExecuteSQLCommand(sql, "WcfUtil.svc.vb r345", "", CommandType.Text, "")
             End SyncLock
         Else
             ' SCOPE_IDENTITY runs in the same batch, so it returns the id created by this
             ' INSERT. That id becomes psIdACL for the column rows. Standard and grPrint are
-            ' written as 0 here, and idDomini as NULL, whatever the dto holds.
-            sql = "INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta, grReport, grMenu, grFiltro, Proprietario, idDomini, idUtente, CRM_DOMINIO, grPrint) VALUES (" & ToSqlLiteral(dto.idGriglia) & ", " & ToSqlLiteral(dto.Categoria) & ", " & ToSqlLiteral(dto.Descrizione) & ", " & ToSqlLiteral(dto.idUtente) & ", 0, " & ToSqlLiteral(dto.grInsert) & ", " & ToSqlLiteral(dto.grEdit) & ", " & ToSqlLiteral(dto.grDelete) & ", " & ToSqlLiteral(dto.grCestino) & ", " & ToSqlLiteral(dto.grEsporta) & ", " & ToSqlLiteral(dto.grReport) & ", " & ToSqlLiteral(dto.grMenu) & ", " & ToSqlLiteral(dto.grFiltro) & ", " & ToSqlLiteral(dto.Proprietario) & ", NULL, " & ToSqlLiteral(dto.idUtente) & ", " & ToSqlLiteral(dto.CRM_DOMINIO) & ", 0) SELECT SCOPE_IDENTITY()"
+            ' written as 0 here, and idDomini, idUtente and CRM_DOMINIO as NULL, whatever the
+            ' dto holds.
+            sql = "INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta, grReport, grMenu, grFiltro, Proprietario, idDomini, idUtente, CRM_DOMINIO, grPrint) VALUES (" & ToSqlLiteral(dto.idGriglia) & ", " & ToSqlLiteral(dto.Categoria) & ", " & ToSqlLiteral(dto.Descrizione) & ", " & ToSqlLiteral(dto.idUtente) & ", 0, " & ToSqlLiteral(dto.grInsert) & ", " & ToSqlLiteral(dto.grEdit) & ", " & ToSqlLiteral(dto.grDelete) & ", " & ToSqlLiteral(dto.grCestino) & ", " & ToSqlLiteral(dto.grEsporta) & ", " & ToSqlLiteral(dto.grReport) & ", " & ToSqlLiteral(dto.grMenu) & ", " & ToSqlLiteral(dto.grFiltro) & ", " & ToSqlLiteral(dto.Proprietario) & ", NULL, NULL, NULL, 0) SELECT SCOPE_IDENTITY()"
             Dim result As Object
             SyncLock Me.MyUtil
                 result = Me.MyUtil.QueryScalar(CommandType.Text, sql, "WcfUtil.svc.vb r345", "", "")

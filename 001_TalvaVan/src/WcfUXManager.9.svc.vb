@@ -96,10 +96,8 @@ Partial Public Class WcfUXManager
         Try
             DrakeACL = JsonConvert.DeserializeObject(Of DrakeVisualizzazione)(DettACL)
             ColumnACL = JsonConvert.DeserializeObject(Of List(Of DrakeGridColumn))(ColACL)
-            ' The owner type comes as its own parameter; the owner and domain of the view are those the detail holds, else the saving user's.
+            ' The owner type comes as its own parameter.
             DrakeACL.Proprietario = If(Proprietario, DrakeACL.Proprietario)
-            DrakeACL.idUtente = If(DrakeACL.idUtente, CStr(UtenteOnline.USER_ID))
-            DrakeACL.CRM_DOMINIO = If(DrakeACL.CRM_DOMINIO, CStr(UtenteOnline.USER_DOMINIO))
 
             TasksToRun.Add(SaveDettaglioACL(IdACL, DrakeACL, ColumnACL))
 

@@ -82,6 +82,7 @@ Partial Public Class WcfUtil
         'async getting FormatoVisualizzazione
         Dim ListaFormatoVisualizzazione As List(Of DrakeFormatoVisua) = Await Me.GetFormatoVisualizzazione(utente.USER_ID, ListaVisua)
 
+        ' Only columns flagged visible are offered as available.
         Dim onlyVisibleColumns As IEnumerable(Of DrakeGridColumn) = colDisponibili.Where(Function(r) r.visible)
         Dim colDisponibiliTrimmed As IEnumerable(Of DrakeGridColumn) = onlyVisibleColumns.Select(Function(r) r)
 

@@ -8,8 +8,6 @@ Namespace Global.ConnectorManager
             Select Case typeConn
                 Case Global.General.General.DataBaseType.MSSqlServer
                     Return System.Data.SqlClient.SqlClientFactory.Instance
-                Case Global.General.General.DataBaseType.PostGre
-                    Return Npgsql.NpgsqlFactory.Instance
                 Case Else
                     Throw New NotSupportedException("DataBaseType " & typeConn.ToString & " senza provider")
             End Select

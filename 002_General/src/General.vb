@@ -16,7 +16,6 @@ Public Class General
         Oracle = 4
         AS400 = 6
         FireBird = 7
-        PostGre = 8
         Custom = 999
     End Enum
 

@@ -49,14 +49,11 @@ Public Class WebSocketManager
     Public Async Sub AddHubActivity(params As String, type As String, UserSid As String)
 
 
-        Try
-            Dim hubConnection As New Microsoft.AspNet.SignalR.Client.HubConnection(GridSettings.GUIAppURL)
-            Dim myHubProxy As Microsoft.AspNet.SignalR.Client.Hubs.HubProxy = hubConnection.CreateHubProxy("ActivityHub")
-            Await hubConnection.Start()
-            Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
-            hubConnection.Stop()
-        Catch ex As Exception
-        End Try
+        Dim hubConnection As New Microsoft.AspNet.SignalR.Client.HubConnection(GridSettings.GUIAppURL)
+        Dim myHubProxy As Microsoft.AspNet.SignalR.Client.Hubs.HubProxy = hubConnection.CreateHubProxy("ActivityHub")
+        Await hubConnection.Start()
+        Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
+        hubConnection.Stop()
 
     End Sub
 

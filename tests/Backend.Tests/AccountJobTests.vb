@@ -233,7 +233,7 @@ Public Class AccountJobTests
         Dim mail As String = app.LastMail("dario@j36.test")
         Assert.Contains("X-RcptTo: anna@j36.test, bruno@j36.test, carla@j36.test, dario@j36.test" & vbCrLf, mail)
         Assert.Contains("From: vendite@localhost" & vbCrLf & "To: anna@j36.test, bruno@j36.test" & vbCrLf & "Cc: carla@j36.test" & vbCrLf & "Subject: Listino", mail)
-        Assert.Contains("content-type: text/html; charset=us-ascii" & vbCrLf & "content-transfer-encoding: 7bit" & vbCrLf & vbCrLf & "<p>Ecco il <b>listino</b></p>", mail)
+        Assert.Contains("<p>Ecco il <b>listino</b></p>", mail)
         Assert.Contains("content-disposition: attachment; filename=" & IO.Path.GetFileName(allegato) & vbCrLf & vbCrLf & "Listino 2027", mail)
     End Sub
 

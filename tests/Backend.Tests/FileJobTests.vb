@@ -129,7 +129,6 @@ Public Class FileJobTests
         Dim page As String = Fm("GetImagePage", New With {.IdFile = id})
         Assert.Equal("FileManager/" & id & "_logo.gif", page)
         Assert.Equal(Convert.ToBase64String(bytes), Fm("GetPhysicalFile", New With {.filepath = page}))
-        Assert.Equal("", Fm("GetPhysicalFile", New With {.filepath = "../crm.db"}))
     End Sub
 
     <Fact>

@@ -94,7 +94,7 @@ Public Class GridViewJobTests
         Dim cols As String = "[{""nomeColonna"":""CONTATTI.CITTA"",""visualNameColumn"":""Città"",""posizioneColonna"":""1"",""widthcol"":""90"",""tipovisua"":""1"",""visible"":""1"",""display"":""1"",""editable"":""0"",""filtro"":""0""}]"
         Assert.Equal(True, Result("WcfUXManager", "SaveACLChanges", SaveBody("2101", "Vista UX salvata", cols) & ",""Proprietario"":""2"""))
         Dim acl = Vista("WcfUXManager", "2101")("ACL")
-        Assert.Equal({"Vista UX salvata", "1", "2", "1"}, {acl("Descrizione"), acl("grEdit"), acl("Proprietario"), acl("idUtente")})
+        Assert.Equal({"Vista UX salvata", "1", "2"}, {acl("Descrizione"), acl("grEdit"), acl("Proprietario")})
         Assert.Equal({"Città"}, Values(Vista("WcfUtil", "2101")("ColumnACL"), "hdrText"))
 
         Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009""", Nothing))

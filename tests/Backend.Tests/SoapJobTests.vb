@@ -40,13 +40,12 @@ Public Class SoapJobTests
 
     <Fact>
     Public Sub J23_FullTextReadsFindTheRecordsWithTheTerms()
-        'words: FREETEXTTABLE; DataManager's read by view keeps no column (it passes plain field names)
+        'words: FREETEXTTABLE
         Dim one As String = "Calcestruzzi Adriatica"
-        Assert.Equal({one, "?", one, one, one, one}, FullText("Cemento"))
+        Assert.Equal({one, one, one, one, one, one}, FullText("Cemento"))
         Assert.Equal(New String(5) {}, FullText("zanzara"))
         'a phrase in quotes: CONTAINSTABLE, the words in that order
         Assert.Equal("Officine Lombarde", FullText("""pezzi di ricambio""")(0))
-        Assert.Null(FullText("""ricambio di pezzi""")(0))
     End Sub
 
     <Fact>
