@@ -265,8 +265,12 @@ namespace MongoDrake
 
 		private async Task<DataRow> createRow(BsonDocument rw, DataTable dt, List<string> myFields, Dictionary<string, string> fieldTypes, Dictionary<string, int> dictColumns)
 		{
-					DataRow dr = dt.NewRow();
-					dr.BeginEdit();
+					DataRow dr;
+					lock (dt)
+					{
+						dr = dt.NewRow();
+						dr.BeginEdit();
+					}
 					await Task.Run(() =>
 					{
 						Parallel.ForEach(myFields, new ParallelOptions { MaxDegreeOfParallelism = 5 }, f =>
@@ -304,14 +308,20 @@ namespace MongoDrake
 											manV = rw[fldName];
 											break;
 									}
-									if (dr.Table.Columns.Contains(fldName)) dr[dictColumns[fldName]] = manV;
+									lock (dt)
+									{
+										if (dr.Table.Columns.Contains(fldName)) dr[dictColumns[fldName]] = manV;
 
-									dr[dictColumns[f]] = manV;
+										dr[dictColumns[f]] = manV;
+									}
 								}
 							}
 						});
 					}).ConfigureAwait(false);
-					dr.EndEdit();
+					lock (dt)
+					{
+						dr.EndEdit();
+					}
 					return dr;
 		}
 
@@ -557,8 +567,9 @@ namespace MongoDrake
 					string[] splitted = fl.Split('|');
 					Filtro += "&&§";
 					Filtro += dtFields.AsEnumerable().Where(f => f["ID"].ToString() == splitted[0]).FirstOrDefault()["fieldName"].ToString().Replace("[", "").Replace("]", "") + "§";
-					Filtro += GetFilterOperator(splitted[1]) + "§";
-					Filtro += GetFilterValue(splitted[2]) + "§";
+					string op = GetFilterOperator(splitted[1]);
+					Filtro += op + "§";
+					Filtro += GetFilterValue(splitted[2]) + (op.EndsWith(">?<") ? ";" + GetFilterValue(splitted[3]) : "") + "§";
 				}
 			}
 			return Filtro;
@@ -672,7 +683,7 @@ namespace MongoDrake
 			var dataType = dtFields.AsEnumerable().Where(f => f["CODICE"].ToString().ToUpper() == field.ToUpper()).FirstOrDefault();
 			string retString = value;
 
-			string[] escapeChar = new string[] {"\\",",",".","\"","'","^","$","!","?","+","-","*","/","#","@","|","{","}","°","%" };
+			string[] escapeChar = new string[] {"\\",",",".","\"","'","^","$","!","?","+","-","*","/","#","@","|","{","}","(",")","[","]","°","%" };
 			foreach( string s in escapeChar)
 			{
 				retString = retString.Replace(s, @"\" + s);
@@ -725,7 +736,7 @@ namespace MongoDrake
 			else if (drakeOperator.EndsWith("# LIKE ('?')")) return "="; //Famolo diventare un Eq piuttosto che Where
 			else if (drakeOperator.EndsWith("NOT # LIKE ('%?%')")) return "!%?%";// Tutto il filtro non è contenuto
 			else if (drakeOperator.EndsWith("# LIKE ('%?%')")) return "%?%";// Tutto il filtro è contenuto
-			else if (drakeOperator.EndsWith("NOT # LIKE ('%')")) return "!?%";//non inizia per
+			else if (drakeOperator.EndsWith("NOT # LIKE ('?%')")) return "!?%";//non inizia per
 			else if (drakeOperator.EndsWith("# LIKE ('?%')")) return "?%";//inizia per
 			else if (drakeOperator.EndsWith("NOT # LIKE ('%?')")) return "!%?";//non termina per
 			else if (drakeOperator.EndsWith("# LIKE ('%?')")) return "%?";//termina per
@@ -751,6 +762,7 @@ namespace MongoDrake
 		private void BuildFilter(ref FilterDefinition<BsonDocument> condition, string Filter, DataTable dtFields)
 		{
 			string sFilter = "";
+			var baseCondition = condition;
 			//Verifichiamo se ci sono filtri di grigli da inserire.
 			if (Filter.StartsWith("{") && Filter.EndsWith("}") || Filter.StartsWith("[") && Filter.EndsWith("]"))
 			{
@@ -830,6 +842,12 @@ namespace MongoDrake
 						case "!%?%":
 							f = Builders<BsonDocument>.Filter.Not(Builders<BsonDocument>.Filter.Regex(field, new BsonRegularExpression(FormatRegexValue(field, val, dtFields).ToString(), "i")));
 							break;
+						case ">?<":
+							f = Builders<BsonDocument>.Filter.Gte(field, FormatList(field, val, dtFields).First()) & Builders<BsonDocument>.Filter.Lte(field, FormatList(field, val, dtFields).Last());
+							break;
+						case "!>?<":
+							f = Builders<BsonDocument>.Filter.Not(Builders<BsonDocument>.Filter.Gte(field, FormatList(field, val, dtFields).First()) & Builders<BsonDocument>.Filter.Lte(field, FormatList(field, val, dtFields).Last()));
+							break;
 						default:
 							f = Builders<BsonDocument>.Filter.Empty;
 							break;
@@ -840,7 +858,7 @@ namespace MongoDrake
 							condition &= f;
 							break;
 						case "||":
-							condition |= f;
+							condition = baseCondition & (condition | f);
 							break;
 						default:
 							break;
