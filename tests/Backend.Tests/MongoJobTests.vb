@@ -55,6 +55,9 @@ Public Class MongoJobTests
         Dim second = Read(mine, 1, 2)
         Assert.Equal(2, first.Length)
         Assert.Equal({a, b, c}, Keys(first.Concat(second)))
+        'an "or" condition keeps the domain: a report of domain 2 stays out
+        Save("", "vSEGNALAZIONI._Titolo|" & tag & " altrui|vSEGNALAZIONI._Stato|Aperta|vSEGNALAZIONI._Priorita|1|vSEGNALAZIONI.CRM_DOMINIO|2")
+        Assert.Equal({a, b, c}, Keys(Read(mine & "§||§vSEGNALAZIONI._Titolo§=§" & tag & " altrui", 0, 0)))
     End Sub
 
     Private Shared Function Keys(rows As IEnumerable(Of Dictionary(Of String, Object))) As String()
@@ -93,6 +96,11 @@ Public Class MongoJobTests
         Dim saved = Rows("WcfUXManager", "GetGridSearches", """Ambito"":""SEGNALAZIONI""").Single(Function(r) CStr(r("NomeRicerca")) = title)
         Dim read As String = """Ambito"":""SEGNALAZIONI"",""IdAcl"":1501,""Filter"":"""",""Params"":""{@SEARCH:" & CStr(saved("Id")) & "}"",""Sort"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":"""""
         Dim grid = CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByAclJsonUX", read))), Dictionary(Of String, Object))
+        Assert.Equal({urgent}, Keys(CType(grid("data"), Object()).Cast(Of Dictionary(Of String, Object))))
+        'a range (its second value after one more "|") and a "does not start with"
+        Assert.Equal(True, Result("WcfUXManager", "SaveSearchChanges", body.Replace("""NomeRicerca"":""" & title, """NomeRicerca"":""" & title & " intervallo").Replace("15054|# = ?|Aperta\\15055|# >= ?|3", "15054|NOT # LIKE ('?%')|Ch\\15055|# BETWEEN ? AND ?|3|5")))
+        Dim range = Rows("WcfUXManager", "GetGridSearches", """Ambito"":""SEGNALAZIONI""").Single(Function(r) CStr(r("NomeRicerca")) = title & " intervallo")
+        grid = CType(js.DeserializeObject(CStr(Result("WcfDatiInLingua", "GetDatiByAclJsonUX", read.Replace(CStr(saved("Id")) & "}", CStr(range("Id")) & "}")))), Dictionary(Of String, Object))
         Assert.Equal({urgent}, Keys(CType(grid("data"), Object()).Cast(Of Dictionary(Of String, Object))))
     End Sub
 
