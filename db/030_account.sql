@@ -1,8 +1,8 @@
--- Account jobs: passwords (J04), access log and OTP (J05), self sign-up (J06), cache links (J09),
--- navigation menu (J15). Users of the account tests are in domain 1, SIDs ACC0…01–05, passwords
+-- Account jobs: passwords, access log and OTP, self sign-up, cache links,
+-- navigation menu. Users of the account tests are in domain 1, SIDs ACC0…01–05, passwords
 -- secret1–secret5 stored as General.EncryptPassword makes them (Base64 of the MD5).
 
--- J04: users whose passwords the tests change.
+-- Users whose passwords the tests change.
 INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_ADMIN_TYPE, USER_LEVEL, USER_LOGIN,
     USER_PASSWD, USER_SID, USER_NOME, USER_COGNOME, USER_EMAIL, USER_NOTE, USER_ATTIVO, USER_MENUINITIAL,
     UTENTEMODIFICA, DATAMODIFICA, DATAEDITPASSWORD)
@@ -22,7 +22,7 @@ VALUES (1, N'', 0, 0, N'DM', 1, N'acct.byname', N'7kF1CizYem/d2J2HYKU0Xg==', N'A
     N'Bruno', N'Byname', N'byname@account.test', N'', 1, N'', N'admin', GETDATE(), GETDATE())
 GO
 
--- J05: access log and OTP codes (WcfLogin.LogAccess writes, ValidateOtp reads and marks used; 5 minutes valid).
+-- Access log and OTP codes (WcfLogin.LogAccess writes, ValidateOtp reads and marks used; 5 minutes valid).
 CREATE TABLE CRM_UX_LOG_ACCESSI (
     Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     UserSid nvarchar(50) NULL,
@@ -46,7 +46,7 @@ INSERT INTO CRM_UX_LOG_ACCESSI (UserSid, UserName, IpAddress, OTP, OtpUsed, Time
 VALUES (N'ACC00000000000000000000000000004', N'acct.otp', N'127.0.0.1', N'202001010000', 0, '2020-01-01 00:00:00')
 GO
 
--- J06: customers/suppliers register; SignUp refuses a VAT number (PARTITAIVA) already held here.
+-- Customers/suppliers register; SignUp refuses a VAT number (PARTITAIVA) already held here.
 CREATE TABLE ANAGRAFICACF (
     ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     RAGIONESOCIALE nvarchar(255) NULL,
@@ -82,7 +82,7 @@ VALUES (N'REGISTRATION', N'Benvenuto',
     N'<html><body>Gentile {USER_NOME} {USER_COGNOME},<br/>la registrazione di {USER_RAGSOC} (P.IVA {USER_PIVA}, C.F. {USER_CODFISCALE}) è avvenuta: accedi con {USER_EMAIL}.</body></html>')
 GO
 
--- J09: scopes whose cached data is dropped with the main scope (WcfUtil.ResetCache).
+-- Scopes whose cached data is dropped with the main scope (WcfUtil.ResetCache).
 CREATE TABLE CRM_AMBITI_CACHE (
     ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     AMBITO_MAIN nvarchar(50) NOT NULL,
@@ -93,7 +93,7 @@ GO
 INSERT INTO CRM_AMBITI_CACHE (AMBITO_MAIN, AMBITO_LINKED) VALUES (N'CLIENTI', N'CONTATTI')
 GO
 
--- J15: navigation menu (MenuUX.GetMenuUX). Entries: IdPadre -1 = root; TipoMenu S static, D dynamic
+-- Navigation menu (MenuUX.GetMenuUX). Entries: IdPadre -1 = root; TipoMenu S static, D dynamic
 -- (one entry per row of its D parameter's SQL, TestoVisualizzato then names a column); Condizioni a VB
 -- Boolean expression with {SSuperUser}/{SUserId}, compiled at run time. Parameters: Tipo Q query string,
 -- D the SQL of a dynamic entry. ACL rows: TypeEntity USR/GRP/DOM, IdEntity the user, group or domain id;

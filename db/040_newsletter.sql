@@ -1,4 +1,4 @@
--- Newsletter jobs (J37-J40) and the uploaded files of UX.DownloadFile (J35): templates, special fields,
+-- Newsletter jobs and the uploaded files of UX.DownloadFile: templates, special fields,
 -- drafts, the send queue (read by the outside mailer), link rewriting, the mailer's delivery log and
 -- the per-recipient rows it writes, blocked addresses; the procedure listing the merge fields of a module.
 

@@ -1,4 +1,4 @@
--- Saving and deleting records and matrix rows (jobs J25-J28, J30) on an address book scope RUBRICA and the demo
+-- Saving and deleting records and matrix rows on an address book scope RUBRICA and the demo
 -- scope CONTATTI of 010_core.sql: custom save/delete SQL of a scope, matrix rows (CRM_ATTRIBUTI_CODPADRE: one row a matrix line, its cells in
 -- CRM_ATTRIBUTIMATVALORE), values of custom fields, and the helper procedures the save asks about fields and tables.
 

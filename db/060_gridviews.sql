@@ -1,4 +1,4 @@
--- Grid views (J17), toolbars (J18), read-only fields (J19), saved searches and lists (J29) on the demo scope
+-- Grid views, toolbars, read-only fields, saved searches and lists on the demo scope
 -- CONTATTI of 010_core.sql (grid 1). Ids given here are of the range 2000-2999.
 
 -- Views of the CONTATTI grid: a private one of admin (user 1), a domain one of domain 1, and one that
@@ -240,7 +240,7 @@ GO
 INSERT INTO TabGriglieFormatoVisua (IdVisua, Valore, Testo, Ordine) VALUES (N'3', N'dd/MM/yyyy HH:mm', N'Data e ora', 2)
 GO
 
--- ---------------------------------------------------------------- toolbars (J18)
+-- ---------------------------------------------------------------- toolbars
 -- Custom buttons of a grid (AzioneUX for the UX toolbar, Azione for the other); domini, gruppi, utenti are
 -- comma lists limiting who sees a button (all empty = everyone).
 CREATE TABLE TabGrigliaCustomButtons (
@@ -261,7 +261,7 @@ GO
 INSERT INTO TabGrigliaCustomButtons (IdGriglia, Testo, Azione, AzioneUX, domini, gruppi, utenti) VALUES (N'1', N'Solo dominio 1', N'soloDominio', N'onlyDomain()', N'1', NULL, NULL)
 GO
 
--- Searches and lists of the toolbars and of J29: a private search of admin (Estendi 0), a list (TypeRic 0, keys in GUIRicPath/<XMLFile>) for the domain 1
+-- Searches and lists of the toolbars: a private search of admin (Estendi 0), a list (TypeRic 0, keys in GUIRicPath/<XMLFile>) for the domain 1
 -- (Estendi 2), and a private search of another user.
 INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, StringaParam, IdUtente, VisuaTab, VisuaSkd, FiltroGriglia, Filtro, Estendi, IdDomini, ListaDefault)
 VALUES (N'Contatti attivi gridviews', N'Stato attivo', N'', 1, N'', 1, N'CONTATTI', N'CONTATTI', N'', N'AND STATO = ''A''', 0, N'', 0)
@@ -273,7 +273,7 @@ INSERT INTO CRM_LISTERICERCHE (NomeRicerca, DescRicerca, XMLFile, TypeRic, Strin
 VALUES (N'Ricerca altrui gridviews', N'Di un altro utente', N'', 1, N'', 99, N'CONTATTI', N'CONTATTI', N'', N'AND CITTA = ''Milano''', 0, N'', 0)
 GO
 
--- ---------------------------------------------------------------- read-only fields (J19)
+-- ---------------------------------------------------------------- read-only fields
 -- The fields (standard and custom) of the tables of a module; @Modulo is a LIKE pattern such as
 -- '%|CONTATTI|%' matched against the table's modules (GruppiModulo, a comma list).
 CREATE PROCEDURE dsutility_getColumnInfoByModule
@@ -298,7 +298,7 @@ VALUES (1, N'', 0, 0, N'', 1, N'gridviews.readonly', N'GRV0000000000000000000000
     N'readonly@gridviews.test', N'', 1, 1, N'admin', GETDATE())
 GO
 
--- ---------------------------------------------------------------- saved searches and lists (J29)
+-- ---------------------------------------------------------------- saved searches and lists
 -- Two fields searched by a saved search (StringaParam '<attribute id>|<operator>' a field, '\' between
 -- fields), on a table of no module so that no read of the scope takes them.
 INSERT INTO CRM_ATTRIBUTI (ID, TABELLA, CODICE, CLASSE, TIPOLOGIA, IDPADRE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, DECIMALI, CONTROLLO, CURRENCYMARK, UTENTEMODIFICA, DATAMODIFICA)

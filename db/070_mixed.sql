@@ -1,4 +1,4 @@
--- Mixed scopes, duplicate detection, chat and Excel import (jobs J24, J31, J41, J32) on their own
+-- Mixed scopes, duplicate detection, chat and Excel import on their own
 -- scopes: MXCLIENTI (customers) and MXORDINI (their orders), plain scopes like CONTATTI; MXMISTO, the
 -- mixed scope that joins each customer with its orders; the duplicate rules UXDUPLICATERULES with
 -- their key fields and conditions; the chats UXCHAT. Field ids 3000-3999.
@@ -140,7 +140,7 @@ GO
 INSERT INTO MXORDINI (CRM_CHIAVETAB, CRM_DOMINIO, CLIENTE, DESCRIZIONE, UTENTEMODIFICA, DATAMODIFICA) VALUES (N'OR3', 1, N'MX2', N'Assistenza', N'1', GETDATE())
 GO
 
--- Duplicate rules (J31): a rule (CODICE, _Name) of a scope (_Ambito) has key fields (_Field, as
+-- Duplicate rules: a rule (CODICE, _Name) of a scope (_Ambito) has key fields (_Field, as
 -- "field;label") that must all match, and conditions (_Field _Operator _Value) the record checked
 -- must meet. Extended tables, read through their views vCMS_*; the fields and conditions are read
 -- with a filter on the rule's scope, so their grid SQL joins the rules' view.
@@ -251,7 +251,7 @@ BEGIN
 END
 GO
 
--- The standard view of the customers' grid, whose columns an Excel import (J32) fills.
+-- The standard view of the customers' grid, whose columns an Excel import fills.
 INSERT INTO TabGriglieACL (idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
     grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)
 SELECT id, N'', N'Standard', N'|ALLDOM|', 1, 1, 1, 1, 1, 1, 1, 1, N'', 1, 1, N'', 0, 0 FROM TabGriglie WHERE menugriglia = N'MXCLIENTI'
@@ -270,7 +270,7 @@ GO
 INSERT INTO CRM_DEF_RELAZIONI (TABELLA1, TABELLA2, KEY1, KEY2) VALUES (N'MXCLIENTI', N'MXCLIENTI', N'CRM_CHIAVETAB', N'CRM_CHIAVETAB')
 GO
 
--- Chats (J41): UXCHAT on the extended table CMS_UXCHAT (saved through module UXCHATMOD), its members in the
+-- Chats: UXCHAT on the extended table CMS_UXCHAT (saved through module UXCHATMOD), its members in the
 -- matrix attribute 1566 (the id the chat operations name, "Membri_1566"; column _Utente = a member's SID),
 -- read through the matrix view vmCMS_UXCHAT, which the chat grid joins so a user sees the chats he is in.
 -- The messages (UXCHATMESSAGES) and their recipients (UXCHATMEXRECIP) are document-store scopes: the

@@ -1,6 +1,6 @@
--- Reports, geo and promotion workflows (J33, J34, J42, J43, J47).
+-- Reports, geo and promotion workflows.
 
--- J33 document reports: the query of a report ({QROW} = the document's key) and its RDLC file under
+-- Document reports: the query of a report ({QROW} = the document's key) and its RDLC file under
 -- GUIRdlcPath. The documents here are orders with their lines.
 CREATE TABLE TabReports (
     Id int NOT NULL PRIMARY KEY,
@@ -30,7 +30,7 @@ GO
 INSERT INTO ORDINI_RIGHE (ID, NUMORDINE, ARTICOLO, QUANTITA, PREZZO) VALUES (4003, N'ORD-4002', N'Rondella', 50, 0.01)
 GO
 
--- Shops (scope PUNTIVENDITA): the data of the Crystal report (J34) and the map (J42/J43).
+-- Shops (scope PUNTIVENDITA): the data of the Crystal report and the map.
 CREATE TABLE PUNTIVENDITA (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
     CRM_DOMINIO int NOT NULL,
@@ -74,7 +74,7 @@ INSERT INTO PUNTIVENDITA (CRM_CHIAVETAB, CRM_DOMINIO, NOME, INDIRIZZO, CITTA, EL
 VALUES (N'4004', 2, N'Negozio Brera', N'Via Brera 10', N'Milano', 0, N'1', GETDATE())
 GO
 
--- J34 Crystal reports (scope REPORT): one row a report (CODICE, _FileName, _Title, _Ambito "<scope>;<text>",
+-- Crystal reports (scope REPORT): one row a report (CODICE, _FileName, _Title, _Ambito "<scope>;<text>",
 -- _Filtro on that scope) and its detail rows (vmCMS_TabReports, by CHIAVETAB): a parameter
 -- (_FieldName = _DefaultValue) or a field of the data (_Campo).
 CREATE TABLE CMS_TabReports (
@@ -134,7 +134,7 @@ GO
 INSERT INTO CMS_TabReportsDett (ID, CHIAVETAB, _ModeParam, _TypeControl, _FieldName, _DefaultValue, _Campo) VALUES (4003, N'4001', N'', N'', N'', N'', N'PUNTIVENDITA.INDIRIZZO')
 GO
 
--- J42/J43 geo (on DataConnOBJ): addresses already geocoded (Obj_GeoMap, by table/scope and object) and
+-- Geo (on DataConnOBJ): addresses already geocoded (Obj_GeoMap, by table/scope and object) and
 -- the objects' positions for the around-me searches (OBJ_GEOAROUNDME, Tipo = kind of object).
 CREATE TABLE Obj_GeoMap (
     Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -175,7 +175,7 @@ GO
 INSERT INTO OBJ_GEOAROUNDME (Ambito, CRM_CHIAVETAB, Tipo, COORDINATE) VALUES (N'PUNTIVENDITA', N'4003', N'NEGOZIO', geography::Point(41.8902, 12.4922, 4326))
 GO
 
--- J47 promotion workflows. PROMOANA: the promos (a date range, the process _IdProcesso "<code>;<text>");
+-- Promotion workflows. PROMOANA: the promos (a date range, the process _IdProcesso "<code>;<text>");
 -- PROMOPROCESSI: the processes and their parameters (vmCMS_TabPromoProcessi); PROMODETTPROC: the steps of
 -- a process with the library method each runs (vCMS_TabPromoLibraries). The promo filters (and the queue
 -- step's of TorreZo's DoNextStep) carry their own ORDER BY, so the grid SQL ends with {QFILTROGRIGLIA}.

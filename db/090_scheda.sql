@@ -1,4 +1,4 @@
--- Form (scheda) layout (J14): the form files of a module group per domain/group/user (TabGriglieSchedeFile,
+-- Form (scheda) layout: the form files of a module group per domain/group/user (TabGriglieSchedeFile,
 -- 0/0/0 = for everyone), their HTML (OBJ_TEMPLATE.PRJ, by file name without extension) and the field
 -- functions of a form file (JsFunzioniCampi, by NomeFilePrj = file name with .prj). Demo: a header and one
 -- module for the module group CONTATTI (ids 5000-5999).

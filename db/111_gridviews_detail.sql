@@ -1,6 +1,6 @@
--- View detail and save (J17) on the CONTATTI grid (grid 1): a view saved by the UX service (2101) and one
+-- View detail and save on the CONTATTI grid (grid 1): a view saved by the UX service (2101) and one
 -- saved by the other (2102), both of admin, each with one column; a display format of the UX display type
--- 2001 (TBDOMANDAOWNER of 060_gridviews.sql); the view found by its name by the import of the other service (J32).
+-- 2001 (TBDOMANDAOWNER of 060_gridviews.sql); the view found by its name by the import of the other service.
 SET IDENTITY_INSERT TabGriglieACL ON
 INSERT INTO TabGriglieACL (id, idGriglia, Categoria, Descrizione, utenti, Standard, grInsert, grEdit, grDelete, grCestino, grEsporta,
     grReport, grMenu, grFiltro, grPrint, Proprietario, idDomini, idUtente, CRM_DOMINIO)

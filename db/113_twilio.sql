@@ -1,4 +1,4 @@
--- J05 OTP through Twilio Verify (stubs/WebApis): a user not yet active whose TOTP factor the tests register
+-- OTP through Twilio Verify (stubs/WebApis): a user not yet active whose TOTP factor the tests register
 -- (RegisterTotp keeps its sid in USER_NOTE), verify (VerifyOtp activates the user) and check (ValidateOtp,
 -- ResetUserPasswordByName). Password secret4, as General.EncryptPassword stores it.
 INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_ADMIN_TYPE, USER_LEVEL, USER_LOGIN,

@@ -1,4 +1,4 @@
--- Document-store scopes (grid tipoconn N, jobs J13, J20, J21, J25, J29, J41): their records live in MongoDB
+-- Document-store scopes (grid tipoconn N): their records live in MongoDB
 -- (stubs/MongoDB on MONGO_PORT), database crm, one collection per scope named as the scope's main table.
 -- The chat's messages UXCHATMESSAGES and their recipients UXCHATMEXRECIP (the fields DrakeChat reads), and
 -- the demo scope SEGNALAZIONI (reports), whose field _Collegata (a related report) is a drop-down filled from

@@ -1,4 +1,4 @@
--- The front end's part (issue 17, J14, J47, J48), run by its stand-in stubs/Gui at GUIAppURL.
+-- The front end's part, run by its stand-in stubs/Gui at GUIAppURL.
 -- The runs of the queue: every run of type PROMO starts with StartPromo (step 0), which turns the run to
 -- its first process (steps from 0); the shared step 99 ('*') closes a process (ClosePromo: its queued
 -- rows are deleted, the run turns to the next process at step 0, or back to PROMO at step 100), and
@@ -46,7 +46,7 @@ INSERT INTO CRM_AMBITI_CUSTOM_QUERY (AMBITO, TIPO_QUERY, SQL_QUERY, ESCAPE_CHAR,
 N'INSERT INTO CMS_TabPromoLog (CRM_DOMINIO, _StepList, _JsonParams, _CurrentStep, _Process) VALUES ({vCMS_TabPromoLog.CRM_DOMINIO}, {vCMS_TabPromoLog._StepList}, {vCMS_TabPromoLog._JsonParams}, {vCMS_TabPromoLog._CurrentStep}, {vCMS_TabPromoLog._Process})', N'''', N'''''')
 GO
 
--- The events of the front end (J14: WcfDatiInLingua.getHtmlScheda shows the form EVENTIMOD of record 13).
+-- The events of the front end (WcfDatiInLingua.getHtmlScheda shows the form EVENTIMOD of record 13).
 CREATE TABLE TabEventi (
     CRM_CHIAVETAB nvarchar(50) NOT NULL PRIMARY KEY,
     CRM_DOMINIO int NOT NULL,

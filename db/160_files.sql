@@ -1,4 +1,4 @@
--- The file and folder manager (J35, WcfFileManager): each uploaded file's folder (0: none), scope, owner
+-- The file and folder manager (WcfFileManager): each uploaded file's folder (0: none), scope, owner
 -- (user and domain), type, flags (Priv: its owner only; Publ: every user) and date, beside the name and
 -- content of db/040_newsletter.sql that UX.DownloadFile reads; and the folders, with the same owner and flags.
 ALTER TABLE OBJ_UPLOADEDFILES ADD IdFolder int NOT NULL DEFAULT 0
