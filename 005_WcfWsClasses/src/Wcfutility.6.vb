@@ -103,11 +103,11 @@ Partial Public Class WcfUtility
                     ctr = 20
                     Dim tabPrincipale As String = GetTabPrincipale(UserSID, dr("AMBITO_FIGLIO"), "", False).ToUpper
                     ctr = 21
-                    Dim aaa As Object = IIf(dr("TIPOCONN") = "D" OrElse dr("TIPOCONN") = "W" AndAlso dr("TIPODB") = 1, "''", "'")
+                    Dim apice As Object = IIf(dr("TIPOCONN") = "D" OrElse dr("TIPOCONN") = "W" AndAlso dr("TIPODB") = 1, "''", "'")
                     ctr = 22
                     Dim c1 As String = "+"
                     ctr = 23
-                    filtroAddizionale = " AND " + ((IIf(DicIsEstesa(tabPrincipale), "v", "") + tabPrincipale) + ".CRM_CHIAVETAB") + " LIKE " + aaa + key.Split("_")(0).Replace("'", CStr(aaa) & CStr(aaa)) + "%" + aaa
+                    filtroAddizionale = " AND " + ((IIf(DicIsEstesa(tabPrincipale), "v", "") + tabPrincipale) + ".CRM_CHIAVETAB") + " LIKE " + apice + key.Split("_")(0).Replace("'", CStr(apice) & CStr(apice)) + "%" + apice
                 ElseIf String.IsNullOrEmpty(key) AndAlso filterKeys IsNot Nothing AndAlso filterKeys.Length >= k + 1 Then
                     filtroAddizionale = String.Format(filtroAddizionale, filterKeys(k).Select(Function(v) QuotaValoreFiltro(v, dr)).ToArray())
                     ctr = 24
