@@ -16,7 +16,7 @@ Partial Public Class WcfUXManager
     End Function
 
     ''' <summary>
-    ''' The display formats of a list of display types, by the query of WcfUtil.ct.CaricaFormatiVisua.
+    ''' The display formats of a list of display types, by the query of WcfUtil.FormatoVisuaLoader.CaricaFormatiVisua.
     ''' </summary>
     Private Class CDP_ACL
         Private ReadOnly GridSettings As General.ParamGriglie
@@ -26,7 +26,7 @@ Partial Public Class WcfUXManager
         End Sub
 
         Function GetDrakeFormatoTabACL(lista As List(Of DrakeTipoVisua)) As List(Of DrakeFormatoVisua)
-            Dim sql As String = Global.TalvaVan.WcfUtil.ct.FormatiVisuaSql(lista?.Select(Function(t) t.Codice).ToList())
+            Dim sql As String = Global.TalvaVan.WcfUtil.FormatoVisuaLoader.FormatiVisuaSql(lista?.Select(Function(t) t.Codice).ToList())
             Dim util As New General.General(GridSettings, GridSettings.DataConn, GridSettings.dbTypeData)
             Dim dt As DataTable = util.getDataTable(CommandType.Text, sql, "FormatoVisua", "WcfUXManager - CDP_ACL")
             Dim listaFormati As New List(Of DrakeFormatoVisua)

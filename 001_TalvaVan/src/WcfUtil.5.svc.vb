@@ -206,7 +206,7 @@ Partial Public Class WcfUtil
                                                                          & "WHERE User_Id = '{0}' AND Id_Drake_Tipo_Visualizzaz = '{1}'"
                                                                      'Define a list DrakeFormatoVisua with all the Properties type verified
 
-                                                                     Dim ListaFormatoVisualizzazione As List(Of DrakeFormatoVisua) = New ct With {.abh = Me, .abg = "", .abf = listaVisualizzazioni}.CaricaFormatiVisua()
+                                                                     Dim ListaFormatoVisualizzazione As List(Of DrakeFormatoVisua) = New FormatoVisuaLoader With {.owner = Me, .aliasDb = "", .tipiVisua = listaVisualizzazioni}.CaricaFormatiVisua()
 
                                                                      Return ListaFormatoVisualizzazione
 

@@ -1,24 +1,24 @@
 Partial Public Class WcfUtil
 
-    Partial Friend NotInheritable Class ct
-        Public abg As String
-        Public abh As WcfUtil
+    Partial Friend NotInheritable Class FormatoVisuaLoader
+        Public aliasDb As String
+        Public owner As WcfUtil
 
         ''' <summary>
         ''' Returns the display formats ordered by Ordine, restricted to the IdVisua codes taken
-        ''' from abf when abf has entries. A missing or empty result gives an empty list, never
+        ''' from tipiVisua when tipiVisua has entries. A missing or empty result gives an empty list, never
         ''' Nothing.
         ''' </summary>
         Friend Function CaricaFormatiVisua() As List(Of DrakeFormatoVisua)
-            Dim sql As String = FormatiVisuaSql(abf?.Select(Function(t) t.Codice).ToList())
+            Dim sql As String = FormatiVisuaSql(tipiVisua?.Select(Function(t) t.Codice).ToList())
             Dim listaFormati As List(Of DrakeFormatoVisua)
             Dim dt As DataTable
 
             listaFormati = New List(Of DrakeFormatoVisua)
 
             ' All queries through MyUtil are serialised by locking on that shared instance.
-            SyncLock abh.MyUtil
-                dt = abh.MyUtil.getDataTable(CommandType.Text, sql, "FormatoVisua", "WcfUtil.svc.vb r345", "", abg)
+            SyncLock owner.MyUtil
+                dt = owner.MyUtil.getDataTable(CommandType.Text, sql, "FormatoVisua", "WcfUtil.svc.vb r345", "", aliasDb)
             End SyncLock
 
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
@@ -368,16 +368,16 @@ Partial Public Class WcfUtil
         End Function
     End Class
 
-    Partial Friend NotInheritable Class cx
-        Public abx As String
-        Public aby As String
-        Public aca As WcfUtil
+    Partial Friend NotInheritable Class ScritturaColonne
+        Public SqlText As String
+        Public IdACL As String
+        Public Parent As WcfUtil
 
-        Public Sub New(ByVal other As cx)
+        Public Sub New(ByVal other As ScritturaColonne)
             If other IsNot Nothing Then
-                abx = other.abx
-                aby = other.aby
-                abz = other.abz
+                SqlText = other.SqlText
+                IdACL = other.IdACL
+                Colonne = other.Colonne
             End If
         End Sub
     End Class

@@ -25,60 +25,60 @@ Partial Public Class WcfUtil
 
 #Region "FUNZIONI UpsertMultipleDrakeGridConfig - UpsertDrakeGridColumnLayout - DeleteMultipleDrakeGridConfig"
 
-    Partial Friend NotInheritable Class cx
+    Partial Friend NotInheritable Class ScritturaColonne
 
         Friend Function UpsertColumnLayout() As Boolean
             Dim deleteResult As Boolean
             Dim insertResult As Boolean
 
             'DELETE LAYOUT OLD
-            abx = "DELETE FROM TabGriglieColonne WHERE IdACL = '" & EscapeSqlValue(aby) & "'"
+            SqlText = "DELETE FROM TabGriglieColonne WHERE IdACL = '" & EscapeSqlValue(IdACL) & "'"
 
-            SyncLock aca.MyUtil
-                deleteResult = aca.MyUtil.ExecuteSQLCommand(abx, "WcfUtil.svc.vb r345", "", System.Data.CommandType.Text, "")
+            SyncLock Parent.MyUtil
+                deleteResult = Parent.MyUtil.ExecuteSQLCommand(SqlText, "WcfUtil.svc.vb r345", "", System.Data.CommandType.Text, "")
             End SyncLock
 
             If deleteResult = True Then
                 'INSERT NEW LAYOUT TO DB
-                abx = "INSERT INTO TabGriglieColonne (idACL, campodb, campodbgroup, tipovisua, testoheader, widthcol, visible, display, editable, ordinamento, filtro, ordine, formato) VALUES "
-                For i As Integer = 0 To abz.Count - 2 Step 1
+                SqlText = "INSERT INTO TabGriglieColonne (idACL, campodb, campodbgroup, tipovisua, testoheader, widthcol, visible, display, editable, ordinamento, filtro, ordine, formato) VALUES "
+                For i As Integer = 0 To Colonne.Count - 2 Step 1
 
-                    abx = abx & "(" &
-                                    "'" & EscapeSqlValue(abz.Item(i).idACL) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).campodb) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).campodbgroup) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).tipovisua) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).testoheader) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).widthcol) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).visible) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).display) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).editable) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).ordinamento) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).filtro) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).ordine) & "', " &
-                                    "'" & EscapeSqlValue(abz.Item(i).formato) & "'" &
+                    SqlText = SqlText & "(" &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).idACL) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).campodb) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).campodbgroup) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).tipovisua) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).testoheader) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).widthcol) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).visible) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).display) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).editable) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).ordinamento) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).filtro) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).ordine) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Item(i).formato) & "'" &
                                    "),"
 
                 Next
 
-                abx = abx & "(" &
-                                    "'" & EscapeSqlValue(abz.Last.idACL) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.campodb) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.campodbgroup) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.tipovisua) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.testoheader) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.widthcol) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.visible) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.display) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.editable) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.ordinamento) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.filtro) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.ordine) & "', " &
-                                    "'" & EscapeSqlValue(abz.Last.formato) & "'" &
+                SqlText = SqlText & "(" &
+                                    "'" & EscapeSqlValue(Colonne.Last.idACL) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.campodb) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.campodbgroup) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.tipovisua) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.testoheader) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.widthcol) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.visible) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.display) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.editable) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.ordinamento) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.filtro) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.ordine) & "', " &
+                                    "'" & EscapeSqlValue(Colonne.Last.formato) & "'" &
                                     ");"
 
-                SyncLock aca.MyUtil
-                    insertResult = aca.MyUtil.ExecuteSQLCommand(abx, "WcfUtil.svc.vb r345", "", System.Data.CommandType.Text, "")
+                SyncLock Parent.MyUtil
+                    insertResult = Parent.MyUtil.ExecuteSQLCommand(SqlText, "WcfUtil.svc.vb r345", "", System.Data.CommandType.Text, "")
                 End SyncLock
             Else
 

@@ -32,18 +32,18 @@ Partial Public Class WcfUtil
         End Function
     End Class
 
-    Partial Friend NotInheritable Class ct
+    Partial Friend NotInheritable Class FormatoVisuaLoader
         ''' <summary>
         ''' The display types whose formats CaricaFormatiVisua loads.
         ''' </summary>
-        Friend abf As List(Of DrakeTipoVisua)
+        Friend tipiVisua As List(Of DrakeTipoVisua)
     End Class
 
-    Partial Friend NotInheritable Class cx
+    Partial Friend NotInheritable Class ScritturaColonne
         ''' <summary>
         ''' The column layout UpsertColumnLayout writes, one TabGriglieColonne row a column.
         ''' </summary>
-        Private abz As List(Of DrakeGridColumn)
+        Private Colonne As List(Of DrakeGridColumn)
     End Class
 
 End Class
