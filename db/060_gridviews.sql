@@ -23,7 +23,7 @@ GO
 INSERT INTO TabGriglieColonne (idACL, campodb, tipovisua, testoheader, widthcol, ordinamento, ordine) VALUES (2009, N'CONTATTI.NOME', 1, N'Nome', 150, N'', 1)
 GO
 
--- ---------------------------------------------------------------- UX grid tables (WcfUXManager.2.vb)
+-- ---------------------------------------------------------------- UX grid tables (WcfUXManager.ViewDetail.vb)
 -- Display types offered by the view editor (ISATTIVO 'S'), in POSIZIONEDOMANDA order.
 CREATE TABLE TBDOMANDAOWNER (
     IDWORK int NOT NULL PRIMARY KEY,
@@ -109,7 +109,7 @@ GO
 INSERT INTO gridsettings (ACL_ID, CAMPO, LARGHEZZA, ORDINE) VALUES (2009, N'CONTATTI.NOME', 150, 1)
 GO
 
--- ---------------------------------------------------------------- UT grid-view procedures (WcfUtil.6.svc.vb)
+-- ---------------------------------------------------------------- UT grid-view procedures (WcfUtil.ViewDetail.svc.vb)
 -- The fields offered to a view: the columns (not rows) of the module's main table.
 CREATE PROCEDURE sp_escape_default_GetGridListBySelezAmbito
     @Ambito nvarchar(50),

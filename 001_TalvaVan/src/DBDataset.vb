@@ -1,4 +1,4 @@
-' The stored-procedure data layer of WcfUtil's grid views (WcfUtil.6.svc.vb) and the typed
+' The stored-procedure data layer of WcfUtil's grid views (WcfUtil.ViewDetail.svc.vb) and the typed
 ' dataset dsWebSP.dsDefaultSP it fills. A call runs "EXEC <procedure> @p0, @p1, …" with the positional
 ' values as the parameters, through General.General on the given settings. A table filled by a
 ' procedure is named after it, and SaveTable writes the table's new and changed rows back through

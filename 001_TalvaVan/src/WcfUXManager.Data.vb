@@ -1,5 +1,5 @@
-' The members of WcfUXManager that its grid-view operations (WcfUXManager.2.vb,
-' WcfUXManager.9.svc.vb) use.
+' The members of WcfUXManager that its grid-view operations (WcfUXManager.ViewDetail.vb,
+' WcfUXManager.GridViews.svc.vb) use.
 Partial Public Class WcfUXManager
 
     ''' <summary>

@@ -1,9 +1,9 @@
-' The members of WcfUtil that its grid-view helpers (WcfUtil.6.svc.vb) and its loader classes
-' (WcfUtil.7/.8.svc.vb) use.
+' The members of WcfUtil that its grid-view helpers (WcfUtil.ViewDetail.svc.vb) and its loader classes
+' (WcfUtil.Loaders.svc.vb, WcfUtil.GridLayout.svc.vb) use.
 Partial Public Class WcfUtil
 
     ''' <summary>
-    ''' Error text of the last failed DBDataset call; the helpers of WcfUtil.6.svc.vb pass it along.
+    ''' Error text of the last failed DBDataset call; the helpers of WcfUtil.ViewDetail.svc.vb pass it along.
     ''' </summary>
     Private errori As String
 

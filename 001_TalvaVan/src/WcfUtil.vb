@@ -89,7 +89,7 @@ Partial Public Class WcfUtil
         Property widthcol As String
         Property fieldName As String
 
-        ' Set by the grid-view helpers of WcfUtil.6.svc.vb (and read back from ColACL in SaveACLChanges).
+        ' Set by the grid-view helpers of WcfUtil.ViewDetail.svc.vb (and read back from ColACL in SaveACLChanges).
         Property allowColumnReordering As Boolean
         Property sort As Integer
         Property sortable As Boolean

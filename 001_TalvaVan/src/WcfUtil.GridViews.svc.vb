@@ -227,7 +227,7 @@ Partial Public Class WcfUtil
                                                                   ' off the calling thread.
                                                                   Dim ds As DataSet
                                                                   SyncLock Me.MyUtil
-                                                                      ds = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua", "WcfUtil.5.svc.vb GetTipoVisualizzazioni")
+                                                                      ds = Me.MyUtil.getDataSet(CommandType.Text, query, "DrakeTipoVisua", "WcfUtil.GridViews.svc.vb GetTipoVisualizzazioni")
                                                                   End SyncLock
 
                                                                   Dim resultQuery As String = "No Results Received "

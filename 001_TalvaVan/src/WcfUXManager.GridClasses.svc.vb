@@ -108,7 +108,7 @@ Partial Public Class WcfUXManager
         Public Property widthcol As String
         Public Property fieldName As String
         ' Set from TBUXGRID_GRIDCOLUMNS / TBUXGRID_CONFIGUREDCOLUMNS by the column readers of
-        ' WcfUXManager.2.vb (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO,
+        ' WcfUXManager.ViewDetail.vb (UTCODICE, UTAPPLICATIVO, UTVISUALNAMECOLUMN, UTNOMECOLONNA, UTCODAMBITO,
         ' UTCODMODULO, UTCODVISUALIZZAZIONE, POSIZIONECOLONNA).
         Public Property idGridColumn As String
         Public Property nomeApplicativo As String
