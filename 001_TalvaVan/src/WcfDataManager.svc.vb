@@ -100,7 +100,8 @@ Public Class WcfDataManager
 
         Dim ChiaveAmbito As String = GetChiaveAmbito(UserSID, Ambito)
         'Seleziono 1 record con la chiave passata (se esista)
-        Dim dtFiltered As DataTable = dt.Select(ChiaveAmbito & " = '" & Replace(Key, "'", "''") & "'").CopyToDataTable
+        Dim rowsFiltered() As DataRow = dt.Select(ChiaveAmbito & " = '" & Replace(Key, "'", "''") & "'")
+        Dim dtFiltered As DataTable = If(rowsFiltered.Length > 0, rowsFiltered.CopyToDataTable, dt.Clone)
 
         Return dtFiltered
     End Function
@@ -128,7 +129,8 @@ Public Class WcfDataManager
 
         Dim ChiaveAmbito As String = GetChiaveAmbito(UserSID, Ambito)
         'Seleziono 1 record con la chiave passata (se esista)
-        Dim dtFiltered As DataTable = dt.Select(ChiaveAmbito & " = '" & Replace(Key, "'", "''") & "'").CopyToDataTable
+        Dim rowsFiltered() As DataRow = dt.Select(ChiaveAmbito & " = '" & Replace(Key, "'", "''") & "'")
+        Dim dtFiltered As DataTable = If(rowsFiltered.Length > 0, rowsFiltered.CopyToDataTable, dt.Clone)
         ds.Tables.Add(dtFiltered)
         Return ds
     End Function
@@ -230,7 +232,7 @@ Public Class WcfDataManager
         Dim listaCoppia As New List(Of String())
         Dim coppie() As String = DataToSave.TrimEnd("|").Split("|")
 
-        For coppia = 0 To coppie.Length - 1 Step 2
+        For coppia = 0 To coppie.Length - 2 Step 2
             listaCoppia.Add(New String() {coppie(coppia), coppie(coppia + 1)})
         Next
 
@@ -519,7 +521,7 @@ Public Class WcfDataManager
             Case (Wcf_WsClasses.ResponseType.CreateAndSend)
                 If Not IsNothing(opzioni) Then
                     If Not wcfUtil.sendMailReport(UserSid, opzioni, report) Then Return Nothing
-                    Return Nothing
+                    Return report
                 Else
                     Return Nothing
                 End If
@@ -554,7 +556,7 @@ Public Class WcfDataManager
         Dim strFields As String = String.Join(",", listColonne).TrimEnd(",")
         Dim dt As DataTable = GetDatiByFieldsDataTable(UserSID, Ambito, strFields, Filter, Page, PageSize, Key, False)
         Dim ds As New DataSet
-        ds.Tables.Add(dt)
+        If dt IsNot Nothing Then ds.Tables.Add(dt)
         Return ds
     End Function
 End Class

@@ -1159,7 +1159,7 @@ Public Class WcfDatiInLingua
                         'invio fallito
                         Return Nothing
                     Else
-                        Return Nothing
+                        Return report
                     End If
                 Else
                     Return Nothing

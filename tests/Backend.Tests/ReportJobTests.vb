@@ -52,8 +52,9 @@ Public Class ReportJobTests
             Dim address As String = service.ToLower & "@j33.test"
             Dim opzioni As String = ",""opzioni"":{""smtpServer"":""127.0.0.1"",""mailFrom"":""ordini@localhost"",""mailTo"":""" & address & """,""mailCC"":"""",""mailCCN"":"""",""oggetto"":""Ordine ORD-4001""," &
                 """messaggio"":""<p>In allegato</p>"",""aperturaMail"":"""",""chiusuraMail"":"""",""myUserSMTP"":""crm@localhost"",""myPswSMTP"":""crm-smtp""}}"
-            'the mail branch answers no report, sent or not
-            Assert.Null(Result(service, "GetDocument", Document(Sid, 4001, 0, 1).TrimEnd("}"c) & opzioni, "GetReport"))
+            'a sent mail answers the report it carried
+            Dim report = CType(Result(service, "GetDocument", Document(Sid, 4001, 0, 1).TrimEnd("}"c) & opzioni, "GetReport"), Dictionary(Of String, Object))
+            Assert.Equal("pdf", report("extension"))
             Dim mail As String = app.LastMail(address)
             Assert.Contains("Subject: Ordine ORD-4001", mail)
             Assert.Matches("content-type: application/pdf; name=ordine_\d+\.pdf\r\ncontent-transfer-encoding: base64\r\ncontent-disposition: attachment; filename=ordine_\d+\.pdf\r\n\r\n%PDF-", mail)
