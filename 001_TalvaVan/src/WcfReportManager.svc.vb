@@ -173,24 +173,27 @@ Public Class WcfReportManager
             End If
 
             task = 5
-            report.Export()
-
-            task = 6
-            'lato client rx il percorso e il blobfile??
             Dim FullPath = path & fileName
             Dim blobstr As String
             Try
-                Using fstr As New IO.FileStream(FullPath, FileMode.Open)
-                    Dim bin((fstr.Length - 1)) As Byte
-                    fstr.Read(bin, 0, CType(fstr.Length, Integer))
-                    blobstr = Convert.ToBase64String(bin)
-                End Using
-            Catch ex As Exception
-                Throw New Exception(ex.Message & " - FILEPATH: " & FullPath)
-            End Try
-            File.Delete(FullPath)
+                report.Export()
 
-            report.Dispose()
+                task = 6
+                'lato client rx il percorso e il blobfile??
+                Try
+                    Using fstr As New IO.FileStream(FullPath, FileMode.Open)
+                        Dim bin((fstr.Length - 1)) As Byte
+                        fstr.Read(bin, 0, CType(fstr.Length, Integer))
+                        blobstr = Convert.ToBase64String(bin)
+                    End Using
+                Catch ex As Exception
+                    Throw New Exception(ex.Message & " - FILEPATH: " & FullPath)
+                End Try
+            Finally
+                If File.Exists(FullPath) Then File.Delete(FullPath)
+                If report IsNot Nothing Then report.Dispose()
+            End Try
+
             table1.Dispose()
             WcfLang = Nothing
             rep = Nothing
