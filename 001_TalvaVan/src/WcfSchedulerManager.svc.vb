@@ -43,6 +43,7 @@ Public Class WcfSchedulerManager
             Return ds
 
         Catch ex As Exception
+            MyUtil.ScriviLog(General.General.MessageType.Errore, "GetTree", ex.Message & ", step: " & myStep.ToString, "WcfSchedulerManager.svc.vb", "")
             Return Nothing
 
         End Try
@@ -65,6 +66,10 @@ Public Class WcfSchedulerManager
 
     <WebInvoke(UriTemplate:="/ChangeDefaultTechArea", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
     Public Function ChangeDefaultTechArea(UserSID As String, IdTecharea As Integer, winIdUser As String) As Boolean Implements IWcfSchedulerManager.ChangeDefaultTechArea
+        Dim checkAuth = WcfLogin.getDatiUtenteBySID(UserSID)
+        If checkAuth Is Nothing Then
+            Return False
+        End If
         Dim cmdText As String = "UPDATE ANA_USERS SET CURRENT_ID_TECHAREA='" & IdTecharea.ToString & "' WHERE ID='" & SqlText(winIdUser) & "'"
 
         MyUtil.QueryScalar(CommandType.Text, cmdText, "WcfSchedulerManager.svc.vb r79", "", "")
@@ -133,8 +138,8 @@ Public Class WcfSchedulerManager
                         For Each riga As DataRow In f
                             colRow = GeneralFunctions.GetIdCellInMode(GeneralFunctions.GetDateFromID(riga("COL")), schedmode)
 
-                            If (riga("TOT_ORE") IsNot Nothing) Then
-                                If (riga("TOT_FORECAST") IsNot Nothing AndAlso Convert.ToDouble(riga("TOT_FORECAST")) > 0) Then
+                            If (Not IsDBNull(riga("TOT_ORE"))) Then
+                                If (Not IsDBNull(riga("TOT_FORECAST")) AndAlso Convert.ToDouble(riga("TOT_FORECAST")) > 0) Then
                                     totore = Convert.ToDouble(riga("TOT_ORE"))
                                     totforecast = Convert.ToDouble(riga("TOT_FORECAST"))
                                     If Not obj.Occupation.ContainsKey(colRow) Then
@@ -210,8 +215,8 @@ Public Class WcfSchedulerManager
             For rc As Integer = 0 To dt.Rows.Count - 1
                 Dim startDate As String = GeneralFunctions.GetIdCellInMode(GeneralFunctions.GetDateFromID(dt.Rows(rc).Item("DATA_INIZIO")), schedmode)
                 Dim endDate As String = GeneralFunctions.GetIdCellInMode(GeneralFunctions.GetDateFromID(dt.Rows(rc).Item("DATA_FINE")), schedmode)
-                Dim startD As Integer = startDate
-                Dim endD As Integer = endDate
+                Dim startD As Integer = If(String.IsNullOrEmpty(startDate), 0, CInt(startDate))
+                Dim endD As Integer = If(String.IsNullOrEmpty(endDate), 0, CInt(endDate))
 
                 Dim iconAdd As String = ""
                 Dim colRow As String = ""
@@ -225,7 +230,7 @@ Public Class WcfSchedulerManager
                         iconAdd = "icon-layers"
                 End Select
 
-                If Not String.IsNullOrEmpty(startDate) AndAlso Not String.IsNullOrEmpty(startDate) Then
+                If Not String.IsNullOrEmpty(startDate) AndAlso Not String.IsNullOrEmpty(endDate) Then
                     Dim obj As New ObjGridResource(startDate, endDate,
                                              dt.Rows(rc).Item("UNIQUE_CODE").ToString,
                                                       dt.Rows(rc).Item("ID_RESOURCE").ToString, dt.Rows(rc).Item("RESOURCENAME").ToString, "person",
@@ -268,8 +273,8 @@ Public Class WcfSchedulerManager
 
                                 activityOcc.Sort = columnsForActivity("SORT").ToString
 
-                                If (columnsForActivity("TOT_ORE") IsNot Nothing) Then
-                                    If (columnsForActivity("TOT_FORECAST") IsNot Nothing AndAlso Convert.ToDecimal(columnsForActivity("TOT_FORECAST")) > 0) Then
+                                If (Not IsDBNull(columnsForActivity("TOT_ORE"))) Then
+                                    If (Not IsDBNull(columnsForActivity("TOT_FORECAST")) AndAlso Convert.ToDecimal(columnsForActivity("TOT_FORECAST")) > 0) Then
                                         Dim occ As Decimal = Convert.ToDecimal(columnsForActivity("TOT_ORE")) / Convert.ToDecimal(columnsForActivity("TOT_FORECAST"))
                                         activityOcc.Occupation.Add(colRow, occ) 'Assegno occupazione
                                         activityOcc.TotForecast.Add(colRow, New List(Of Double) From {Convert.ToDouble(columnsForActivity("TOT_ORE")), Convert.ToDouble(columnsForActivity("TOT_FORECAST"))}) 'Assegno tot e tot forecast
