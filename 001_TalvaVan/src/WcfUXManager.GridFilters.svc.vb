@@ -97,14 +97,14 @@ Partial Public Class WcfUXManager
             ris = Me.MyUtil.ExecuteSQLCommand(sql, "WcfUtil.svc.vb r345", "", CommandType.Text, "")
         End SyncLock
         ' If the DELETE reports failure, the columns are left unwritten and False is returned.
-        If ris = True Then
+        If ris = True AndAlso colonne.Count > 0 Then
             ' This is one multi-row INSERT. SQL Server accepts at most 1000 rows in a single
             ' VALUES list. The value order in each row must match this column list.
             sql = "INSERT INTO TabGriglieColonne (idACL, campodb, campodbgroup, tipovisua, testoheader, widthcol, visible, display, editable, ordinamento, filtro, ordine, formato) VALUES "
             ' A list with n columns gets n-1 value rows ending in a comma here, and the last
             ' row is closed with ";" below. For 3 columns, c runs 0 to 1 and the third row is
-            ' added after the loop. colonne must hold at least one element, because Last
-            ' throws on an empty list.
+            ' added after the loop. An empty colonne skips this INSERT, so the ACL is left
+            ' with no column rows.
             For c = 0 To colonne.Count - 2
                 sql &= "(" & ToSqlLiteral(psIdACL) & ", " & ToSqlLiteral(colonne(c).campodb) & ", " & ToSqlLiteral(colonne(c).campodbgroup) & ", " & ToSqlLiteral(colonne(c).tipovisua) & ", " & ToSqlLiteral(colonne(c).testoheader) & ", " & ToSqlLiteral(colonne(c).widthcol) & ", " & ToSqlLiteral(colonne(c).visible) & ", " & ToSqlLiteral(colonne(c).display) & ", " & ToSqlLiteral(colonne(c).editable) & ", " & ToSqlLiteral(colonne(c).ordinamento) & ", " & ToSqlLiteral(colonne(c).filtro) & ", " & ToSqlLiteral(colonne(c).ordine) & ", " & ToSqlLiteral(colonne(c).formato) & "),"
             Next
