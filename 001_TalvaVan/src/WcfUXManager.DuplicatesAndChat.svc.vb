@@ -16,7 +16,7 @@ Partial Public Class WcfUXManager
             Return Nothing
         End If
 
-        Dim ListToCheck As List(Of Dictionary(Of String, Object)) = JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(DataToCheck)
+        Dim ListToCheck As List(Of Dictionary(Of String, Object)) = JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(If(DataToCheck, ""))
 
         Dim RegolePerAmbito As Data.DataTable = wcfUtil.GetDatiByFields(UserSID, "UXDUPLICATERULES", New List(Of String) From {"vCMS_UXDUPLICATERULES.CODICE", "vCMS_UXDUPLICATERULES._Name"}, String.Concat(" AND vCMS_UXDUPLICATERULES._Ambito = ''", Replace(Ambito, "'", "''''"), "''"), 0, 0, "", False, "", False, True)
         Dim RegoleCampi As Data.DataTable = wcfUtil.GetDatiByFields(UserSID, "UXDUPLICATERULESFIELDS", New List(Of String) From {"vCMS_UXDUPLICATERULESFIELDS.CODICE", "vCMS_UXDUPLICATERULESFIELDS._IdRule", "vCMS_UXDUPLICATERULESFIELDS._Field"}, String.Concat(" AND vCMS_UXDUPLICATERULES._Ambito = ''", Replace(Ambito, "'", "''''"), "''"), 0, 0, "", False, "", False, True)
@@ -26,7 +26,7 @@ Partial Public Class WcfUXManager
         Dim Campi As List(Of String) = DTCampiPerAmbito.AsEnumerable().Select(Function(f) f("fieldName").ToString.Replace("[", "").Replace("]", "")).ToList()
         Dim DTDataToCheck As Data.DataTable = wcfUtil.GetDatiByFields(UserSID, Ambito, Campi, Filter, 0, 0, "", False, "", False, True)
 
-        If ListToCheck.Count = 0 Then
+        If ListToCheck Is Nothing OrElse ListToCheck.Count = 0 Then
             ListToCheck = wcfUtil.ConvertDataTableToHashTable(DTDataToCheck, False).Select(Function(d) d.Cast(Of DictionaryEntry).ToDictionary(Function(kvp) kvp.Key.ToString(), Function(kvp) kvp.Value)).ToList()
         End If
         Dim Results As New List(Of DuplicateDetectionResult)
@@ -77,7 +77,7 @@ Partial Public Class WcfUXManager
                     Dim FieldMatch As Boolean = True
                     For Each campoKey In RegolaCampiKey
                         Dim FieldName As String = campoKey("vCMS_UXDUPLICATERULESFIELDS._Field").ToString.Split(";")(0)
-                        If String.IsNullOrEmpty(DoCheck(FieldName).ToString.ToUpper.Trim) Then
+                        If Not DoCheck.ContainsKey(FieldName) OrElse DoCheck(FieldName) Is Nothing OrElse String.IsNullOrEmpty(DoCheck(FieldName).ToString.ToUpper.Trim) Then
                             Dim RuleRes As New DuplicateDetectionRuleResult
                             RuleRes.Percentage = 0
                             RuleRes.RuleName = RegolaAmbito("vCMS_UXDUPLICATERULES._Name")
@@ -137,7 +137,7 @@ Partial Public Class WcfUXManager
 
             Return JsonConvert.SerializeObject(ChatList)
         Catch ex As Exception
-            Return "[]"
+            Throw
         End Try
     End Function
 
