@@ -48,7 +48,7 @@ Partial Public Class WcfUXManager
     End Function
 
     Private Function IsEmail(email As String) As Boolean
-        Static r As New System.Text.RegularExpressions.Regex("^[_a-z0-9-]+(.[a-z0-9-]+)*@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$")
+        Static r As New System.Text.RegularExpressions.Regex("^[_a-z0-9-]+(\.[a-z0-9-]+)*@[a-z0-9-]+(\.[a-z0-9-]+)*(\.[a-z]{2,4})$")
         If (String.IsNullOrEmpty(email)) Then Return False
         Return r.IsMatch(email.ToLower().Trim())
     End Function
