@@ -33,6 +33,9 @@ Partial Public Class WcfUXManager
 
         Dim CSQL As String = "SELECT * FROM TabGriglie WHERE MenuGriglia = '" & If(Ambito, String.Empty).Replace("'", "''") & "'"
         Dim dtTemp As DataTable = MyUtil.getDataTable(CommandType.Text, CSQL, "DtAmbito", "WcfUtil.svc.vb r534", "", "")
+        If dtTemp Is Nothing OrElse dtTemp.Rows.Count = 0 Then
+            Return Nothing
+        End If
         Dim IdView As String = dtTemp.Rows(0).Item("Id")
         Dim tplScheda As String = dtTemp.Rows(0).Item("tplScheda")
 
