@@ -197,7 +197,7 @@ Partial Public Class WcfUXManager
         If user Is Nothing Then
             Return Nothing
         End If
-        If IdAcl = 0 Then
+        If String.IsNullOrWhiteSpace(IdAcl) OrElse IdAcl = 0 Then
             IdAcl = wsGriglie.GetDefaultAcl(user.USER_ID, Ambito, "")
         End If
 
