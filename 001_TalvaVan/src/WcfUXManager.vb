@@ -119,6 +119,8 @@ Partial Public Class WcfUXManager
                         If sValore.Where(Function(f) CStr(f) = "?").Count = 1 Then
                             sValore = sValore.Replace("?", sValore1.Trim)
                             whereSQL &= sValore & ")) AND "
+                        ElseIf sValore.Where(Function(f) CStr(f) = "?").Count = 0 Then
+                            whereSQL &= sValore & ")) AND "
                         Else
                             Dim sp As String() = sValore.Split("?")
                             whereSQL &= sp(0) & sValore1 & sp(1) & sValore2 & sp(2) & ")) AND "
@@ -236,11 +238,11 @@ Partial Public Class WcfUXManager
                 Dim tabellaFoto As DataTable = MyUtil.getDataTable(CommandType.Text, SQL, "dtFiles", "WcfFileManager r163", "", "")
                 Try
                     For Each r As DataRow In tabellaFoto.Rows
-                        r("FileContent") = Convert.ToBase64String(r("FC"))
+                        If Not IsDBNull(r("FC")) Then r("FileContent") = Convert.ToBase64String(r("FC"))
                     Next
                     tabellaFoto.Columns.Remove("FC")
                 Catch ex As Exception
-
+                    Return ""
                 End Try
 
                 Dim jSerializer As System.Web.Script.Serialization.JavaScriptSerializer
@@ -367,6 +369,9 @@ Partial Public Class WcfUXManager
 
             If Id <> 0 Then 'UPDATE
                 sSQL = "UPDATE NewsletterTemplate SET NomeTemplate='" & Nome.Replace("'", "''") & "', CodiceTemplate='" & Html.Replace("'", "''") & "',Estendi=" & Estendi.ToString & ",IdDomini='',IdListe='' WHERE Id=" & Id.ToString & ""
+                If theUtente.USER_SUPER <> 1 Then
+                    sSQL &= " AND (IdUtente=" & theUtente.USER_ID.ToString() & If(theUtente.USER_ADMIN_TYPE = "DM", " OR CRM_DOMINIO=" & theUtente.USER_DOMINIO.ToString(), "") & ")"
+                End If
 
                 Dim retVal As Boolean = MyUtil.ExecuteSQLCommand(sSQL, "Template.aspx.vb R.41", "", CommandType.Text, "")
                 If retVal Then
@@ -430,6 +435,7 @@ Partial Public Class WcfUXManager
                                 "dtTemplate",
                                 "WcfUxManager", "UX", theUtente.USER_ID)
 
+            If tbTemplate Is Nothing OrElse tbTemplate.Rows.Count = 0 Then Return ""
             Return tbTemplate.Rows(0)("CodiceTemplate")
         End If
 
