@@ -81,7 +81,7 @@ Partial Public Class WcfUtil
         Try
             If CInt(Tipo) > CInt(MyUtil.RecoverAppSetting("typeLog", "Wcfutil.svc.vb r65")) Then Return False
 
-            Return MyUtil.ExecuteSQLCommand("INSERT INTO CRM_LOG (CODICE, CRM_DOMINIO, TIPO, PROCEDURA, MESSAGGIO, PAGINA, SESSIONE, COMANDO, UTENTEMODIFICA) VALUES ('WCF" & Now().Ticks.ToString & "',(SELECT TOP 1 DOMINIO_ID FROM CRM_DOMINI)," + CInt(Tipo).ToString + ", '" + Position.ToString.Replace("'", "''") + "', '" + Code.ToString.Replace("'", "''") + "','" + Pagina.ToString().Replace("'", "''") + "','" + Sessione.ToString.Replace("'", "''") + "','" + msg.ToString.Replace("'", "''") + "', 'WCF')", "WcfUtil.svc.vb", Sessione)
+            Return MyUtil.ExecuteSQLCommand("INSERT INTO CRM_LOG (CODICE, CRM_DOMINIO, TIPO, PROCEDURA, MESSAGGIO, PAGINA, SESSIONE, COMANDO, UTENTEMODIFICA) VALUES ('WCF" & Now().Ticks.ToString & "',(SELECT TOP 1 DOMINIO_ID FROM CRM_DOMINI)," + CInt(Tipo).ToString + ", '" + Position.ToString.Replace("'", "''") + "', '" + msg.ToString.Replace("'", "''") + "','" + Pagina.ToString().Replace("'", "''") + "','" + Sessione.ToString.Replace("'", "''") + "','" + Code.ToString.Replace("'", "''") + "', 'WCF')", "WcfUtil.svc.vb", Sessione)
         Catch ex As Exception
             Return False
         End Try
@@ -152,7 +152,7 @@ Partial Public Class WcfUtil
             Dim usr As Wcf_WsClasses.Utente = WcfLogin.getDatiUtenteBySID(UserSID)
             If usr Is Nothing Then
                 logError(UserSID, "1", "", "GetAttributiByAmbito", "USERSID NOT VALID", "WcfUtil.svc.vb r100", "")
-                Return False
+                Return Nothing
             End If
 
             If String.IsNullOrWhiteSpace(Types) Then Types = Nothing
@@ -176,7 +176,7 @@ Partial Public Class WcfUtil
             Dim usr As Wcf_WsClasses.Utente = WcfLogin.getDatiUtenteBySID(UserSID)
             If usr Is Nothing Then
                 logError(UserSID, "1", "", "GetAttributiFigliMatriciale", "USERSID NOT VALID", "WcfUtil.svc.vb r100", "")
-                Return False
+                Return Nothing
             End If
 
             Dim attributi = wsAtr.getAttributiFigliMatriciale(Id)
