@@ -160,7 +160,7 @@ Partial Public Class WcfUtil
                 End SyncLock
             Else
                 SyncLock owner.MyUtil
-                    dsModuli = owner.MyUtil.getDataTable(CommandType.Text, "SELECT menugriglia as AMBITO, tplScheda AS MODULO FROM CRM_AMBITI_MISTI INNER JOIN TabGriglie ON CRM_AMBITI_MISTI.AMBITO_FIGLIO = TabGriglie.menugriglia WHERE AMBITO_MISTO = '" + Replace(ambito, "'", "''") + "'", "dtModuli", "GestioneColonneGriglia.vb r335", aliasDb, "")
+                    dsModuli = owner.MyUtil.getDataTable(CommandType.Text, "SELECT menugriglia as AMBITO, tplScheda AS MODULO FROM CRM_AMBITI_MISTI INNER JOIN TabGriglie ON CRM_AMBITI_MISTI.AMBITO_FIGLIO = TabGriglie.menugriglia WHERE AMBITO_MISTO = '" + Replace(ambito, "'", "''") + "'", "dtModuli", "GestioneColonneGriglia.vb r335", "", aliasDb)
                 End SyncLock
                 ' The lock is held for the whole loop, so all child queries run back to back
                 ' without other MyUtil callers in between.
@@ -170,7 +170,7 @@ Partial Public Class WcfUtil
                         ' The first child fills dt, and each later child's rows are merged
                         ' into it.
                         If (i = 0) Then
-                            dt = owner.MyUtil.getDataTable(CommandType.Text, "EXEC dbo.dsutility_GetAllAliasFieldAndInfoByModule @Modulo = '%|" + Replace(viewModule, "'", "''") + "|%'", "dt", "WcfUtil.svc.vb r345", "", "")
+                            dt = owner.MyUtil.getDataTable(CommandType.Text, "EXEC dbo.dsutility_GetAllAliasFieldAndInfoByModule @Modulo = '%|" + Replace(dsModuli.Rows(i)("MODULO").ToString(), "'", "''") + "|%'", "dt", "WcfUtil.svc.vb r345", "", "")
                             dt.Columns("fieldName").ReadOnly = False
                             For Each row As Object In dt.Rows
                                 ' Every "[" gets the child AMBITO as a prefix, so "[Nome]"
@@ -179,7 +179,7 @@ Partial Public Class WcfUtil
                                 row("fieldName") = row("fieldName").ToString().Replace("[", CStr("[" + dsModuli.Rows(i)("AMBITO") + "."))
                             Next
                         Else
-                            dtTemp = owner.MyUtil.getDataTable(CommandType.Text, "EXEC dbo.dsutility_GetAllAliasFieldAndInfoByModule @Modulo = '%|" + Replace(viewModule, "'", "''") + "|%'", "dt", "WcfUtil.svc.vb r345", "", "")
+                            dtTemp = owner.MyUtil.getDataTable(CommandType.Text, "EXEC dbo.dsutility_GetAllAliasFieldAndInfoByModule @Modulo = '%|" + Replace(dsModuli.Rows(i)("MODULO").ToString(), "'", "''") + "|%'", "dt", "WcfUtil.svc.vb r345", "", "")
                             dtTemp.Columns("fieldName").ReadOnly = False
                             For Each row As Object In dtTemp.Rows
                                 row("fieldName") = row("fieldName").ToString().Replace("[", CStr("[" + dsModuli.Rows(i)("AMBITO") + "."))
@@ -190,7 +190,7 @@ Partial Public Class WcfUtil
                 End SyncLock
             End If
 
-            If dt IsNot Nothing OrElse dt.Rows.Count > 0 Then
+            If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
 
                 For Each dr As Object In dt.Rows
 
@@ -301,6 +301,7 @@ Partial Public Class WcfUtil
             SyncLock owner.MyUtil
                 dtGrigliaAclColonne = owner.MyUtil.getDataTable(CommandType.Text, sql, "DettaglioCampiObbligatori", "WcfUtil.svc.vb r345", "", aliasDb)
             End SyncLock
+            If dtGrigliaAclColonne Is Nothing Then Return columnList
 
             Dim classeCampoObb As String = String.Empty
             Dim resourceCampoObb As String = String.Empty
@@ -309,6 +310,11 @@ Partial Public Class WcfUtil
             Dim dtInfoColObb As New DataTable
 
             For Each row As DataRow In dtGrigliaAclColonne.Rows
+
+                classeCampoObb = String.Empty
+                resourceCampoObb = String.Empty
+                tipologia = String.Empty
+                isSpeciale = String.Empty
 
                 ' "CLI.Nome" is split into alias "CLI" and field "Nome", and any text after a
                 ' second dot is ignored.
