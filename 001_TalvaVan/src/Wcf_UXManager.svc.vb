@@ -165,7 +165,7 @@ Partial Public Class WcfUXManager
                     Dim dstXML As New DataSet
                     dstXML.ReadXml(GridSettings.GUIRicPath + xmlFile) 'leggiamo solo il file XML
 
-                    Result = (From r As DataRow In dstXML.Tables(0) Select Valore = r(0).ToString()).ToArray()
+                    If dstXML.Tables.Count = 0 Then Result = New String() {} Else Result = (From r As DataRow In dstXML.Tables(0) Select Valore = r(0).ToString()).ToArray()
             End Select
         End If
 
@@ -255,8 +255,8 @@ Partial Public Class WcfUXManager
                     '---Verifichiamo che non sia già presente nella Lista
                     Dim i As Integer = dstXML.Tables(0).Rows.Count - 1
                     Try
-                        For ii As Integer = 0 To i
-                            If dstXML.Tables(0).Rows(ii).Item(Campochiave) = IdCod Then
+                        For ii As Integer = i To 0 Step -1
+                            If dstXML.Tables(0).Rows(ii).RowState <> DataRowState.Deleted AndAlso dstXML.Tables(0).Rows(ii).Item(Campochiave) = IdCod Then
                                 dstXML.Tables(0).Rows(ii).Delete()
                                 i = i - 1
                             End If
