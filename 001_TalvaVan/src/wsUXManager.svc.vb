@@ -174,7 +174,7 @@ Partial Public Class WcfUXManager
                 'Prelevo l'indirizzo e la ragione sociale dal database
                 Dim RagSoc As String = ""
                 For Each rs As String In ref.Split(",")
-                    RagSoc += System.Security.SecurityElement.Escape(Convert.ToString(srow(rs.Replace("[", "").Replace("]", "")))) + "<br>"
+                    RagSoc += System.Security.SecurityElement.Escape(Convert.ToString(srow(rs.Replace("[", "").Replace("]", "")))) + "&lt;br&gt;"
                 Next
 
                 Dim Valore As String = ""
