@@ -50,6 +50,9 @@ Public Class WcfGeoLocation
                                                               ByVal TableObj As String,
                                                               ByVal IdObject As String,
                                                               ByVal Indirizzo As String) As DataTable Implements IWcfGeoLocation.RetriveObjectLocalizationDatatable
+        If wcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then
+            Return Nothing
+        End If
         Dim _ris As DataTable = wsGeo.RetriveObjectLocalization(TableObj, IdObject, Indirizzo)
         Return _ris
     End Function
@@ -61,6 +64,9 @@ Public Class WcfGeoLocation
                                       ByVal myLat As Double,
                                       ByVal myLng As Double,
                                       ByVal range As Integer) As Byte() Implements IWcfGeoLocation.GetResultsInRange
+        If wcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then
+            Return Nothing
+        End If
         MyUtil.ConnectionString = GridSettings.DataConnOBJ
         MyUtil.DataBase = GridSettings.dbTypeData
         Dim sql As String = "SELECT CRM_CHIAVETAB, Tipo FROM OBJ_GEOAROUNDME WHERE Ambito = '" & Replace(ambito, "'", "''") & "' AND " &
@@ -77,7 +83,7 @@ Public Class WcfGeoLocation
         If Chiavi.Length > 0 Then Chiavi = Chiavi.Substring(0, Chiavi.Length - 1)
         xChiavi.@Elenco = Chiavi.ToString
         Xml.Add(xChiavi)
-        Return System.Text.Encoding.Default.GetBytes(FuncXML.XDocToXMLDoc(Xml).OuterXml.Replace("&amp;", "&").Replace("&quot;", ""))
+        Return System.Text.Encoding.UTF8.GetBytes(FuncXML.XDocToXMLDoc(Xml).OuterXml)
 
     End Function
 
@@ -87,6 +93,9 @@ Public Class WcfGeoLocation
                                            ByVal myLat As Double,
                                            ByVal myLng As Double,
                                            ByVal range As Integer) As String Implements IWcfGeoLocation.GetResultsInRangeNoXml
+        If wcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then
+            Return "0|X"
+        End If
         MyUtil.ConnectionString = GridSettings.DataConnOBJ
         MyUtil.DataBase = GridSettings.dbTypeData
         Dim sql As String = "SELECT CRM_CHIAVETAB, Tipo FROM OBJ_GEOAROUNDME WHERE Ambito = '" & Replace(ambito, "'", "''") & "' AND " &
@@ -112,6 +121,9 @@ Public Class WcfGeoLocation
     <WebInvoke(UriTemplate:="/GetCoordinate", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
     Public Function GetCoordinate(ByVal UserSID As String, ByVal ambito As String,
                                        ByVal Chiave As String, Type As String) As DataTable Implements IWcfGeoLocation.GetCoordinate
+        If wcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then
+            Return Nothing
+        End If
         MyUtil.ConnectionString = GridSettings.DataConnOBJ
         MyUtil.DataBase = GridSettings.dbTypeData
         Dim sql As String = "SELECT Coordinate.Lat AS Lat, Coordinate.Long AS Lon FROM OBJ_GEOAROUNDME" &
@@ -189,7 +201,8 @@ Public Class WcfGeoLocation
             SQLRic = "SELECT * FROM CRM_LISTERICERCHE WHERE Id=" & CLng(Val(IdSearches(c)))
             Ricerca = MyUtil.getDataSet(CommandType.Text, SQLRic, "Ricerca", "RecuperaRicerca.aspx.vb R.116", "WcfGEO", "")
             If Ricerca.Tables.Item("Ricerca")(0).Item("TypeRic") = 0 Then
-                ListaConsolidata(dtResults, IdSearches(c))
+                Dim dtLista As DataTable = ListaConsolidata(dtResults, IdSearches(c))
+                If dtLista IsNot Nothing Then dtResults = dtLista
             End If
         Next
         'FILTRO I DATI SOLO SE RECEPISCO LA RIC NEL RANGE DI GEOLOCALIZZAZIONE
@@ -244,7 +257,7 @@ Public Class WcfGeoLocation
                 End With
                 dtGoog = wsGeo.RetriveObjectLocalization(Ambito, CrmChiaveTab, Name)
                 If dtGoog.Rows.Count > 0 Then
-                    XMLFilter &= vbTab & "<marker ragionesociale=" & ControlChars.Quote & System.Web.HttpUtility.HtmlEncode(RagioneSociale) & ControlChars.Quote & " name=" & ControlChars.Quote & Name & ControlChars.Quote & " codice=" & ControlChars.Quote & CrmChiaveTab & ControlChars.Quote & " scala=" & ControlChars.Quote & ZoomMap.ToString.Replace(",", ".") & ControlChars.Quote & "  lat=" & ControlChars.Quote & dtGoog.Rows(0)("Latitudine").ToString.Replace(",", ".") & ControlChars.Quote & " lng=" & ControlChars.Quote & dtGoog.Rows(0)("Longitudine").ToString.Replace(",", ".") & ControlChars.Quote & " />" & vbCrLf
+                    XMLFilter &= vbTab & "<marker ragionesociale=" & ControlChars.Quote & System.Web.HttpUtility.HtmlEncode(RagioneSociale) & ControlChars.Quote & " name=" & ControlChars.Quote & System.Web.HttpUtility.HtmlEncode(Name) & ControlChars.Quote & " codice=" & ControlChars.Quote & CrmChiaveTab & ControlChars.Quote & " scala=" & ControlChars.Quote & ZoomMap.ToString.Replace(",", ".") & ControlChars.Quote & "  lat=" & ControlChars.Quote & dtGoog.Rows(0)("Latitudine").ToString.Replace(",", ".") & ControlChars.Quote & " lng=" & ControlChars.Quote & dtGoog.Rows(0)("Longitudine").ToString.Replace(",", ".") & ControlChars.Quote & " />" & vbCrLf
                 End If
                 MrkCnt += 1
 
@@ -268,6 +281,7 @@ Public Class WcfGeoLocation
         Dim dsLista As New DataSet
         Dim DsRic As New DataSet
         Dim DtCust As New DataSet
+        DtCust.Tables.Add(dt.Copy())
         Dim dtMerge As New DataTable
         Dim CampoChiave As String
         Dim Sql As String = "SELECT * FROM CRM_LISTERICERCHE WHERE Id=" & CLng(Val(Replace(IdLista, ",", "")))

@@ -134,7 +134,7 @@ Public Class ReportJobTests
         Assert.Equal(place("Id"), CType(locate("4204", "Piazza del Colosseo 1, Roma").Single(), Dictionary(Of String, Object))("Id"))
         Assert.Empty(locate("4205", "Via che non esiste 99, Atlantide"))
         Assert.Contains("<IdObject>4206</IdObject><TableObject>PUNTIVENDITA</TableObject><Latitudine>45.4515</Latitudine><Longitudine>9.1695</Longitudine>",
-            CStr(Result("xmlgeolocation", "RetriveObjectLocalizationDatatable", "{""UserSID"":"""",""TableObj"":""PUNTIVENDITA"",""IdObject"":""4206"",""Indirizzo"":""Alzaia Naviglio Grande 4, Milano""}")))
+            CStr(Result("xmlgeolocation", "RetriveObjectLocalizationDatatable", "{""UserSID"":""" & Sid & """,""TableObj"":""PUNTIVENDITA"",""IdObject"":""4206"",""Indirizzo"":""Alzaia Naviglio Grande 4, Milano""}")))
     End Sub
 
     Private Shared Function Around(lat As Double, lng As Double, range As Integer) As String
