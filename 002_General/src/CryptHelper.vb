@@ -36,10 +36,11 @@ Public Class CryptHelper
     ''' ripetendo il test di inizializzazione (chiave di decrypt per il vettore) viene ricostruito lo stesso vettore di inizializzazione
     ''' </summary>
     Private Sub ScriviChiave()
-        If mChiaveIV = "" Then
-            mChiaveIV = mChiave
+        Dim chiaveVett As String = mChiaveIV
+        If chiaveVett = "" Then
+            chiaveVett = mChiave
         End If
-        crKey = (mChiaveIV).PadRight(8)
+        crKey = (chiaveVett).PadRight(8)
         Dim crKeyV As String = ""
         For nI As Integer = crKey.Length To 1 Step -1
             crKeyV &= crKey.Substring(nI - 1, 1)
@@ -106,7 +107,7 @@ Public Class CryptHelper
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray)
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
 
     End Function
@@ -128,7 +129,7 @@ Public Class CryptHelper
             Return Encoding.UTF8.GetString(ms.ToArray)
         Catch ex As Exception
 
-            Return ex.Message
+            Throw
         End Try
     End Function
 #End Region

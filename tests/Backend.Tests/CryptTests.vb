@@ -14,7 +14,7 @@ Public Class CryptTests
     Public Sub ParamsFileWithWrongKeyIsNotRead()
         Dim json As String = "{""Cliente"":""Demo""}"
         Dim cipher As String = New General.CryptHelper().EncryptText(json, "UnaChiaveDiProva")
-        Assert.NotEqual(json, General.CryptHelper.Crypter.DecryptString(cipher, "AltraChiave"))
+        Assert.Throws(Of Security.Cryptography.CryptographicException)(Function() General.CryptHelper.Crypter.DecryptString(cipher, "AltraChiave"))
     End Sub
 
 End Class
