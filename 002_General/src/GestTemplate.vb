@@ -144,12 +144,13 @@ Public Class GestTemplate
                 'faccio una query per prendere l'id dom sulla base della sigla cliente
 
 
+                _idDominio = 0
                 Dim sqlQ As String = "SELECT DOMINIO_ID FROM CRM_DOMINI WHERE DOMINIO_SUFFISSO='" & SqlEscape(siglaCliente) & "'"
                 Dim dtQuery As DataTable = _myUtil.getDataTable(CommandType.Text, sqlQ, "CRM_DOMINI", "TemplateHelper.vb r.146", "", "")
                 If dtQuery IsNot Nothing AndAlso dtQuery.Rows.Count > 0 Then
                     _idDominio = Convert.ToInt32(dtQuery.Rows(0)("DOMINIO_ID"))
                 End If
-                dtQuery.Dispose()
+                If dtQuery IsNot Nothing Then dtQuery.Dispose()
             End If
         Else
             _idDominio = 0
