@@ -21,24 +21,24 @@ Public Class GoogleSync
             GridSettings = New ParamGriglie(Cliente, Server, "")
             myutil = New General(GridSettings.DataConn, GridSettings.dbTypeData)
 
-            Dim wsUser As New wsUserAndGroup.userandgroup
-            wsUser.Url = GridSettings.UrlwsUserAndGroup
-            Dim tb As DataTable = wsUser.getUserByID(UserID)
+            Using wsUser As New wsUserAndGroup.userandgroup
+                wsUser.Url = GridSettings.UrlwsUserAndGroup
+                Dim tb As DataTable = wsUser.getUserByID(UserID)
 
-            If Not tb Is Nothing AndAlso tb.Rows.Count > 0 AndAlso tb.Rows(0).Item("USER_GOOGLE_ENABLE") = 1 Then
-                ' Utente Abilitato
-                _username = tb.Rows(0).Item("USER_GOOGLE_LOGIN")
-                _password = Crk.DecryptText(tb.Rows(0).Item("USER_GOOGLE_PASSWORD"))
-                _enableSync = True
+                If Not tb Is Nothing AndAlso tb.Rows.Count > 0 AndAlso tb.Rows(0).Item("USER_GOOGLE_ENABLE") = 1 Then
+                    ' Utente Abilitato
+                    _username = tb.Rows(0).Item("USER_GOOGLE_LOGIN")
+                    _password = Crk.DecryptText(tb.Rows(0).Item("USER_GOOGLE_PASSWORD"))
+                    _enableSync = True
 
-                Autenticazione()
-            Else
-                ' Utente non abilitato
-                _enableSync = False
-            End If
+                    Autenticazione()
+                Else
+                    ' Utente non abilitato
+                    _enableSync = False
+                End If
 
-            tb.Dispose()
-            wsUser.Dispose()
+                If tb IsNot Nothing Then tb.Dispose()
+            End Using
 
         Catch ex As Exception
             myutil.ScriviLog(General.MessageType.Errore, "New", ex.Message, "GoogleSync.vb R.42", "GoogleSync", "", "")
@@ -165,7 +165,7 @@ Public Class GoogleSync
             Dim query As New EventQuery(GoogleObjUrl.ToString())
             Try
                 Dim feed As EventFeed = myService.Query(query)
-                If feed.Entries.Count > 1 Then
+                If feed IsNot Nothing Then
                     esisteEvento = True
                 End If
             Catch ex As Exception
@@ -237,6 +237,7 @@ Public Class GoogleSync
                 Next
 
             Catch ex As Exception
+                myutil.ScriviLog(General.MessageType.Errore, "GetAppointment", ex.Message, "GoogleSync.vb R.260", "GoogleSync", "", _username)
             End Try
         End If
     End Sub
