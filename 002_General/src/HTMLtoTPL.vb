@@ -49,13 +49,20 @@ Public Class HTMLtoTPL
         Dim newHtml As New HtmlDocument
         Dim gt As New GestTemplate(GridSettings)
         newHtml.LoadHtml(gt.ReadTemplate(filePrj))
-        For Each node As HtmlNode In newHtml.DocumentNode.SelectNodes("//span")
-            If node.Id = IdAttr Then
-                node.Remove()
-            End If
-        Next
+        Dim spanNodes As HtmlNodeCollection = newHtml.DocumentNode.SelectNodes("//span")
+        If spanNodes IsNot Nothing Then
+            For Each node As HtmlNode In spanNodes
+                Dim nodeId As Integer
+                If Integer.TryParse(node.Id, nodeId) AndAlso nodeId = IdAttr Then
+                    node.Remove()
+                End If
+            Next
+        End If
         gt.SaveTemplate(newHtml.DocumentNode.OuterHtml, UserId)
-        Translate(html, pathTosaveXml, title, fileXml, _module)
+        Dim rsTranslate As String = Translate(html, pathTosaveXml, title, fileXml, _module)
+        If rsTranslate <> "OK" AndAlso rsTranslate <> "" Then
+            Return rsTranslate
+        End If
         Return "OK"
     End Function
 
@@ -245,6 +252,8 @@ Public Class HTMLtoTPL
                                 skipADD = True
                             End If
                         End If
+                    Else
+                        skipADD = False
                     End If
 
 
@@ -262,8 +271,8 @@ Public Class HTMLtoTPL
                             xSubelement.SetAttributeValue("text", html.Substring(startCntr, myMatch.Index - startCntr))
                             Linkelements.Add(xSubelement)
                             xRootElement.Add(Linkelements)
-                            startCntr = myMatch.Index + myMatch.Length
                         End If
+                        startCntr = myMatch.Index + myMatch.Length
                         idcontrol += 1
 
                     Else
@@ -329,8 +338,8 @@ Public Class HTMLtoTPL
                                 xSubelement.SetAttributeValue("text", html.Substring(startCntr, myMatch.Index - startCntr))
                                 Linkelements.Add(xSubelement)
                                 xRootElement.Add(Linkelements)
-                                startCntr = myMatch.Index + myMatch.Length
                             End If
+                            startCntr = myMatch.Index + myMatch.Length
 
                             ' The "controllo" setting, upper-cased, chooses the element. An empty
                             ' or unknown value produces the default TEXTBOX.
@@ -516,8 +525,8 @@ Public Class HTMLtoTPL
                                 xSubelement.SetAttributeValue("text", html.Substring(startCntr, myMatch.Index - startCntr))
                                 Linkelements.Add(xSubelement)
                                 xRootElement.Add(Linkelements)
-                                startCntr = myMatch.Index + myMatch.Length
                             End If
+                            startCntr = myMatch.Index + myMatch.Length
 
                             ' Every grid element gets the same id, "myGrigliaScheda". It is told
                             ' apart by "field" and "idgriglia".
@@ -630,7 +639,7 @@ Public Class HTMLtoTPL
         Try
             dtDettCampo = ws.getFieldDetailInfoMAttrib(Convert.ToInt32(idColonna))
         Catch ex As Exception
-            dtDettCampo = Nothing
+            Throw
         End Try
 
         tag = dtDettCampo(0).Item("singleline").ToString
@@ -774,7 +783,7 @@ Public Class HTMLtoTPL
         Dim doc As New HtmlAgilityPack.HtmlDocument
         doc.LoadHtml(html)
         ' The class must equal "wtnStyle" exactly, so a span with several classes is not listed.
-        Dim innerspan = From Span In doc.DocumentNode.Descendants("span") Where Span.Attributes("class").Value = "wtnStyle" Select Span
+        Dim innerspan = From Span In doc.DocumentNode.Descendants("span") Where Span.GetAttributeValue("class", "") = "wtnStyle" Select Span
         For Each n In innerspan
             Try
                 Idcolonna = n.Attributes("id").Value.ToString
