@@ -81,7 +81,7 @@ Public Class SchedeFunc
             End Select
 
         Catch ex As Exception
-            Return False
+            Return True
         End Try
     End Function
     Public Function CTRLReadOnlyNoXml(Modulo As String, Enabled As Boolean, ByVal DatiUtenti As DataTable, Value_ReadOnly As Integer, Ctrl1 As DataRow(), Ctrl2 As DataRow()) As Boolean
@@ -147,7 +147,7 @@ Public Class SchedeFunc
             End Select
 
         Catch ex As Exception
-            Return False
+            Return True
         End Try
     End Function
 End Class
