@@ -31,6 +31,7 @@ Public Class SessionFunc
 
         Dim mygen As New General
         Dim ParamGriglie As ParamGriglie = New ParamGriglie
+        Dim Esito As Boolean = True
 
         Try
             mygen.ConnectionString = ParamGriglie.DataConn
@@ -48,17 +49,22 @@ Public Class SessionFunc
             End If
 
         Catch ex As Exception
-
+            Esito = False
         End Try
 
         'Cancella la sessione dalle sessioni attive
-        Dim Accessi As Dictionary(Of String, DateTime) = CType(VarHttpContext.Application("Accessi"), Dictionary(Of String, DateTime))
-        If Not Accessi Is Nothing Then
-            Accessi.Remove(VarHttpContext.Session("UserID") + "_" + VarHttpContext.Session("UserDom") + "_" + VarHttpContext.Session.SessionID)
-            VarHttpContext.Application("Accessi") = Accessi
-        End If
+        VarHttpContext.Application.Lock()
+        Try
+            Dim Accessi As Dictionary(Of String, DateTime) = CType(VarHttpContext.Application("Accessi"), Dictionary(Of String, DateTime))
+            If Not Accessi Is Nothing Then
+                Accessi.Remove(VarHttpContext.Session("UserID") + "_" + VarHttpContext.Session("UserDom") + "_" + VarHttpContext.Session.SessionID)
+                VarHttpContext.Application("Accessi") = Accessi
+            End If
+        Finally
+            VarHttpContext.Application.UnLock()
+        End Try
         SvuotaVariabiliSessione()
-        Return True
+        Return Esito
     End Function
 
     Public Function CheckSession() As Boolean
