@@ -44,7 +44,7 @@ Public Class SqlParser
         End Get
         Set(ByVal value As String)
             If Not value.StartsWith("~/") Then
-                folder = "~/" & value
+                folder = "~/" & value & If(value.EndsWith("/") Or value.EndsWith("\"), "", "/")
             Else
                 If Not (value.EndsWith("/") Or value.EndsWith("\")) Then
                     folder = value & "/"
@@ -155,7 +155,7 @@ Public Class SqlParser
                 If parentPg.Request.Form(key) = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
-                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
+                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key).Replace("'", "''"))
                 End If
             Next
 
@@ -163,10 +163,10 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{C.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{C", "").Replace("}", "")
-                If parentPg.Request.Form(key) = Nothing Then
+                If parentPg.Request.Cookies(key) Is Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
-                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
+                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Cookies(key).Value.Replace("'", "''"))
                 End If
             Next
 
@@ -184,8 +184,9 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{X.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{X", "").Replace("}", "")
-                Dim fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
-                sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                Using fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
+                    sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                End Using
             Next
 
             'Cerco codici da sostituire con relativo valore di CookieUtente
@@ -206,7 +207,7 @@ Public Class SqlParser
                 If parentPg.Request.QueryString("CODICEPADRE") = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "%")
                 Else
-                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.QueryString("CODICEPADRE"))
+                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.QueryString("CODICEPADRE").Replace("'", "''"))
                 End If
             Next
 
@@ -329,7 +330,7 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{F.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{F", "").Replace("}", "")
-                If parentPg.Request.Form(key) = Nothing Then
+                If parentPg Is Nothing OrElse parentPg.Request.Form(key) = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
                     sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
@@ -340,7 +341,7 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{C.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{C", "").Replace("}", "")
-                If parentPg.Request.Form(key) = Nothing Then
+                If parentPg Is Nothing OrElse parentPg.Request.Form(key) = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
                     sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
@@ -361,8 +362,9 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{X.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{X", "").Replace("}", "")
-                Dim fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
-                sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                Using fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
+                    sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                End Using
             Next
 
             'Cerco codici da sostituire con relativo valore di CookieUtente
@@ -373,17 +375,17 @@ Public Class SqlParser
             'Cerco codici da sostituire con relativo valore della tabella ambiti
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{#TipoConto.(.)}")
             For i As Integer = 0 To m.Count - 1
-                strValue = "SELECT TipoConto FROM CRM_AMBITI WHERE CodiceAmbito='" + parentPg.Session("VisuaTab") + "'"
+                strValue = "SELECT TipoConto FROM CRM_AMBITI WHERE CodiceAmbito='" + If(UseSession AndAlso SessionSt IsNot Nothing, CStr(SessionSt("VisuaTab")), "") + "'"
                 sqlString = sqlString.Replace(m(i).Value, myutil.QueryScalar(CommandType.Text, strValue, "SqlParser.vb R.231", "", "").ToString)
             Next
 
             'Cerco codici da sostituire con il CodiceContoPadre
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{#CodContoPadre.(.)}")
             For i As Integer = 0 To m.Count - 1
-                If parentPg.Request.QueryString("CODICEPADRE") = Nothing Then
+                If System.Web.HttpUtility.ParseQueryString(myRequest.RequestUri.Query)("CODICEPADRE") = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "%")
                 Else
-                    sqlString = sqlString.Replace(m(i).Value, parentPg.Request.QueryString("CODICEPADRE"))
+                    sqlString = sqlString.Replace(m(i).Value, System.Web.HttpUtility.ParseQueryString(myRequest.RequestUri.Query)("CODICEPADRE").Replace("'", "''"))
                 End If
             Next
 
@@ -391,14 +393,14 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{#AnnoCorrente}")
             For i As Integer = 0 To m.Count - 1
                 strValue = "SELECT year(getdate()) "
-                sqlString = sqlString.Replace(m(i).Value, myutil.QueryScalar(CommandType.Text, strValue, "SqlParser.vb R.251", parentPg.Session.SessionID, "").ToString)
+                sqlString = sqlString.Replace(m(i).Value, myutil.QueryScalar(CommandType.Text, strValue, "SqlParser.vb R.251", If(SessionSt Is Nothing, "", SessionSt.SessionID), "").ToString)
             Next
 
             'Cerco codici da sostituire con MESECORRENTE
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{#MeseCorrente}")
             For i As Integer = 0 To m.Count - 1
                 strValue = "SELECT month(getdate()) "
-                sqlString = sqlString.Replace(m(i).Value, myutil.QueryScalar(CommandType.Text, strValue, "SqlParser.vb R.263", parentPg.Session.SessionID, "").ToString)
+                sqlString = sqlString.Replace(m(i).Value, myutil.QueryScalar(CommandType.Text, strValue, "SqlParser.vb R.263", If(SessionSt Is Nothing, "", SessionSt.SessionID), "").ToString)
             Next
 
             If Not (ctrlToSearch Is Nothing) Then
@@ -494,7 +496,7 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{F.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{F", "").Replace("}", "")
-                If parentPg.Request.Form(key) = Nothing Then
+                If parentPg Is Nothing OrElse parentPg.Request.Form(key) = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
                     sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
@@ -505,7 +507,7 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{C.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{C", "").Replace("}", "")
-                If parentPg.Request.Form(key) = Nothing Then
+                If parentPg Is Nothing OrElse parentPg.Request.Form(key) = Nothing Then
                     sqlString = sqlString.Replace(m(i).Value, "")
                 Else
                     sqlString = sqlString.Replace(m(i).Value, parentPg.Request.Form(key))
@@ -526,8 +528,9 @@ Public Class SqlParser
             m = System.Text.RegularExpressions.Regex.Matches(sqlString, "{X.*?}")
             For i As Integer = 0 To m.Count - 1
                 key = m(i).Value.Replace("{X", "").Replace("}", "")
-                Dim fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
-                sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                Using fileXml As New StreamReader(GridSettings.GUIXmlPath & key.ToString)
+                    sqlString = sqlString.Replace(m(i).Value, fileXml.ReadToEnd)
+                End Using
             Next
 
             'Cerco codici da sostituire con relativo valore di CookieUtente
@@ -581,13 +584,13 @@ Public Class SqlParser
         If ctrlValue <> "" Then
             Select Case getControlAttribute(ctrl, fieldTypeAttribute).ToUpper
                 Case "STRING"
-                    Return getControlAttribute(ctrl, fieldAttribute) & " " & fieldOperator & " '" & IIf(fieldOperator = "LIKE", "%", "") & ctrlValue & IIf(fieldOperator = "LIKE", "%", "") & "'"
+                    Return getControlAttribute(ctrl, fieldAttribute) & " " & fieldOperator & " '" & IIf(fieldOperator = "LIKE", "%", "") & ctrlValue.Replace("'", "''") & IIf(fieldOperator = "LIKE", "%", "") & "'"
                 Case "INTEGER"
                     Return getControlAttribute(ctrl, fieldAttribute) & " " & fieldOperator & " " & ctrlValue
                 Case "DATE"
-                    Return "DATEDIFF(d," & getControlAttribute(ctrl, fieldAttribute) & ",CAST('" & ctrlValue & "' AS DATETIME))" & fieldOperator & "0"
+                    Return "DATEDIFF(d," & getControlAttribute(ctrl, fieldAttribute) & ",CAST('" & ctrlValue.Replace("'", "''") & "' AS DATETIME))" & fieldOperator & "0"
                 Case "BOOLEAN"
-                    Return getControlAttribute(ctrl, fieldAttribute) & " " & fieldOperator & " '" & ctrlValue & "'"
+                    Return getControlAttribute(ctrl, fieldAttribute) & " " & fieldOperator & " '" & ctrlValue.Replace("'", "''") & "'"
                 Case Else
                     Return ""
             End Select
