@@ -60,7 +60,7 @@ Public Class TrustFunc
                 Campo = rw("CONDIZ_CAMPO")
                 Valore = rw("CONDIZ_VALORE")
 
-                Sql = Sql & " or (vANAGRAFICACF.CRM_DOMINIO=" & dom2 & " AND " & Campo & "='" & SqlEscape(Valore) & "' AND ((COALESCE(" & TabellaAlias & ".CRM_ECCEZIONI, '') = '') or (','+" & TabellaAlias & ".CRM_ECCEZIONI+',') not like ('%," & Dominio & ",%'))) "
+                Sql = Sql & " or (" & TabellaAlias & ".CRM_DOMINIO=" & dom2 & " AND " & Campo & "='" & SqlEscape(Valore) & "' AND ((COALESCE(" & TabellaAlias & ".CRM_ECCEZIONI, '') = '') or (','+" & TabellaAlias & ".CRM_ECCEZIONI+',') not like ('%," & Dominio & ",%'))) "
 
             Next
 
@@ -72,7 +72,7 @@ Public Class TrustFunc
             Return Sql
 
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
 
     End Function
