@@ -73,6 +73,7 @@ Public Class BelritecQueueFunctions
             dtTableMaster.Dispose()
 
         Catch ex As Exception
+            Throw
         End Try
 
         ds = mylogin.getDatiUtenteBySID(userSid)
@@ -90,12 +91,12 @@ Public Class BelritecQueueFunctions
 
         Dim datiSession As String = ""
         For Each myClmn As DataColumn In dsResult.Columns
-            If myClmn.ColumnName.Contains(".") Then
+            If myClmn.ColumnName.Contains(".") AndAlso dsResult.Rows.Count > 0 Then
                 datiSession = datiSession & myClmn.ColumnName & "|" & dsResult.Rows(0)(myClmn.ColumnName).ToString & "|"
             End If
         Next
 
-        Request.Parameters.SendMessageToUser(userSid, "", "{""userSid"": """ & userSid & """, ""ambito"": """ & ambito & """, ""modulo"": """ & modulo & """, ""key"": """ & id & """, ""data"": """ & datiSession & """}", 4)
+        Request.Parameters.SendMessageToUser(userSid, "", "{""userSid"": """ & System.Web.HttpUtility.JavaScriptStringEncode(userSid) & """, ""ambito"": """ & System.Web.HttpUtility.JavaScriptStringEncode(ambito) & """, ""modulo"": """ & System.Web.HttpUtility.JavaScriptStringEncode(modulo) & """, ""key"": """ & System.Web.HttpUtility.JavaScriptStringEncode(id) & """, ""data"": """ & System.Web.HttpUtility.JavaScriptStringEncode(datiSession) & """}", 4)
 
         Return 100
 
