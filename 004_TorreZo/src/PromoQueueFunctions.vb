@@ -38,6 +38,8 @@ Public Class PromoQueueFunctions
         End If
     End Function
 
+    Private Shared ReadOnly CompiledConditions As New Dictionary(Of String, System.Reflection.MethodInfo)
+
     Public Shared Function IfCondition(JsonParam As String, request As ActionsData.RequestData) As Integer
 
         Dim StepsObj As Object = JsonConvert.DeserializeObject(JsonParam)
@@ -47,24 +49,31 @@ Public Class PromoQueueFunctions
         Dim Operatore As Object = StepsObj("ConfrontoOperatore")
 
 
-        Dim ScriptId As String = Now.Ticks.ToString
-        Dim MethodName As String = "CompareValues"
-        Dim ScriptExpression As String = GetScript(MethodName, New String() {"Val1", "Val2"}, "Return " + Operatore, ScriptId)
-        Dim options As New Dictionary(Of String, String)()
-        options.Add("CompilerVersion", "v3.5")
-        Dim oVBCodeProvider As New VBCodeProvider(options)
-        Dim cp As New System.CodeDom.Compiler.CompilerParameters()
-        cp.GenerateExecutable = False
-        cp.GenerateInMemory = True
-        cp.ReferencedAssemblies.Add("System.Data.dll")
-        cp.ReferencedAssemblies.Add("System.Core.dll")
+        Dim ScriptBody As String = "Return " + Operatore
         Dim ReturnValue As Boolean = False
-        Dim cr As System.CodeDom.Compiler.CompilerResults = oVBCodeProvider.CompileAssemblyFromSource(cp, ScriptExpression)
-        If cr.Errors.Count > 0 Then
-            Throw New ArgumentOutOfRangeException("VB Compiler error - " & cr.Errors.Count.ToString & " errors")
-        End If
-        '' Find the resulting method in the complied expression
-        Dim mi As System.Reflection.MethodInfo = cr.CompiledAssembly.GetType("NmspTemp" & ScriptId & ".Cls" & ScriptId).GetMethod(MethodName)
+        Dim mi As System.Reflection.MethodInfo = Nothing
+        SyncLock CompiledConditions
+            If Not CompiledConditions.TryGetValue(ScriptBody, mi) Then
+                Dim ScriptId As String = Now.Ticks.ToString
+                Dim MethodName As String = "CompareValues"
+                Dim ScriptExpression As String = GetScript(MethodName, New String() {"Val1", "Val2"}, ScriptBody, ScriptId)
+                Dim options As New Dictionary(Of String, String)()
+                options.Add("CompilerVersion", "v3.5")
+                Dim oVBCodeProvider As New VBCodeProvider(options)
+                Dim cp As New System.CodeDom.Compiler.CompilerParameters()
+                cp.GenerateExecutable = False
+                cp.GenerateInMemory = True
+                cp.ReferencedAssemblies.Add("System.Data.dll")
+                cp.ReferencedAssemblies.Add("System.Core.dll")
+                Dim cr As System.CodeDom.Compiler.CompilerResults = oVBCodeProvider.CompileAssemblyFromSource(cp, ScriptExpression)
+                If cr.Errors.Count > 0 Then
+                    Throw New ArgumentOutOfRangeException("VB Compiler error - " & cr.Errors.Count.ToString & " errors")
+                End If
+                '' Find the resulting method in the complied expression
+                mi = cr.CompiledAssembly.GetType("NmspTemp" & ScriptId & ".Cls" & ScriptId).GetMethod(MethodName)
+                CompiledConditions(ScriptBody) = mi
+            End If
+        End SyncLock
 
         If StepsObj("ConfrontoTipo") = "Double" Then
             ReturnValue = mi.Invoke(Nothing, {CDbl(Val1), CDbl(Val2)})
@@ -170,7 +179,7 @@ Public Class PromoQueueFunctions
         If SetKey.StartsWith("ERR:") Then
             Return -1
         Else
-            StepsObj("LastKey") = SetKey
+            request.Parameters.ActionParam("LastKey") = SetKey
             Return CType(StepsObj("NextStep1"), Integer)
         End If
     End Function
@@ -446,7 +455,7 @@ Public Class PromoQueueFunctions
             request.Parameters.ActionParam(VariabileResult) = QueryResult
 
         Catch ex As Exception
-
+            Return -1
         End Try
 
         Return CType(StepsObj("NextStep1"), Integer)
