@@ -56,7 +56,7 @@ Public Class Attributi
             Dim dtCampi As DataTable = Nothing
             ' No combined-area rows means a plain area, whose fields are selected by module.
             If dt.Rows.Count = 0 Then
-                Dim Modulo As String = WcfUtility.getModuloByAmbito(ambito, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
+                Dim Modulo As String = SqlText(WcfUtility.getModuloByAmbito(ambito, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL))
                 Dim select1 As String = ""
                 select1 &= "SELECT " & vbCrLf
                 select1 &= vbTab & "fieldName, ID, TABELLA, CODICE,  CLASSE, DescrizioneClasseAttributo, TIPOLOGIA, IDPADRE, SURVEY, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, DECIMALI, " & vbNewLine
@@ -125,7 +125,7 @@ Public Class Attributi
 
             Dim dtCampi As DataTable = Nothing
             If dt.Rows.Count = 0 Then
-                Dim Modulo As String = WcfUtility.getModuloByAmbito(ambito, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
+                Dim Modulo As String = SqlText(WcfUtility.getModuloByAmbito(ambito, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL))
                 Dim select1 As String = ""
                 select1 &= "SELECT " & vbCrLf
                 select1 &= vbTab & "fieldName, ID, TABELLA, CODICE,  CLASSE, DescrizioneClasseAttributo, TIPOLOGIA, IDPADRE, SURVEY, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, DECIMALI, " & vbNewLine
