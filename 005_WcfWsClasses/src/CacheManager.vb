@@ -37,11 +37,12 @@ Public Class CacheManager
             End Try
 
             'Eseguo il TryGet dell'item
+            Dim found As CacheItem = Nothing
             If ItemKey Is Nothing Then
                 ' Nothing would make ContainsKey throw ArgumentNullException.
                 Return Nothing
-            ElseIf ConcurrentCollection.ContainsKey(ItemKey) Then
-                Return ConcurrentCollection(ItemKey)
+            ElseIf ConcurrentCollection.TryGetValue(ItemKey, found) Then
+                Return found
             End If
         End If
 
@@ -55,7 +56,7 @@ Public Class CacheManager
             If ConcurrentCollection.ContainsKey(ItemKey) Then
                 ConcurrentCollection(ItemKey) = ItemValue
             Else
-                ConcurrentCollection.TryAdd(ItemKey, ItemValue)
+                ConcurrentCollection(ItemKey) = ItemValue
             End If
         End If
     End Sub
