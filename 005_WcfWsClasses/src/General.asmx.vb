@@ -271,7 +271,7 @@ Public Class Menu
                                             End While
 
                                             'se l'tm è del tipo { A|Nome Chiave } restituisce il relativo valore in Application, se è del tipo { S|Nome Chiave } il relativo valore in sessione
-                                            m = System.Text.RegularExpressions.Regex.Match(filtroCondition, "{[S|Q|A]\|\w*}")
+                                            m = System.Text.RegularExpressions.Regex.Match(LinkTemp, "{[S|Q|A]\|\w*}")
                                             While m.Success
                                                 ValorePar = m.Value.Replace("{", "").Replace("}", "")
                                                 Select Case ValorePar.Split("|")(0)
@@ -282,7 +282,7 @@ Public Class Menu
                                                         ValorePar = Session(ValorePar.Split("|")(1))
                                                 End Select
                                                 LinkTemp = LinkTemp.Replace(m.Value, ValorePar)
-                                                m = System.Text.RegularExpressions.Regex.Match(filtroCondition, "{[S|Q|A]\|\w*}")
+                                                m = System.Text.RegularExpressions.Regex.Match(LinkTemp, "{[S|Q|A]\|\w*}")
                                             End While
                                             LinkTemp = LinkTemp & "mnu=" & dr("Id").ToString & "_" & f.ToString
                                         End If
@@ -320,9 +320,11 @@ Public Class Menu
 
             Return arrayLista2
         Catch ex As Exception
-            Return Nothing
+            Return arrayLista2
         End Try
     End Function
+
+    Private Shared _conditionCache As New Dictionary(Of String, MethodInfo)
 
     Private Function CheckCondition(ByVal condition As String, ByVal name As String) As Boolean
         Dim CodeObject As VBCodeProvider = New VBCodeProvider
@@ -333,6 +335,13 @@ Public Class Menu
         Dim Method As MethodInfo
         Dim Result As Boolean
         Dim namespaceName As String
+
+        Dim cacheKey As String = name & ControlChars.Lf & condition
+        SyncLock _conditionCache
+            If _conditionCache.TryGetValue(cacheKey, Method) Then
+                Return CType(Method.Invoke(Nothing, Nothing), Boolean)
+            End If
+        End SyncLock
 
         namespaceName = DateAndTime.Now.Ticks.ToString()
 
@@ -357,6 +366,9 @@ Public Class Menu
 
         newClass = ResultObject.CompiledAssembly.GetType("ns" & namespaceName & ".class" & namespaceName)
         Method = newClass.GetMethod(name)
+        SyncLock _conditionCache
+            _conditionCache(cacheKey) = Method
+        End SyncLock
 
         Result = CType(Method.Invoke(Nothing, Nothing), Boolean)
 
