@@ -48,7 +48,7 @@ Public Class GeoServices
     End If
 
     Dim xDoc As New System.Xml.Linq.XDocument
-    xDoc = Xml.Linq.XDocument.Load("https://maps.googleapis.com/maps/api/geocode/xml?key=" + GridSettings.GetCustomProperty("KeyGoogleMaps", "YOUR_GOOGLE_MAPS_API_KEY") + "&address=" + Indirizzo + "&sensor=false")
+    xDoc = Xml.Linq.XDocument.Load("https://maps.googleapis.com/maps/api/geocode/xml?key=" + GridSettings.GetCustomProperty("KeyGoogleMaps", "YOUR_GOOGLE_MAPS_API_KEY") + "&address=" + Uri.EscapeDataString(Indirizzo) + "&sensor=false")
 
     Dim los = From xe1 As XElement In xDoc.Elements("GeocodeResponse").Elements("result").Elements("geometry").Descendants("location")
               Select New With {.latitudine = xe1.Elements("lat").Value, .longitudine = xe1.Elements("lng").Value}
