@@ -40,6 +40,8 @@ Public Class Griglie
     MyUtil.DataBase = GridSettings.dbTypeData
     Dim dsGriglia As DataSet = getDatiGrigliaByCodAndMenu("myGriglia", Ambito)
 
+    If dsGriglia Is Nothing OrElse dsGriglia.Tables("Griglia").Rows.Count = 0 Then Return 0
+
     Dim idAcl As Integer = getUserDefaultAcl(dsGriglia.Tables("Griglia").Rows(0)("id"), UserId, CartellaFile)
     Dim dtAcl As DataTable
 
@@ -47,14 +49,14 @@ Public Class Griglie
     If idAcl = 0 OrElse IsDBNull(idAcl) Then
       'Recupero il default
       dtAcl = getGrigliaACL(dsGriglia.Tables("Griglia").Rows(0)("id"), CartellaFile)
-      idAcl = dtAcl.Rows(0)("id")
+      If dtAcl IsNot Nothing AndAlso dtAcl.Rows.Count > 0 Then idAcl = dtAcl.Rows(0)("id") Else idAcl = 0
     Else
       'Verifico se la categoria è abilitata
       dtAcl = GetAclById(idAcl)
 
       If dtAcl Is Nothing OrElse dtAcl.Rows.Count = 0 Then
         dtAcl = getGrigliaACL(dsGriglia.Tables("Griglia").Rows(0)("id"), CartellaFile)
-        idAcl = dtAcl.Rows(0)("id")
+        If dtAcl IsNot Nothing AndAlso dtAcl.Rows.Count > 0 Then idAcl = dtAcl.Rows(0)("id") Else idAcl = 0
       End If
     End If
 
