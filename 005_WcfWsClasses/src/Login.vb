@@ -21,7 +21,7 @@ Public Class Login
         Dim Result As New DataTable
         Try
             Dim pwdEncrypted As String = MyUtil.EncryptPassword(Passwd, "Login.vb R.42", "")
-            Result = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_UTENTI WHERE (USER_LOGIN = '" & Replace(UserName, "'", "''") & "') AND (USER_PASSWD = '" & Passwd.Replace("'", "''") & "' OR USER_PASSWD='" & pwdEncrypted & "') AND (USER_ATTIVO = 1)", "dtUser", "Login.vb r13", "WsSoapDranoBex", "")
+            Result = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_UTENTI WHERE (USER_LOGIN = '" & Replace(UserName, "'", "''") & "') AND (USER_PASSWD='" & pwdEncrypted & "') AND (USER_ATTIVO = 1)", "dtUser", "Login.vb r13", "WsSoapDranoBex", "")
             Result.TableName = "Utente"
             Return Result
         Catch ex As Exception
