@@ -23,6 +23,7 @@ Public Class MenuUX
     Private ACLDomini As DataTable
     Private ACLGruppi As DataTable
     Private ACLUtenti As DataTable
+    Private Shared ReadOnly _condizioniCompilate As New Dictionary(Of String, System.Reflection.MethodInfo)
 
     'Nuovo Costruttore con Stringa di connessione dentro ParametriGriglie
     Public Sub New()
@@ -124,7 +125,6 @@ Public Class MenuUX
 
         Try
 
-            Dim GrideUtil As New ParamGriglie
             Dim sqlStr As New StringBuilder
 
             Dim condition As String
@@ -140,8 +140,8 @@ Public Class MenuUX
 
             'Se la colonna condizioni è vuota allora il record va inserito e visualizzato
 
-            _myUtil.ConnectionString = GrideUtil.DataConn
-            _myUtil.DataBase = GrideUtil.dbTypeData
+            _myUtil.ConnectionString = GridSettings.DataConn
+            _myUtil.DataBase = GridSettings.dbTypeData
 
             ' Rows keep the Ordine order of the query, so siblings appear in that order.
             Dim dtQuery As EnumerableRowCollection(Of DataRow) = (From row In DtMenu
@@ -223,8 +223,8 @@ Public Class MenuUX
                                                     Case "Q"
 
                                                         'Controllo siasse già presente il campo tra i parameti; in tal caso sostituisco il valore con l'ultimo passato a livello di tabella
-                                                        If Querystring.Contains(Params("Campo") & "=") Then
-                                                            Querystring = Querystring.Replace(Params("Campo") & "=", Params("Campo") & "=" & Params("Valore"))
+                                                        If Querystring.Contains("&" & Params("Campo") & "=") Or Querystring.Contains("?" & Params("Campo") & "=") Then
+                                                            Querystring = SostituisciValoreQS(Querystring, Params("Campo").ToString, Params("Valore").ToString)
                                                         Else
                                                             Querystring += Params("Campo") & "=" & Params("Valore") & "&"
                                                         End If
@@ -301,9 +301,10 @@ Public Class MenuUX
                                     ' Each row returned by the stored query becomes one sibling
                                     ' menu entry.
                                     Dim dtDynMenu As DataTable = _myUtil.getDataTable(CommandType.Text, stmpDynMenu, "dtDynMenu", "Menu.vb R.167", "", "")
-                                    ' The same applies here. With no non-"D" parameter rows,
-                                    ' CopyToDataTable throws and the whole level returns Nothing.
-                                    Dim dtDynMenuParam As DataTable = DtParam.AsEnumerable.Where(Function(r) r("Tipo") <> "D" And r("IdMenu") = dtMenuRow("Id").ToString()).CopyToDataTable
+                                    ' With no non-"D" parameter rows, an empty table with the
+                                    ' same columns is used.
+                                    Dim dynParamRows As IEnumerable(Of DataRow) = DtParam.AsEnumerable.Where(Function(r) r("Tipo") <> "D" And r("IdMenu") = dtMenuRow("Id").ToString())
+                                    Dim dtDynMenuParam As DataTable = If(dynParamRows.Any(), dynParamRows.CopyToDataTable(), DtParam.Clone())
                                     Dim unionkey As String
                                     Dim intDM = 0
 
@@ -335,7 +336,7 @@ Public Class MenuUX
 
                                                     'Controllo siasse già presente il campo tra i parameti; in tal caso sostituisco il valore con l'ultimo passato a livello di tabella
                                                     If Querystring.Contains("&" & Params("Campo") & "=") Or Querystring.Contains("?" & Params("Campo") & "=") Then
-                                                        Querystring = Querystring.Replace(Params("Campo") & "=", Params("Campo") & "=" & Params("Valore"))
+                                                        Querystring = SostituisciValoreQS(Querystring, Params("Campo").ToString, Params("Valore").ToString)
                                                     Else
                                                         Querystring += Params("Campo") & "=" & Params("Valore") & "&"
                                                     End If
@@ -352,7 +353,7 @@ Public Class MenuUX
 
                                         '----------------------------+
 
-                                        If Querystring <> "?" Then
+                                        If (Not IsDBNull(dtMenuRow("Link"))) AndAlso dtMenuRow("Link") <> "" Then
 
                                             'Va valorizzato il campo Link, dopo averlo concatenato con la stringa della Query che arriva dal menù padre
                                             m = Regex.Match(unionkey, "{@\w*}")
@@ -366,7 +367,7 @@ Public Class MenuUX
                                             End While
 
                                             'Sostituisco i parametri custom ed eventualmente anche @...
-                                            m = Regex.Match(condition, "{[S|Q|A]\|\w*}")
+                                            m = Regex.Match(unionkey, "{[S|Q|A]\|\w*}")
                                             While m.Success
 
                                                 UserId = m.Value.Replace("{", "").Replace("}", "")
@@ -383,7 +384,7 @@ Public Class MenuUX
                                                 End Select
 
                                                 unionkey = unionkey.Replace(m.Value, UserId)
-                                                m = Regex.Match(condition, "{[S|Q|A]\|\w*}")
+                                                m = Regex.Match(unionkey, "{[S|Q|A]\|\w*}")
 
                                             End While
 
@@ -406,7 +407,7 @@ Public Class MenuUX
                                             ' Every generated entry recurses with the same menu
                                             ' Id, so each one gets its own copy of the same child
                                             ' subtree.
-                                            subMenuLink.Children = AddMenuItems(DtMenu, DtParam, DtUser, Session, dtMenuRow("Id"), subMenuLink.Path)
+                                            subMenuLink.Children = AddMenuItems(DtMenu, DtParam, DtUser, Session, dtMenuRow("Id"), subMenuLink.Path, unionkey.Substring(unionkey.IndexOf("?")))
                                             ris.Add(subMenuLink)
 
                                         Else
@@ -466,12 +467,28 @@ Public Class MenuUX
 
     End Function
 
+    Private Function SostituisciValoreQS(ByVal qs As String, ByVal campo As String, ByVal valore As String) As String
+
+        ' Sostituisce il valore già presente del campo nella query string
+        Return Regex.Replace(qs, "(?<=[?&])" & Regex.Escape(campo) & "=[^&]*", Function(mt As Match) campo & "=" & valore)
+
+    End Function
+
     ''' <summary>
     ''' Compiles the condition as VB source into an in-memory assembly and runs it. The condition
     ''' must be a valid VB Boolean expression, and the menu Nome must be a valid VB identifier
-    ''' because it becomes the function name. Every call compiles a new assembly.
+    ''' because it becomes the function name. Each distinct condition is compiled once and then reused.
     ''' </summary>
     Private Function CheckCondition(condition As String, name As String) As Boolean
+
+        Dim chiave As String = name & "|" & condition
+        Dim cached As System.Reflection.MethodInfo = Nothing
+        SyncLock _condizioniCompilate
+            _condizioniCompilate.TryGetValue(chiave, cached)
+        End SyncLock
+        If cached IsNot Nothing Then
+            Return CType(cached.Invoke(Nothing, Nothing), Boolean)
+        End If
 
         Dim provider As New Microsoft.VisualBasic.VBCodeProvider()
 
@@ -507,6 +524,10 @@ Public Class MenuUX
 
         method = res.CompiledAssembly.GetType("ns" & randnum & ".class" & randnum).GetMethod(name)
 
+        SyncLock _condizioniCompilate
+            _condizioniCompilate(chiave) = method
+        End SyncLock
+
         Return CType(method.Invoke(Nothing, Nothing), Boolean)
 
     End Function
@@ -523,11 +544,10 @@ Public Class MenuUX
         ' cerca il PermessoP più prioritario tra Utente, Gruppo, Dominio
         ' la prima riga dispobile è il permesso da applicare
 
-        Dim GrideUtil As New ParamGriglie
         Dim ris As Boolean = True
 
-        _myUtil.ConnectionString = GrideUtil.DataConn
-        _myUtil.DataBase = CType(GrideUtil.dbTypeData, General.General.DataBaseType)
+        _myUtil.ConnectionString = GridSettings.DataConn
+        _myUtil.DataBase = CType(GridSettings.dbTypeData, General.General.DataBaseType)
 
         Dim TotPermessi As Integer = 0
 
