@@ -151,6 +151,8 @@ Public Class SQLHelper
         _dt = _myUtil.getDataTable(CommandType.Text, sSQL, "OBJ_SQL", "SQLHelper.vb r.128", "", "")
         If _dt.Rows.Count > 0 Then
             sSQL = _dt.Rows(0).Item("SQL").ToString
+        Else
+            sSQL = ""
         End If
         Return sSQL
 
