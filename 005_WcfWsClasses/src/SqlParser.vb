@@ -66,6 +66,7 @@ Public Class SqlParser
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If currFile IsNot Nothing Then currFile.Close()
                 currFile = Nothing
             End If
         End If
@@ -80,6 +81,7 @@ Public Class SqlParser
         Set(ByVal Value As String)
             If Not Value.StartsWith("~/") Then
                 folder = "~/" & Value
+                If Not (folder.EndsWith("/") Or folder.EndsWith("\")) Then folder = folder & "/"
             Else
                 If Value.EndsWith("/") Or Value.EndsWith("\") Then
                     folder = Value
@@ -97,7 +99,8 @@ Public Class SqlParser
         End Get
         Set(ByVal Value As String)
             sqlFile = Path.GetFileName(Value)
-            currFile = New System.IO.StreamReader(parentPg.Server.MapPath(folder & sqlFile))
+            If currFile IsNot Nothing Then currFile.Close()
+            currFile = New System.IO.StreamReader(If(parentPg IsNot Nothing, parentPg.Server.MapPath(folder & sqlFile), System.Web.Hosting.HostingEnvironment.MapPath(folder & sqlFile)))
         End Set
     End Property
 
@@ -314,7 +317,7 @@ Public Class SqlParser
             Next
             matches = Regex.Matches(sqlString, "{@FILTROTRUST}")
             For i As Integer = 0 To matches.Count - 1
-                Dim dtTrustCatene As DataTable = myutil.getDataTable(CommandType.Text, "select * from CRM_DOMINI_TRUST left join CRM_DOMINI_CONDIZ on CRM_DOMINI_TRUST.TRUST_ID = CRM_DOMINI_CONDIZ.CONDIZ_ID_TRUST WHERE AMBITI = '" & strAmbiti.Replace("'", "''") & "' AND DOMINIO1 = '" & SessionSt("UserDom").ToString.Replace("'", "''") & "'", "trust", "SqlParser.vb r329", "", "")
+                Dim dtTrustCatene As DataTable = myutil.getDataTable(CommandType.Text, "select * from CRM_DOMINI_TRUST left join CRM_DOMINI_CONDIZ on CRM_DOMINI_TRUST.TRUST_ID = CRM_DOMINI_CONDIZ.CONDIZ_ID_TRUST WHERE AMBITI = '" & strAmbiti.Replace("'", "''") & "' AND DOMINIO1 = '" & If(UseSession AndAlso SessionSt IsNot Nothing, SessionSt("UserDom").ToString, dtMex.Rows(0).Item("USER_DOMINIO").ToString).Replace("'", "''") & "'", "trust", "SqlParser.vb r329", "", "")
                 Dim orTrustCatena As String = " AND (CRM_DOMINIO='{SUserDom}'"
                 If dtTrustCatene IsNot Nothing Then
                     If dtTrustCatene.Rows.Count > 0 Then
@@ -334,7 +337,9 @@ Public Class SqlParser
             For i As Integer = 0 To matches.Count - 1
 
                 currValue = matches.Item(i).Value.Replace("{Q", "").Replace("}", "")
-                sqlString = sqlString.Replace(matches.Item(i).Value, dtMex.Rows(0).Item(currValue).replace("''", "'").replace("'", "''"))
+                Dim qVal As String = ""
+                If dtMex.Rows.Count > 0 Then qVal = dtMex.Rows(0).Item(currValue).ToString
+                sqlString = sqlString.Replace(matches.Item(i).Value, qVal.Replace("''", "'").Replace("'", "''"))
             Next
 
             matches = Regex.Matches(sqlString, "{S.*?}")
