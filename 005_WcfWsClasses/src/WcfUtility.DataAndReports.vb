@@ -146,7 +146,7 @@ Partial Public Class WcfUtility
                         End If
                     End If
                     wData.Timeout = 300000 'Imposta il timeout di attesa su 5 minuti
-                    ds.Tables.Add(wData.GetWDataTable(sqlString, "Contenuto", ds.Tables("Griglia").Rows(0)("strconn"), ds.Tables("Griglia").Rows(0)("tipodb"), fieldMapping.ToArray))
+                    ds.Tables.Add(wData.GetWDataTable(sqlString, "Contenuto", ds.Tables("Griglia").Rows(0)("strconn"), ds.Tables("Griglia").Rows(0)("tipodb"), If(fieldMapping IsNot Nothing, fieldMapping.ToArray, Nothing)))
                 Case "D"
                     ds.Tables.Add(MyUtil.getDataTable(CommandType.Text, sqlString, "Contenuto", "WcfUtility.vb R.243", SessoneAttiva.SessionID, SessoneAttiva("UserId")))
                 Case "N"
@@ -172,7 +172,8 @@ Partial Public Class WcfUtility
                     If PageSize > 0 AndAlso ds.Tables("Griglia").Rows(0)("tipoconn") <> "N" Then
                         Dim rigaInizio As Integer = PageSize * Page
                         Dim rigaFine As Integer = PageSize * (Page + 1)
-                        dtFinal = dtTemp.AsEnumerable().Skip(rigaInizio).Take(rigaFine - rigaInizio).CopyToDataTable()
+                        Dim righe = dtTemp.AsEnumerable().Skip(rigaInizio).Take(rigaFine - rigaInizio)
+                        dtFinal = If(righe.Any(), righe.CopyToDataTable(), dtTemp.Clone())
                     Else
                         dtFinal = dtTemp.AsEnumerable().CopyToDataTable()
                     End If
@@ -314,6 +315,9 @@ Partial Public Class WcfUtility
             End If
         End If
         Dim dtf As New DataTable
+        If dsDati.Tables("Contenuto") Is Nothing Then
+            Return Nothing
+        End If
         Using dt As DataTable = dsDati.Tables("Contenuto")
             For i As Integer = dt.Columns.Count - 1 To 0 Step -1
                 If ("," & Fields.Trim(",") & "],").Contains("," & dt.Columns(i).ColumnName & " AS [" & dt.Columns(i).ColumnName & "]") Then
@@ -408,43 +412,44 @@ Partial Public Class WcfUtility
 
     Public Function getFileDoc(ByVal UserSid As String, ByVal IdReport As Integer, ByVal idDocumento As String, ByVal fileType As FileType) As Report
         Dim result As New Report
-        Dim ReportViewer As New ReportViewer
+        Using ReportViewer As New ReportViewer
 
-        Dim objDT As DataTable
-        Dim objDS As DataSet
+            Dim objDT As DataTable
+            Dim objDS As DataSet
 
-        Dim stringaSql As String = "SELECT * FROM TabReports WHERE Id=" + IdReport.ToString()
-        objDT = MyUtil.getDataTable(CommandType.Text, stringaSql, "TabReports", "WcfUtility.vb - getDataReport - R.473", CreateHttpContext(UserSid).Session.SessionID, "")
-        stringaSql = objDT.Rows(0)("Query").ToString().Replace("{QROW}", idDocumento.ToString().Replace("'", "''"))
-        objDS = MyUtil.getDataSet(CommandType.Text, stringaSql, "dsReport", "WcfUtility.vb - getDataReport - R.477", CreateHttpContext(UserSid).Session.SessionID, "")
+            Dim stringaSql As String = "SELECT * FROM TabReports WHERE Id=" + IdReport.ToString()
+            objDT = MyUtil.getDataTable(CommandType.Text, stringaSql, "TabReports", "WcfUtility.vb - getDataReport - R.473", CreateHttpContext(UserSid).Session.SessionID, "")
+            stringaSql = objDT.Rows(0)("Query").ToString().Replace("{QROW}", idDocumento.ToString().Replace("'", "''"))
+            objDS = MyUtil.getDataSet(CommandType.Text, stringaSql, "dsReport", "WcfUtility.vb - getDataReport - R.477", CreateHttpContext(UserSid).Session.SessionID, "")
 
-        ReportViewer.LocalReport.DataSources.Add(New ReportDataSource(objDS.Tables("dsReport").TableName, objDS.Tables("dsReport")))
-        Dim format As String
-        Select Case fileType
-            Case FileType.PDF
-                format = "PDF"
-            Case FileType.CSV
-                Return Nothing
-            Case Else
-                format = "PDF"
-        End Select
+            ReportViewer.LocalReport.DataSources.Add(New ReportDataSource(objDS.Tables("dsReport").TableName, objDS.Tables("dsReport")))
+            Dim format As String
+            Select Case fileType
+                Case FileType.PDF
+                    format = "PDF"
+                Case FileType.CSV
+                    Return Nothing
+                Case Else
+                    format = "PDF"
+            End Select
 #Region "Var Render"
-        Dim mimeType As String = ""
-        Dim encoding As String = ""
-        Dim extension As String = ""
-        Dim streamids As String() = Nothing
-        Dim warnings As Warning() = Nothing
+            Dim mimeType As String = ""
+            Dim encoding As String = ""
+            Dim extension As String = ""
+            Dim streamids As String() = Nothing
+            Dim warnings As Warning() = Nothing
 #End Region
 
-        ReportViewer.LocalReport.ReportPath = GridSettings.GUIRdlcPath & objDT.Rows(0)("Filename").ToString()
-        Dim renderedBytes As Byte() = ReportViewer.LocalReport.Render(format, Nothing, mimeType, encoding, extension, streamids, warnings)
+            ReportViewer.LocalReport.ReportPath = GridSettings.GUIRdlcPath & objDT.Rows(0)("Filename").ToString()
+            Dim renderedBytes As Byte() = ReportViewer.LocalReport.Render(format, Nothing, mimeType, encoding, extension, streamids, warnings)
 
-        result.mimeType = mimeType
-        result.encoding = encoding
-        result.extension = extension
-        result.file = renderedBytes
+            result.mimeType = mimeType
+            result.encoding = encoding
+            result.extension = extension
+            result.file = renderedBytes
 
-        Return result
+            Return result
+        End Using
     End Function
 
     Public Function sendMailReport(ByVal UserSid As String, ByVal param As DataMail, ByVal report As Report) As Boolean

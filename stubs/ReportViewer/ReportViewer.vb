@@ -11,7 +11,11 @@ Imports System.Text
 Namespace Global.Microsoft.Reporting.WebForms
 
     Public Class ReportViewer
+        Implements IDisposable
         Public ReadOnly Property LocalReport As New LocalReport
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>A named data source of a report: a DataTable.</summary>
