@@ -26,9 +26,9 @@ Partial Public Class WcfUtility
                 Return dtRelations
             End If
         Catch ex As Exception
-
+            MyUtil.ScriviLog(General.General.MessageType.Exception, "getRelationTable", ex.Message & vbCrLf & ex.StackTrace, "WsSoapUtility.vb r451", Tab1 & " - " & Tab2, "", "")
         End Try
-        ' Any failure, including a database error, returns Nothing without logging.
+        ' Any failure, including a database error, is logged and returns Nothing.
         Return Nothing
     End Function
     Function getChiaviTabella(NomeTabella As String) As String
@@ -45,7 +45,7 @@ Partial Public Class WcfUtility
             Return sChiavi
 
         Catch ex As Exception
-
+            MyUtil.ScriviLog(General.General.MessageType.Exception, "getChiaviTabella", ex.Message & vbCrLf & ex.StackTrace, "WsSoapUtility.vb r463", NomeTabella, "", "")
         End Try
         Return Nothing
     End Function
@@ -248,7 +248,7 @@ Partial Public Class WcfUtility
                                         wData.Url = IIf(d.ContainsKey("url"), d("url"), wData.Url)
                                     End If
                                 Else
-                                    If sCnsSTR.Split("|"c)(0).ToString.ToUpper.StartsWith("HTTP://") Then
+                                    If sCnsSTR.Split("|"c)(0).ToString.ToUpper.StartsWith("HTTP://") OrElse sCnsSTR.Split("|"c)(0).ToString.ToUpper.StartsWith("HTTPS://") Then
                                         wData.Url = sCnsSTR.Split("|"c)(0).ToString
                                     End If
                                 End If
