@@ -79,6 +79,9 @@ Partial Public Class WcfUtility
                     ' Alias is "ext_" plus a number from 1 to 1000000. For example, Rnd() = 0.25
                     ' gives Int(250000.25 + 1) = 250001, so the alias is "ext_250001".
                     Dim tmpField = "ext_" + CInt(Int((1000000 - 1 + 1) * Rnd() + 1)).ToString()
+                    Do While fieldMapping.Exists(Function(m) m.StartsWith(tmpField + "|"))
+                        tmpField = "ext_" + CInt(Int((1000000 - 1 + 1) * Rnd() + 1)).ToString()
+                    Loop
                     stringFields += fldName + " AS " + prefixField + tmpField + postfixField + ","
                     ' 17-01-2024 ES-211: modifica dei field per il ripristno del nome originale dopo l'estrazione dei dati dal DB
                     fieldMapping.Add(tmpField + "|" + fldName)
@@ -240,7 +243,7 @@ Partial Public Class WcfUtility
                                                      Where c.ColumnName.ToUpper <> "VALORE" AndAlso c.ColumnName.ToUpper.StartsWith("TESTO") Select c.ColumnName).FirstOrDefault
                                 Call (From row2 As DataRow In dt.AsEnumerable()
                                       Select New With {Key .Valore = row2("VALORE"), Key .Testo = CType(row2(textColumnName), String)}).Distinct().ToList().ForEach(Sub(item)
-                                                                                                                                                                  DicLinkDrp(dt.TableName).Add(item.Valore, item.Testo)
+                                                                                                                                                                  If Not DicLinkDrp(dt.TableName).ContainsKey(item.Valore) Then DicLinkDrp(dt.TableName).Add(item.Valore, item.Testo)
                                                                                                                                                               End Sub)
                             End If
 
