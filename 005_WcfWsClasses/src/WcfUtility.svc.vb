@@ -239,11 +239,15 @@ Partial Public Class WcfUtility
     ''' Invio messaggio in coda per il salvataggio dei dati su mongo
     ''' </summary>
     Public Async Sub SendDrakeDataWS(ByVal UserSID As String, ByVal ConnectionId As String, ByVal data As List(Of Hashtable))
-        Await wsMan.SendHubMessage(UserSID, "{""Total"":" + data.Count.ToString + "}", 6, Nothing)
-        For i As Integer = 0 To data.Count Step 1000
-            Dim body As List(Of Hashtable) = data.Skip(i).Take(1000).ToList
-            Await wsMan.SendHubMessage(UserSID, JsonConvert.SerializeObject(body), 6, Nothing)
-        Next
+        Try
+            Await wsMan.SendHubMessage(UserSID, "{""Total"":" + data.Count.ToString + "}", 6, Nothing)
+            For i As Integer = 0 To data.Count - 1 Step 1000
+                Dim body As List(Of Hashtable) = data.Skip(i).Take(1000).ToList
+                Await wsMan.SendHubMessage(UserSID, JsonConvert.SerializeObject(body), 6, Nothing)
+            Next
+        Catch ex As Exception
+            MyUtil.ScriviLog(General.General.MessageType.Errore, "SendDrakeDataWS", ex.Message.ToString, "WcfUtility.svc.vb", "", "Invio messaggio hub per utente: " & UserSID, "")
+        End Try
     End Sub
 #End Region
 
