@@ -167,7 +167,7 @@ Partial Public Class WcfUtility
                     sDomini = sDomini + "," + row.Item("DOMINIO2").ToString()
                 Next
             End If
-            dtTrust.Dispose()
+            If dtTrust IsNot Nothing Then dtTrust.Dispose()
             Session("AllowDom") = sDomini.ToString()
         End If
         dtDominio.Dispose()
@@ -240,7 +240,7 @@ Partial Public Class WcfUtility
                     sDomini = sDomini + "," + row.Item("DOMINIO2").ToString()
                 Next
             End If
-            dtTrust.Dispose()
+            If dtTrust IsNot Nothing Then dtTrust.Dispose()
             mySession("AllowDom") = sDomini.ToString()
         End If
         dtDominio.Dispose()
