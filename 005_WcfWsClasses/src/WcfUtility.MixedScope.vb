@@ -109,7 +109,7 @@ Partial Public Class WcfUtility
                     ctr = 23
                     filtroAddizionale = " AND " + ((IIf(DicIsEstesa(tabPrincipale), "v", "") + tabPrincipale) + ".CRM_CHIAVETAB") + " LIKE " + apice + key.Split("_")(0).Replace("'", CStr(apice) & CStr(apice)) + "%" + apice
                 ElseIf String.IsNullOrEmpty(key) AndAlso filterKeys IsNot Nothing AndAlso filterKeys.Length >= k + 1 Then
-                    filtroAddizionale = String.Format(filtroAddizionale, filterKeys(k).Select(Function(v) QuotaValoreFiltro(v, dr)).ToArray())
+                    filtroAddizionale = String.Format(dr("FILTROGRIGLIA").ToString, filterKeys(k).Select(Function(v) QuotaValoreFiltro(v, dr)).ToArray())
                     ctr = 24
                 End If
                 dtTemp = GetDatiByFields(Sessionst("UserSID"), dr("AMBITO_FIGLIO"), lstLstjoin(k), filtroAddizionale, 0, 0, "", False, lingua, False, True)
@@ -220,7 +220,11 @@ Partial Public Class WcfUtility
                     mi = cr.CompiledAssembly.GetType("NmspTemp" & guid & ".Cls" & guid).GetMethod(myName)
                     rowsJoin = mi.Invoke(Nothing, New Object() {dtFinal, dtTemp, dtLoad})
                     ctr = 52
-                    dtFinal = rowsJoin.CopyToDataTable
+                    If rowsJoin.Any Then
+                        dtFinal = rowsJoin.CopyToDataTable
+                    Else
+                        dtFinal = dtLoad.Clone
+                    End If
                 End If
                 k = k + 1
             Next
