@@ -29,12 +29,16 @@ Public Class WebSocketManager
         Dim myHubProxy As Microsoft.AspNet.SignalR.Client.IHubProxy = hubConnection.CreateHubProxy("ActivityHub")
 
 
-        Await hubConnection.Start()
-        ' The argument order must match the hub's sendMessage parameters; when no UserSIDDest
-        ' is given the message goes back to the sender.
-        Dim ret As List(Of String) = Await myHubProxy.Invoke(Of List(Of String))("sendMessage", {UserSID, msg, UserSIDDest, type, Nothing})
-
-        hubConnection.Stop()
+        Dim ret As List(Of String)
+        Try
+            Await hubConnection.Start()
+            ' The argument order must match the hub's sendMessage parameters; when no UserSIDDest
+            ' is given the message goes back to the sender.
+            ret = Await myHubProxy.Invoke(Of List(Of String))("sendMessage", {UserSID, msg, UserSIDDest, type, Nothing})
+        Finally
+            hubConnection.Stop()
+            hubConnection.Dispose()
+        End Try
 
         Return ret
 
@@ -51,9 +55,15 @@ Public Class WebSocketManager
 
         Dim hubConnection As New Microsoft.AspNet.SignalR.Client.HubConnection(GridSettings.GUIAppURL)
         Dim myHubProxy As Microsoft.AspNet.SignalR.Client.Hubs.HubProxy = hubConnection.CreateHubProxy("ActivityHub")
-        Await hubConnection.Start()
-        Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
-        hubConnection.Stop()
+        Try
+            Await hubConnection.Start()
+            Await myHubProxy.Invoke("addActivity", params, type, UserSid, GridSettings.Cliente, GridSettings.Server, GridSettings.GUIAppURL)
+        Catch ex As Exception
+            Call New General.General(GridSettings).ScriviLog(General.General.MessageType.Errore, "AddHubActivity", ex.Message, "WebSocketManager.vb", "")
+        Finally
+            hubConnection.Stop()
+            hubConnection.Dispose()
+        End Try
 
     End Sub
 
