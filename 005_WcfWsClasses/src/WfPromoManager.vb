@@ -137,9 +137,10 @@ Public Class WfPromoManager
 
             For Each PromoProc In PromoTable.Rows
 
-                ' If no process row matches, this is Nothing and the next line throws; steps
-                ' already queued for earlier promos stay saved.
+                ' If no process row matches, this is Nothing and the promo is skipped.
                 Dim ProcessValues = ProcTable.AsEnumerable.Where(Function(proc) PromoProc("vCMS_TabPromozioni._IdProcesso").ToString.Split(";")(0) = proc("vCMS_TabPromoProcessi.CODICE")).FirstOrDefault
+
+                If ProcessValues Is Nothing Then Continue For
 
                 ' Ticks make the run key unique per promo, e.g. "PROCESS_P01_" plus the tick
                 ' count; two promos in the same tick would collide and Add below would throw.
