@@ -142,6 +142,10 @@ Public Class CoreJobTests
         Assert.Equal({"Rossi", "A"}, {view("1")("COGNOME"), view("1")("STATO")})
         Assert.Contains("<NOME>Laura</NOME>", CStr(Result("WcfDataManager", "GetDatiByFieldsDataSet", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, "2"))))
         Assert.Contains("<COGNOME>Rossi</COGNOME>", CStr(Result("WcfDataManager", "GetDatiByAclDataSet", Read("""IdAcl"":1", "", 0, 0, "1"))))
+        'a key of another domain gives the table with no row
+        Dim none As String = CStr(Result("WcfDataManager", "GetDatiByFieldsDataSet", Read("""Fields"":""CONTATTI.NOME""", "", 0, 0, "5")))
+        Assert.Contains("name=""NOME""", none)
+        Assert.DoesNotContain("<NOME>", none)
     End Sub
 
     <Fact>
@@ -149,6 +153,7 @@ Public Class CoreJobTests
         Dim filter As String = "AND CRM_CHIAVETAB IN ('1','2','3')"
         Assert.Equal({"1", "2"}, Values(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", filter, 0, 2, "")), "CRM_CHIAVETAB"))
         Assert.Equal({"3"}, Values(Json("WcfDataManager", "GetDatiByAclJson", Read("""IdAcl"":1", filter, 1, 2, "")), "CRM_CHIAVETAB"))
+        Assert.Empty(Values(Json("WcfDataManager", "GetDatiByFieldsJson", Read("""Fields"":""CONTATTI.NOME""", filter, 2, 2, "")), "CRM_CHIAVETAB"))
     End Sub
 
     <Fact>

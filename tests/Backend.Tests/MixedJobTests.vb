@@ -47,6 +47,7 @@ Public Class MixedJobTests
         'the scope's ordinary read reaches the same join (grid tipoconn M)
         Dim read = Rows("WcfDatiInLingua", "GetDatiByFieldsJson", """Ambito"":""MXMISTO"",""Fields"":[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""],""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""")
         Assert.Equal("Assistenza", read.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$DESCRIZIONE"))
+        Assert.Empty(Rows("WcfDatiInLingua", "GetDatiByFieldsJson", """Ambito"":""MXMISTO"",""Fields"":[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""],""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""999"",""lingua"":"""""))
     End Sub
 
     'DuplicateDetection of the records given (JSON list, keys as the scope's fields) on MXCLIENTI:
