@@ -98,21 +98,21 @@ Partial Public Class WcfUXManager
                             End If
                         End If
 
-                        Dim abb As String
+                        Dim sottoQuery As String
 
                         If rowAttributi("TIPOLOGIA") = 3 Then
-                            abb = "(" + SourceTable + ".CRM_CHIAVETAB in (SELECT CAST(CODCONTO as VARCHAR) as CODCONTO FROM " + rowAttributi("CODICE") + " WHERE 1=1 AND "
+                            sottoQuery = "(" + SourceTable + ".CRM_CHIAVETAB in (SELECT CAST(CODCONTO as VARCHAR) as CODCONTO FROM " + rowAttributi("CODICE") + " WHERE 1=1 AND "
                         Else
-                            abb = "(" & SourceTable & ".CRM_CHIAVETAB in (SELECT CHIAVETAB FROM CRM_ATTRIBUTIMATVALORE WHERE TABELLA='" & TabPrincipale & "' AND CODATTRIB='" & rowGriglia("CODICE").ToString & "' AND "
+                            sottoQuery = "(" & SourceTable & ".CRM_CHIAVETAB in (SELECT CHIAVETAB FROM CRM_ATTRIBUTIMATVALORE WHERE TABELLA='" & TabPrincipale & "' AND CODATTRIB='" & rowGriglia("CODICE").ToString & "' AND "
                         End If
 
                         Dim fName As String
                         If tipoAttributo = "DATE" Or tipoAttributo = "DATETIME" Then
                             fName = " CONVERT(DATETIME,REPLACE(" & nomeCampo & ",'/','-'))"
-                            whereSQL &= abb
+                            whereSQL &= sottoQuery
                         Else
                             fName = nomeCampo
-                            whereSQL &= abb
+                            whereSQL &= sottoQuery
                         End If
                         sValore = sValore.Replace("#", fName)
 
