@@ -7,20 +7,20 @@ Public Class SchedeFunc
             If DatiUtenti.Rows(0).Item("USER_READONLY") = 1 Then
                 Return True
             End If
-            Dim xy As Boolean
+            Dim modificaGruppo As Boolean
             Dim RecGruppiE02 As String = Ctrl1(0).Item("editablegruppimodulo")
 
             Dim stringGruppi As String() = RecGruppiE02.Split("|")
             For Each subString As String In stringGruppi
                 'Se il gruppo dell'utente ha accesso in modifica al modulo del filtro e alla attribute nell'xml visible="true"
                 If Modulo = subString.Split(",")(0) Then
-                    xy = subString.Split(",")(1)
+                    modificaGruppo = subString.Split(",")(1)
                     Exit For
                 End If
             Next
             Select Case Value_ReadOnly
                 Case 1
-                    If xy Then
+                    If modificaGruppo Then
                         If Ctrl1.Length > 0 Then
                             If Ctrl1(0)("READONLYGSA") = 1 Then
                                 Return True
@@ -43,7 +43,7 @@ Public Class SchedeFunc
                         Return True
                     End If
                 Case 0
-                    If xy Then
+                    If modificaGruppo Then
                         If Ctrl1.Length > 0 Then
                             If Ctrl1(0)("READONLYGSA") = 1 Then
                                 'Imposta attributo readonly legato al default del campo in tabella o alla tipologia
@@ -73,7 +73,7 @@ Public Class SchedeFunc
                         Return True
                     End If
                 Case Else
-                    If xy Then
+                    If modificaGruppo Then
                         Return False
                     Else
                         Return True
@@ -89,18 +89,18 @@ Public Class SchedeFunc
             If DatiUtenti.Rows(0).Item("USER_READONLY") = 1 Then
                 Return True
             End If
-            Dim xy As Boolean
+            Dim modificaGruppo As Boolean
             Dim RecGruppiE02 As String = Ctrl1(0).Item("editablegruppimodulo")
             Dim conta As Integer
             For conta = 0 To RecGruppiE02.Split("|").Count - 1
                 'Se il gruppo dell'utente ha accesso in modifica al modulo del filtro e alla attribute nell'xml visible="true"
                 If Modulo = RecGruppiE02.Split("|")(conta).Split(",")(0) Then
-                    xy = RecGruppiE02.Split("|")(conta).Split(",")(1)
+                    modificaGruppo = RecGruppiE02.Split("|")(conta).Split(",")(1)
                 End If
             Next
             Select Case Value_ReadOnly
                 Case 1
-                    If xy Then
+                    If modificaGruppo Then
                         If Ctrl1.Length > 0 Then
                             If Ctrl1(0)("READONLYGSA") = 1 Then
                                 Return True
@@ -123,7 +123,7 @@ Public Class SchedeFunc
                         Return True
                     End If
                 Case 0
-                    If xy Then
+                    If modificaGruppo Then
                         If Ctrl1.Length > 0 Then
                             If Ctrl1(0)("READONLYGSA") = 1 Then
                                 Return False
@@ -139,7 +139,7 @@ Public Class SchedeFunc
                         Return True
                     End If
                 Case Else
-                    If xy Then
+                    If modificaGruppo Then
                         Return False
                     Else
                         Return True
