@@ -321,7 +321,7 @@ Partial Public Class WcfLogin
                                   "WcfUtil.svc.vb r44b", "", "", "", False, "", "", _
                                   MyUtil.RecoverAppSetting("UserSmtp", "WcfUtil.svc.vb r44c", ""), _
                                   MyUtil.RecoverAppSetting("PswSmtp", "WcfUtil.svc.vb r44d", ""))
-                Return myPass
+                Return If(OtpMode <> "", myPass, "OK")
             Else
                 MyUtil.ScriviLog(General.General.MessageType.Errore, "ResetUserPasswordByName", "ERR: Generic Error", "WcfLogin.svc", "", "", "")
                 Return "ERR: Generic Error"

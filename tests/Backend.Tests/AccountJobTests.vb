@@ -64,13 +64,13 @@ Public Class AccountJobTests
         Assert.Equal("ERR: Wrong user/mail", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "other@account.test", "Otp", "", "OtpMode", ""))
         Assert.Equal("ERR:OtpNotFound", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "1", "OtpMode", "DEBUG"))
         Assert.NotNull(Sid("acct.byname", "secret3"))
-        Dim psw As String = Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "", "OtpMode", "")
-        Assert.Equal(15, psw.Length)
-        Assert.NotNull(Sid("acct.byname", psw))
-        Assert.Null(Sid("acct.byname", "secret3"))
+        'with no OTP checked the new password goes by mail only
+        Assert.Equal("OK", Call_("WcfLogin", "ResetUserPasswordByName", "UserName", "acct.byname", "Mail", "byname@account.test", "Otp", "", "OtpMode", ""))
         Dim mail As String = app.LastMail("byname@account.test")
         Assert.Contains("Subject: Recupero Password Drake", mail)
-        Assert.Contains("per l'utente <b>acct.byname</b> è stata resettata come richiesto.<br/>La tua nuova password è la seguente: <b>" & psw & "</b>", mail)
+        Dim psw As String = Text.RegularExpressions.Regex.Match(mail, "per l'utente <b>acct.byname</b> è stata resettata come richiesto.<br/>La tua nuova password è la seguente: <b>(\w{15})</b>").Groups(1).Value
+        Assert.NotNull(Sid("acct.byname", psw))
+        Assert.Null(Sid("acct.byname", "secret3"))
     End Sub
 
     <Fact>
