@@ -218,6 +218,7 @@ Public Class WcfReportManager
     ''' <remarks></remarks>
     <WebInvoke(UriTemplate:="/DeleteReportFile", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
     Public Function DeleteReportFile(ByVal UserSID As String, ByVal Path As String) As String Implements IWcfReportManager.DeleteReportFile
+        If loginService.getDatiUtenteBySID(UserSID) Is Nothing Then Return Nothing
         File.Delete(Path)
         Return ""
     End Function

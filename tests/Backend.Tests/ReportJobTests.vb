@@ -100,6 +100,8 @@ Public Class ReportJobTests
         'DeleteReportFile deletes a file the caller names
         Dim file As String = dir & "old.pdf"
         IO.File.WriteAllText(file, "x")
+        Assert.Null(Result("WcfReportManager", "DeleteReportFile", "{""UserSID"":""sconosciuto"",""Path"":""" & file & """}"))
+        Assert.True(IO.File.Exists(file))
         Assert.Equal("", Result("WcfReportManager", "DeleteReportFile", "{""UserSID"":""" & Sid & """,""Path"":""" & file & """}"))
         Assert.False(IO.File.Exists(file))
         IO.Directory.Delete(dir)
