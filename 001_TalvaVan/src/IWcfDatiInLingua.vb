@@ -26,7 +26,7 @@ Imports SchedulerCore.Schedulatore
 Public Interface IWcfDatiInLingua
 
     <OperationContract()>
-    Function CopiaMatriciale(ByVal IDPadre As String, ByVal nomeAttributoMatriciale As String, ByVal idFiglio As String) As Boolean
+    Function CopiaMatriciale(ByVal UserSID As String, ByVal IDPadre As String, ByVal nomeAttributoMatriciale As String, ByVal idFiglio As String) As Boolean
     <OperationContract()>
     Function getVersion() As String
     ''' <summary>

@@ -383,11 +383,14 @@ Public Class WcfDatiInLingua
     ''' <summary>
     '''   Copia o rimuove il contenuto di un attributo matriciale da un intero. Può essere eseguito solo dal genitore
     ''' </summary>
+    ''' <param name="UserSID">Sessione dell'utente</param>
     ''' <param name="IDPadre">Id del comportamento padre</param>
     ''' <param name="nomeAttributoMatriciale">Nome dell'attributo matriciale che si intende copiare o rimuovere</param>
     ''' <param name="idFiglio">Id del figlio da cui copiare il contenuto dell'attributo matriciale</param>
     <WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, UriTemplate:="/CopiaMatriciale", BodyStyle:=WebMessageBodyStyle.Wrapped)>
-    Public Function CopiaMatriciale(ByVal IDPadre As String, ByVal nomeAttributoMatriciale As String, ByVal idFiglio As String) As Boolean Implements IWcfDatiInLingua.CopiaMatriciale
+    Public Function CopiaMatriciale(ByVal UserSID As String, ByVal IDPadre As String, ByVal nomeAttributoMatriciale As String, ByVal idFiglio As String) As Boolean Implements IWcfDatiInLingua.CopiaMatriciale
+        Dim user As Utente = wcfLogin.getDatiUtenteBySID(UserSID)
+        If user Is Nothing Then Return False
 
         MyUtil.ConnectionString = GridSettings.DataConn
         MyUtil.DataBase = GridSettings.dbTypeData
@@ -454,6 +457,7 @@ Public Class WcfDatiInLingua
         Dim textWriter As StringWriter = New StringWriter()
         Dim httpContextBase As HttpContext = wcfUtility.CreateHttpContext(UserSID)
         Dim user As Utente = wcfLogin.getDatiUtenteBySID(UserSID)
+        If user Is Nothing Then Return Nothing
 
         wcfUtility.RiempiSessione(user, httpContextBase.Session)
         Dim request As HttpWebRequest = WebRequest.Create(GridSettings.GUIAppURL + "Login.aspx")

@@ -168,8 +168,10 @@ Public Class RecordJobTests
         Dim key As String = SaveNew("NOME", "Copia")
         SaveRow("WcfDatiInLingua", key, "0", "INDIRIZZI.VIA|Via vecchia|INDIRIZZI.TIPOINDIRIZZO|C")
         Dim body As String = """IDPadre"":""R1"",""nomeAttributoMatriciale"":""INDIRIZZI"",""idFiglio"":""" & key & """"
-        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body, Nothing))
-        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body, Nothing))
+        Assert.Equal(False, Result("WcfDatiInLingua", "CopiaMatriciale", body, Nothing))
+        Assert.Equal("Via vecchia", Matrix("WcfDatiInLingua", "1010", key).Single()("VIA"))
+        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body))
+        Assert.Equal(True, Result("WcfDatiInLingua", "CopiaMatriciale", body))
         Dim copy = Matrix("WcfDatiInLingua", "1010", key).Single()
         Assert.Equal({"Via Sparano 10", "L;#Lavoro"}, {copy("VIA"), copy("TIPOINDIRIZZO")})
         Assert.Equal("Via Sparano 10", Matrix("WcfDatiInLingua", "1010", "R1").Single()("VIA"))

@@ -55,6 +55,7 @@ Public Class SchedaJobTests
         Assert.Contains("<form id=""EVENTIMOD""", page)
         Assert.Contains("name=""TITOLO"" value=""Fiera del mobile""", page)
         Assert.Contains("name=""DATAEVENTO"" value=""2030-04-08 09:30:00""", page)
+        Assert.Null(app.Result("WcfDatiInLingua", "getHtmlScheda", "{""UserSID"":""sconosciuto"",""path"":""""}"))
     End Sub
 
 End Class
