@@ -197,7 +197,7 @@ Partial Public Class WcfUXManager
 
         Dim idValue As Long
         If Not String.IsNullOrEmpty(Id) AndAlso Id <> "0" AndAlso Long.TryParse(Id, idValue) Then
-            MyUtil.ExecuteSQLCommand("DELETE FROM CRM_LISTERICERCHE WHERE Id = " & idValue.ToString(),
+            MyUtil.ExecuteSQLCommand("DELETE FROM CRM_LISTERICERCHE WHERE Id = " & idValue.ToString() & " AND IdUtente = " & User.USER_ID.ToString(),
               "SaveSearchChanges", "WCF", Data.CommandType.Text, "")
 
         End If
@@ -226,7 +226,7 @@ Partial Public Class WcfUXManager
 
         Dim idValue As Long
         If Not String.IsNullOrEmpty(Id) AndAlso Id <> "0" AndAlso Long.TryParse(Id, idValue) Then
-            MyUtil.ExecuteSQLCommand("DELETE FROM CRM_LISTERICERCHE WHERE Id = " & idValue.ToString(),
+            MyUtil.ExecuteSQLCommand("DELETE FROM CRM_LISTERICERCHE WHERE Id = " & idValue.ToString() & " AND IdUtente = " & User.USER_ID.ToString(),
               "SaveSearchChanges", "WCF", Data.CommandType.Text, "")
 
         End If

@@ -79,7 +79,7 @@ Imports General
     <OperationContract()>
     Function SaveACLChanges(UserSID As String, Ambito As String, IdACL As String, ColACL As String, DettACL As String, Proprietario As String) As Task(Of Boolean)
     <OperationContract()>
-    Function DeleteDettaglioACL(IdACL As String) As Task(Of Boolean)
+    Function DeleteDettaglioACL(UserSID As String, IdACL As String) As Task(Of Boolean)
     ''' <summary>
     ''' The result is declared as Object. WCF can serialize the runtime value only if its type is
     ''' known to the serializer; otherwise the reply fails.

@@ -115,7 +115,8 @@ Partial Public Class WcfUXManager
     End Function
 
     <WebInvoke(UriTemplate:="/DeleteDettaglioACL", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
-    Async Function DeleteDettaglioACL(IdACL As String) As Task(Of Boolean) Implements IWcfUXManager.DeleteDettaglioACL
+    Async Function DeleteDettaglioACL(UserSID As String, IdACL As String) As Task(Of Boolean) Implements IWcfUXManager.DeleteDettaglioACL
+        If WcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then Return False
         Dim RecordCancellato As Boolean = Await Task.Run(Function() As Object
                                                              Return DeleteRecord(IdACL)
                                                          End Function)

@@ -97,7 +97,9 @@ Public Class GridViewJobTests
         Assert.Equal({"Vista UX salvata", "1", "2"}, {acl("Descrizione"), acl("grEdit"), acl("Proprietario")})
         Assert.Equal({"Città"}, Values(Vista("WcfUtil", "2101")("ColumnACL"), "hdrText"))
 
-        Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009""", Nothing))
+        Assert.Equal(False, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009""", Nothing))
+        Assert.Contains("2009", Values(Json("WcfUXManager", "GetGridACL", Views), "id"))
+        Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioACL", """IdACL"":""2009"""))
         Assert.DoesNotContain("2009", Values(Json("WcfUXManager", "GetGridACL", Views), "id"))
     End Sub
 
@@ -194,6 +196,9 @@ Public Class GridViewJobTests
         Assert.Equal({"1", "3", "2"}, Result("WcfUXManager", "ToggleInRicercaConsolidata", toggle & """2,3"",""Add"":""true"""))
         Assert.Equal({"3", "2"}, Result("WcfUXManager", "ToggleInRicercaConsolidata", toggle & """1"",""Add"":""false"""))
 
+        'only its owner deletes it
+        Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioSearch", """Id"":""" & id & """", "ACC00000000000000000000000000005"))
+        Assert.Contains("Lista test gridviews", Searches().Keys)
         Assert.Equal(True, Result("WcfUXManager", "DeleteDettaglioSearch", """Id"":""" & id & """"))
         Assert.DoesNotContain("Lista test gridviews", Searches().Keys)
     End Sub
