@@ -26,6 +26,13 @@ Partial Public Class WcfUXManager
     Implements IWcfUXManager
 #Region "Utilities"
 
+    ''' <summary>
+    ''' The condition on NewsletterBozze of the drafts the user sees, as GetNewsletterBozze lists them: their own, and those of the
+    ''' users of the domains that the user's domain trusts for NEWSLETTER.
+    ''' </summary>
+    Private Shared Function BozzeVisibili(Utente As Wcf_WsClasses.Utente) As String
+        Return " AND (IdUser = " & Utente.USER_ID.ToString() & " OR IdUser IN (SELECT [USER_ID] FROM CRM_UTENTI INNER JOIN CRM_DOMINI_TRUST ON CRM_UTENTI.USER_DOMINIO = CRM_DOMINI_TRUST.DOMINIO2 WHERE Ambiti = 'NEWSLETTER' AND DOMINIO1 = " & Utente.USER_DOMINIO.ToString() & "))"
+    End Function
 
 #End Region
 
@@ -41,7 +48,7 @@ Partial Public Class WcfUXManager
         If Utente Is Nothing Then Return Nothing
         Dim Sql = "SELECT NomeTemplate, CodiceTemplate FROM NewsletterTemplate WHERE id=" & IdBozza
 
-        Dim dtMex = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM NewsletterBozze WHERE Id = '" & Replace(IdBozza, "'", "''") & "'", "dtBozza", "ScriviMail.ascx.vb r511", "UX", Utente.USER_ID)
+        Dim dtMex = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM NewsletterBozze WHERE Id = '" & Replace(IdBozza, "'", "''") & "'" & BozzeVisibili(Utente), "dtBozza", "ScriviMail.ascx.vb r511", "UX", Utente.USER_ID)
 
         Return JsonConvert.SerializeObject(wcfUtil.ConvertDataTableToHashTable(dtMex, False)(0))
 
@@ -287,7 +294,7 @@ Partial Public Class WcfUXManager
                 "[ReplyTo] = '" & ReplyTo & "',[message] = '" & MailContent & "',[datains] = GETDATE(), [Package] = '" & Package & "'," &
                 "[status] = 'DRAFT',[iduser] = " & Utente.USER_ID.ToString & ",[allegato] = '" & allegati & "',[Filtro] = '" & Tipo & "'," &
                 "[Campi] = '" & CampoMail & CampiExtra & "', [Ambito] = '" & Ambito & "',[IdLista] = '" & IdList & "',[IdTemplate] = '" & Replace(IdTemplate.ToString(), "'", "''") & "'," &
-                "[CampoMail] = '" & CampoMail & "' WHERE Id = '" & Replace(IdBozza, "'", "''") & "'"
+                "[CampoMail] = '" & CampoMail & "' WHERE Id = '" & Replace(IdBozza, "'", "''") & "'" & BozzeVisibili(Utente)
             Dim resSql = MyUtil.ExecuteSQLCommand(Sql, "ScriviMail.ascx.vb R.538", "UX", CommandType.Text, "")
             If resSql Then
                 Return IdBozza

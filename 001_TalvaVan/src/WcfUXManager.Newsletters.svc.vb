@@ -114,7 +114,9 @@ Partial Public Class WcfUXManager
 
             If LstAllegatiString.Length > 0 Then
                 Directory.CreateDirectory(GridSettings.GUINewsletterMedia & (Id.ToString))
+                IdBozza = Path.GetFileName(IdBozza)
                 For i As Integer = 0 To LstAllegati.Count - 1
+                    LstAllegati(i) = Path.GetFileName(LstAllegati(i))
                     If Not File.Exists(GridSettings.GUINewsletterMedia & LstAllegati(i)) And Not String.IsNullOrEmpty(IdBozza) Then
 
                         If File.Exists(GridSettings.GUINewsletterMedia & "Bozza_" & IdBozza & "\" & LstAllegati(i)) Then
@@ -141,7 +143,7 @@ Partial Public Class WcfUXManager
         If Utente Is Nothing Then
             Return False
         End If
-        Dim Query As String = "DELETE FROM NewsletterBozze WHERE Id = '" & Replace(IdBozza, "'", "''") & "'"
+        Dim Query As String = "DELETE FROM NewsletterBozze WHERE Id = '" & Replace(IdBozza, "'", "''") & "'" & BozzeVisibili(Utente)
 
         Return MyUtil.ExecuteSQLCommand(Query, "ScriviMail.ascx.vb r707", "UX", CommandType.Text, Utente.USER_ID.ToString)
 

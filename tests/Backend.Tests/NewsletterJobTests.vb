@@ -80,6 +80,13 @@ Public Class NewsletterJobTests
         Assert.Equal(id, Ux("InsertNewsletterBozza", draft.Replace("<p>Ciao</p>", "<p>Salve</p>") & id & """}"))
         saved = json.DeserializeObject(Ux("GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
         Assert.Equal("<p>Salve</p>", saved("message"))
+        'a user of a domain with no NEWSLETTER trust in the admin's neither reads, saves nor deletes it
+        Const OtherSid As String = "ACC00000000000000000000000000005"
+        Assert.Equal(500, app.Post("WcfUXManager", "GetNewsletterBozza", "{""UserSID"":""" & OtherSid & """,""IdBozza"":""" & id & """}").Item1)
+        Ux("InsertNewsletterBozza", draft.Replace(AdminSid, OtherSid).Replace("<p>Ciao</p>", "<p>Altra</p>") & id & """}")
+        Assert.Equal(True, Ux("DeleteNewsletterBozza", "{""UserSID"":""" & OtherSid & """,""IdBozza"":""" & id & """}"))
+        saved = json.DeserializeObject(Ux("GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
+        Assert.Equal("<p>Salve</p>", saved("message"))
 
         Assert.Equal(True, Ux("DeleteNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}"))
         Assert.Equal(500, app.Post("WcfUXManager", "GetNewsletterBozza", "{""UserSID"":""" & AdminSid & """,""IdBozza"":""" & id & """}").Item1)
