@@ -166,12 +166,13 @@ Public Class WcfFileManager
 
     ''' <summary>
     ''' Writes the file under GUIAppPath (FileManager/&lt;Id&gt;_&lt;FileName&gt;), where the web application shows
-    ''' it, and answers that path; "" for an unknown file.
+    ''' it, and answers that path; "" for an unknown file or one the user doesn't see.
     ''' </summary>
     <WebInvoke(UriTemplate:="/GetImagePage", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>
     Public Function GetImagePage(ByVal UserSID As String, ByVal IdFile As String) As String Implements IWcfFileManager.GetImagePage
-        If WcfLogin.getDatiUtenteBySID(UserSID) Is Nothing Then Return Nothing
-        Dim dt As DataTable = Query("SELECT Id, FileName, FileContent FROM OBJ_UPLOADEDFILES WHERE Id = @Id", IdFile)
+        Dim utente As Wcf_WsClasses.Utente = WcfLogin.getDatiUtenteBySID(UserSID)
+        If utente Is Nothing Then Return Nothing
+        Dim dt As DataTable = Query("SELECT Id, FileName, FileContent FROM OBJ_UPLOADEDFILES WHERE Id = @Id AND " & Visibile, IdFile, utente.USER_ID, utente.USER_DOMINIO)
         If dt Is Nothing OrElse dt.Rows.Count = 0 Then Return ""
         Dim relativo As String = "FileManager/" & dt.Rows(0)("Id").ToString & "_" & Path.GetFileName(dt.Rows(0)("FileName").ToString)
         Dim full As String = Path.Combine(GridSettings.GUIAppPath, relativo)

@@ -79,9 +79,15 @@ Public Class FileJobTests
     <Fact>
     Public Sub J35_PrivSeenByItsOwnerPublByEveryoneNeitherByTheDomain()
         Dim folder As String = NewFolder("Visibili", 3501, 35, "0", "1")
-        Upload(folder, "privato.txt", {1}, "1", "0", 3501, 35)
+        Dim privato As String = Upload(folder, "privato.txt", {1}, "1", "0", 3501, 35)
         Dim comune As String = Upload(folder, "comune.txt", {2}, "0", "0", 3501, 35)
-        Upload(folder, "pubblico.txt", {3}, "0", "1", 3501, 35)
+        Dim pubblico As String = Upload(folder, "pubblico.txt", {3}, "0", "1", 3501, 35)
+        'the caller (user 1 of domain 1) downloads only the public one
+        For Each service In {"WcfFileManager", "WcfUXManager"}
+            Assert.Equal("", app.Result(service, "DownloadFile", js.Serialize(New With {.UserSID = Sid, .Ambito = "FILEJ35", .IdFile = privato})))
+            Assert.Equal("[{""FileContent"":""Aw==""}]", app.Result(service, "DownloadFile", js.Serialize(New With {.UserSID = Sid, .Ambito = "FILEJ35", .IdFile = privato & "," & comune & "," & pubblico})))
+        Next
+        Assert.Equal("", Fm("GetImagePage", New With {.IdFile = comune}))
         Assert.Equal({"comune.txt", "privato.txt", "pubblico.txt"}, Names(folder, 3501, 35))
         Assert.Equal({"comune.txt", "pubblico.txt"}, Names(folder, 3502, 35))
         Assert.Equal({"pubblico.txt"}, Names(folder, 3503, 36))
