@@ -656,7 +656,7 @@ Public Class Schede
             For idx As Integer = 0 To DataToSave.Length - 1
                 myParams.Add(DataToSave(idx)(0), DataToSave(idx)(1))
             Next
-            myQuery = myQuery.Replace("{KEY}", chiave)
+            myQuery = myQuery.Replace("{KEY}", EscapeSql(chiave))
             For Each m As Match In matches
                 escapeKey = m.Value.Replace("{", "").Replace("}", "").ToUpper
                 Dim kval = (From keyVal In myParams.AsEnumerable Where keyVal.Key.ToUpper = escapeKey).ToArray
