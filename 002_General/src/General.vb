@@ -67,6 +67,8 @@ Public Class General
     'DB DataAdapter Object
     Public myDa As DbDataAdapter
     Private MustCloseConnection As Boolean = True
+    'True while ScriviLog opens its connection: if that fails, the error goes back to ScriviLog, which writes it to the log file
+    <ThreadStatic> Private Shared ScriviLogInCorso As Boolean
     Private GridSettings As ParamGriglie 'Setting Griglie
 
     Public Sub New()
@@ -134,7 +136,9 @@ Public Class General
 
             'Insert - Insert Into
             Dim myCmd As New SqlCommand
+            ScriviLogInCorso = True
             myCmd.Connection = setDbConnection(dbType, Pagina.ToString, Sessione.ToString)
+            ScriviLogInCorso = False
             myCmd.CommandType = CommandType.Text
             myCmd.CommandText = mySQL
             myCmd.ExecuteNonQuery()
@@ -357,6 +361,10 @@ Public Class General
 
             Return GENERALCONN
         Catch ex As Exception
+            If ScriviLogInCorso Then
+                ScriviLogInCorso = False
+                Throw
+            End If
             ScriviLog(MessageType.Errore, "setDbConnection", ex.Message.ToString, pagina.ToString, sessione.ToString)
             returnMsg = "setDbConnection: " & ex.Message.ToString
             Return Nothing

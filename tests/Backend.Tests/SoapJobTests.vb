@@ -74,6 +74,14 @@ Public Class SoapJobTests
         Next
         Dim names = keys.Select(Function(k) CStr(Rows("WcfDataManager", "GetDatiByFieldsJson", """Ambito"":""RUBRICA"",""Fields"":""RUBRICA.NOME"",""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""" & k & """").Single()("NOME"))).ToList()
         Assert.Equal({"DDT 1", "DDT 2"}, names)
+        'a statement on a database that can't be reached answers false
+        Using client As New Net.WebClient()
+            client.Headers("Content-Type") = "text/xml; charset=utf-8"
+            client.Headers("SOAPAction") = """http://tempuri.org/WExecuteSQLCommand"""
+            Assert.Contains("<WExecuteSQLCommandResult>false</WExecuteSQLCommandResult>", client.UploadString(app.Url & "GetWData.asmx",
+                "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><WExecuteSQLCommand xmlns=""http://tempuri.org/"">" &
+                "<StrSql>SELECT 1</StrSql><StrConn>Data Source=127.0.0.1,1;Connect Timeout=1</StrConn><DbType>1</DbType></WExecuteSQLCommand></soap:Body></soap:Envelope>"))
+        End Using
     End Sub
 
 End Class
