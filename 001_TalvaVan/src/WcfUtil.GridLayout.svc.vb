@@ -38,7 +38,7 @@ Partial Public Class WcfUtil
                 deleteResult = Parent.MyUtil.ExecuteSQLCommand(SqlText, "WcfUtil.svc.vb r345", "", System.Data.CommandType.Text, "")
             End SyncLock
 
-            If deleteResult = True Then
+            If deleteResult = True AndAlso Colonne.Count > 0 Then
                 'INSERT NEW LAYOUT TO DB
                 SqlText = "INSERT INTO TabGriglieColonne (idACL, campodb, campodbgroup, tipovisua, testoheader, widthcol, visible, display, editable, ordinamento, filtro, ordine, formato) VALUES "
                 For i As Integer = 0 To Colonne.Count - 2 Step 1

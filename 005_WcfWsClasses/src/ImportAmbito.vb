@@ -187,7 +187,7 @@ Public Class ImportAmbito
                 If (CampoDataset.Length > 0) Then
                     Dim sqlMat As String = "SELECT        CRM_ATTRIBUTI.*, CRM_TIPODATI.VALORE, CRM_TIPODATI.DESCRIZIONE AS TIPODATIDESCRIZ, CRM_TIPODATI.REQLENGHT,  CRM_TIPODATI.REQDECIMALI, CRM_TIPODATI.REQDEFAULT, CRM_TIPODATI.REQCONTROLLO, CRM_TIPODATI.ORDINE, CRM_CLASSE_CAMPI.DescrizioneClasseAttributo " &
                               "FROM            CRM_ATTRIBUTI LEFT OUTER JOIN CRM_CLASSE_CAMPI ON CRM_ATTRIBUTI.CLASSE = CRM_CLASSE_CAMPI.CodiceTipoAttributo LEFT OUTER JOIN CRM_TIPODATI ON CRM_ATTRIBUTI.TIPO = CRM_TIPODATI.VALORE " &
-                              "WHERE        (CRM_ATTRIBUTI.IDPADRE = (SELECT        ID FROM            CRM_ATTRIBUTI AS CRM_ATTRIBUTI_1 WHERE        ((TIPOLOGIA=2) AND (TABELLA = " + CampoDataGroup + ") AND (CODICE = " + CampoDataset + ")) or  ((TIPOLOGIA=3) AND (CODICE = @CodMat)) )) " &
+                              "WHERE        (CRM_ATTRIBUTI.IDPADRE = (SELECT        ID FROM            CRM_ATTRIBUTI AS CRM_ATTRIBUTI_1 WHERE        ((TIPOLOGIA=2) AND (TABELLA = '" + Replace(CampoDataGroup, "'", "''") + "' OR 'vm' + TABELLA = '" + Replace(CampoDataGroup, "'", "''") + "') AND (CODICE = '" + Replace(CampoDataset, "'", "''") + "')) or  ((TIPOLOGIA=3) AND (CODICE = '" + Replace(CampoDataset, "'", "''") + "')) )) " &
                               "ORDER BY CRM_ATTRIBUTI.ORDINEMAT"
                     If (CampoDataGroup.StartsWith("vm")) Then
                         CampoDataGroup = CampoDataGroup.Substring(2)
