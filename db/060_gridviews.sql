@@ -298,6 +298,22 @@ VALUES (1, N'', 0, 0, N'', 1, N'gridviews.readonly', N'GRV0000000000000000000000
     N'readonly@gridviews.test', N'', 1, 1, N'admin', GETDATE())
 GO
 
+-- A user of domain 3, which may update the CONTATTI of domain 2 (CONTATTI 5).
+SET IDENTITY_INSERT CRM_DOMINI ON
+GO
+INSERT INTO CRM_DOMINI (DOMINIO_ID, DOMINIO_DESCRIZ, DOMINIO_SUFFISSO, DOMINIO_TIPO, DOMINIO_PADRE, DOMINIO_ATTIVO, DOMINIO_ELIMINATO, DOMINIO_VIEWPRIVATI, NEWSLETTER_ALTRI_DOM)
+VALUES (3, N'Domain 3', N'D3', 1, 0, 1, 0, 0, 0)
+GO
+SET IDENTITY_INSERT CRM_DOMINI OFF
+GO
+INSERT INTO CRM_UTENTI (USER_DOMINIO, USER_GRUPPO, USER_SUPER, USER_ADMIN, USER_ADMIN_TYPE, USER_LEVEL, USER_LOGIN,
+    USER_SID, USER_NOME, USER_COGNOME, USER_EMAIL, USER_NOTE, USER_ATTIVO, USER_READONLY, UTENTEMODIFICA, DATAMODIFICA)
+VALUES (3, N'', 0, 0, N'', 1, N'gridviews.trust3', N'GRV00000000000000000000000000003', N'Tre', N'Trust',
+    N'trust3@gridviews.test', N'', 1, 0, N'admin', GETDATE())
+GO
+INSERT INTO CRM_DOMINI_TRUST (DOMINIO1, DOMINIO2, AMBITI, RELAZIONE, CONDIZIONALE) VALUES (3, 2, N'CONTATTI', 2, 0)
+GO
+
 -- ---------------------------------------------------------------- saved searches and lists
 -- Two fields searched by a saved search (StringaParam '<attribute id>|<operator>' a field, '\' between
 -- fields), on a table of no module so that no read of the scope takes them.

@@ -26,7 +26,8 @@ Partial Public Class WcfUXManager
 
         Dim filterDatiTrust As DataTable = Nothing
 
-        Dim rowsUpdateWithConditional() As DataRow = dtDatiTrust.AsEnumerable().Where(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1).ToArray()
+        Dim rowsTrustRecord() As DataRow = dtDatiTrust.AsEnumerable().Where(Function(t) t("DOMINIO2").ToString = dominioRecord).ToArray()
+        Dim rowsUpdateWithConditional() As DataRow = rowsTrustRecord.Where(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1).ToArray()
 
         Dim s As String = String.Join(",", rowsUpdateWithConditional.AsEnumerable().Where(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1).Select(Function(t) t("TRUST_ID")))
 
@@ -46,16 +47,19 @@ Partial Public Class WcfUXManager
             If dtSchedaDataTable.AsEnumerable().ElementAtOrDefault(0)("CRM_DOMINIO") <> User.USER_DOMINIO Then
 
                 'controllo se non c'è trust su record e utente OPPURE se c'è trust e non c'è trust update incontitional su record e utente
-                If Not (rowsUpdateWithConditional Is Nothing) AndAlso rowsUpdateWithConditional.Count > 0 Then
-                    If Not rowsUpdateWithConditional.Any(Function(t) t("RELAZIONE") = 2) Then
+                If Not (rowsTrustRecord Is Nothing) AndAlso rowsTrustRecord.Count > 0 Then
+                    If Not rowsTrustRecord.Any(Function(t) t("RELAZIONE") = 2) Then
                         isReadonly = True
-                    ElseIf Not rowsUpdateWithConditional.Any(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 0) Then
+                    ElseIf Not rowsTrustRecord.Any(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 0) Then
                         'altrimenti se non ho risultato senza condizione su trust di relazione 2,per utente su record allora controllo le condizioni
+                        isReadonly = True
                         If Not (filterDatiTrust Is Nothing) Then
                             For Each rigaCondiz In filterDatiTrust.Rows
                                 If dtSchedaDataTable.Select("v" + rigaCondiz("CONDIZ_CAMPO") + rigaCondiz("CONDIZ_OPERAT") + "'" + rigaCondiz("CONDIZ_VALORE") + "'").Count > 0 Then
+                                    isReadonly = False
                                     Exit For
                                 ElseIf dtSchedaDataTable.Columns.Contains("_OLD_v" + rigaCondiz("CONDIZ_CAMPO")) AndAlso dtSchedaDataTable.Select("_OLD_v" + rigaCondiz("CONDIZ_CAMPO") + rigaCondiz("CONDIZ_OPERAT") + "'" + rigaCondiz("CONDIZ_VALORE") + "'").Count > 0 Then
+                                    isReadonly = False
                                     Exit For
                                 End If
                             Next
@@ -96,7 +100,7 @@ Partial Public Class WcfUXManager
                                         "');select * from CRM_DOMINI_TRUST where DOMINIO1=@userdom", "dtUser", "Domini.vb r12", "WsSoapDranoBex", "")
 
         Dim dtTrustCondiz As DataTable = Nothing
-        If Not (dtTrust Is Nothing) AndAlso dtTrust.Rows.Count > 0 Then
+        If Not (dtTrust Is Nothing) AndAlso dtTrust.AsEnumerable().Any(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1) Then
             dtTrustCondiz = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_DOMINI_CONDIZ WHERE CONDIZ_ID_TRUST IN(" &
             String.Join(",", dtTrust.AsEnumerable().Where(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1).Select(Function(t) t("TRUST_ID"))) & ")",
                  "dtTrustCondiz", "Scheda.ascx.vb r673", "", "")
@@ -128,7 +132,7 @@ Partial Public Class WcfUXManager
             TabPrincipaleListAmbitoFiglio.Add(TabPrincipale, MyUtil.QueryScalar(CommandType.Text, "SELECT MENUGRIGLIA FROM CRM_MODULI" &
                                       " INNER JOIN TabGriglie ON CRM_MODULI.MODULO = TabGriglie.tplScheda" &
                                                                               " INNER JOIN CRM_AMBITI_MISTI ON TabGriglie.MenuGriglia = CRM_AMBITI_MISTI.AMBITO_FIGLIO" &
-                                      " WHERE TabPrincipale='" & TabPrincipale & "' OR TabPrincipale = '" & TabPrincipale.Substring(1) & "' " &
+                                      " WHERE (TabPrincipale='" & TabPrincipale & "' OR TabPrincipale = '" & TabPrincipale.Substring(1) & "') " &
                                       " AND AMBITO_MISTO = '" & Replace(Ambito, "'", "''") & "'", "scheda.ascx.vb r374", "WsSoapDranoBex", ""))
 
             If TabPrincipaleListAmbitoFiglio(TabPrincipale) IsNot Nothing AndAlso Not TabPrincipaleListReadonlyFiglio.ContainsKey(TabPrincipaleListAmbitoFiglio(TabPrincipale)) Then
@@ -169,7 +173,7 @@ Partial Public Class WcfUXManager
                     ambitoFiglio = TabPrincipaleListAmbitoFiglio(tabella.Substring(1))
                 End If
 
-                If TabPrincipaleListReadonlyFiglio.Count > 0 AndAlso
+                If TabPrincipaleListReadonlyFiglio.Count > 0 AndAlso ambitoFiglio IsNot Nothing AndAlso
                     TabPrincipaleListReadonlyFiglio.ContainsKey(ambitoFiglio) AndAlso
                     TabPrincipaleListReadonlyFiglio(ambitoFiglio) Then
 

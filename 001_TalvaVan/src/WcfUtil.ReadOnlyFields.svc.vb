@@ -178,7 +178,7 @@ Partial Public Class WcfUtil
 		Dim userTrusts As DataRow() = dtTrust.AsEnumerable().Where(Function(x) x("DOMINIO2") = dominioRecord).ToArray()
 		
 		'''array delle relazioni condizionabili tra utente collegato e proprietario del record
-		Dim drTrustCondizUserDataTable As DataTable = MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_DOMINI_CONDIZ WHERE CONDIZ_ID_TRUST IN(" & String.Join(",", (From t As DataRow In userTrusts Where t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1 Select t("TRUST_ID"))) & ")", "dtTrustCondiz", "Scheda.ascx.vb r673", "", "")
+		Dim drTrustCondizUserDataTable As DataTable = If(userTrusts.Any(Function(t) t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1), MyUtil.getDataTable(CommandType.Text, "SELECT * FROM CRM_DOMINI_CONDIZ WHERE CONDIZ_ID_TRUST IN(" & String.Join(",", (From t As DataRow In userTrusts Where t("RELAZIONE") = 2 AndAlso t("CONDIZIONALE") = 1 Select t("TRUST_ID"))) & ")", "dtTrustCondiz", "Scheda.ascx.vb r673", "", ""), Nothing)
 		If dtSchedaDataTable.Columns.Contains("CRM_DOMINIO") Then
 			If dtSchedaDataTable(0).Item("CRM_DOMINIO") <> User.USER_DOMINIO Then
 				''=' PROPRIETARIO RECORD
@@ -190,10 +190,11 @@ Partial Public Class WcfUtil
 						If userTrusts.Any(Function(t) t.Item("RELAZIONE") = 2 AndAlso t.Item("CONDIZIONALE") = 0) Then ''===' SE ESISTE ALMENO UNA RELAZIONE NON CONDIZIONALE
 							
 						Else ''===' CERCO CONDIZIONI PER IL RELATIVO INCROCIO DOMINIO UTENTE-DOMINIO RECORD
+							accessExists = True
 							If Not drTrustCondizUserDataTable Is Nothing Then
 								For Each drTrustCondiz In drTrustCondizUserDataTable.Rows
-									If dtSchedaDataTable.Select("v" + drTrustCondiz("CONDIZ_CAMPO") + drTrustCondiz("CONDIZ_OPERAT") + "'" + drTrustCondiz("CONDIZ_VALORE") + "'").Count > 0 Then Exit For
-									If dtSchedaDataTable.Columns.Contains("_OLD_v" + drTrustCondiz("CONDIZ_CAMPO")) AndAlso dtSchedaDataTable.Select("_OLD_v" + drTrustCondiz("CONDIZ_CAMPO") + drTrustCondiz("CONDIZ_OPERAT") + "'" + drTrustCondiz("CONDIZ_VALORE") + "'").Count > 0 Then Exit For
+									If dtSchedaDataTable.Select("v" + drTrustCondiz("CONDIZ_CAMPO") + drTrustCondiz("CONDIZ_OPERAT") + "'" + drTrustCondiz("CONDIZ_VALORE") + "'").Count > 0 Then accessExists = False : Exit For
+									If dtSchedaDataTable.Columns.Contains("_OLD_v" + drTrustCondiz("CONDIZ_CAMPO")) AndAlso dtSchedaDataTable.Select("_OLD_v" + drTrustCondiz("CONDIZ_CAMPO") + drTrustCondiz("CONDIZ_OPERAT") + "'" + drTrustCondiz("CONDIZ_VALORE") + "'").Count > 0 Then accessExists = False : Exit For
 								Next
 							End If 
 						End If

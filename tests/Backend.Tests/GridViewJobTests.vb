@@ -173,6 +173,11 @@ Public Class GridViewJobTests
         Dim fields As String = """serializedFields"":" & js.Serialize("[{""fieldName"":""[CONTATTI.NOME]"",""TIPOLOGIA"":""1"",""TABELLA"":""CONTATTI""}]") & ",""recordKey"":""1"",""ambito"":""CONTATTI"",""dominioRecord"":""1"""
         Assert.Equal("{""[CONTATTI.NOME]"":false}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields))
         Assert.Equal("{""[CONTATTI.NOME]"":true}", Result("WcfUtil", "GetReadOnlyFieldsUX", fields, "GRV00000000000000000000000000001"))
+
+        'domain 3 may update the records of domain 2 (CONTATTI 5) without conditions.
+        Dim foreign = CType(js.DeserializeObject(CStr(Result("WcfUXManager", "GetReadOnlyFieldsUX", """Ambito"":""CONTATTI"",""Key"":""5""", "GRV00000000000000000000000000003"))), Dictionary(Of String, Object))
+        Assert.Equal(editable.Keys.OrderBy(Function(k) k), foreign.Keys.OrderBy(Function(k) k))
+        Assert.All(foreign.Values, Sub(v) Assert.Equal(False, v))
     End Sub
 
     'The saved searches and lists of CONTATTI the admin sees, by name.
