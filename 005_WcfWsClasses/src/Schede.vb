@@ -523,11 +523,19 @@ Public Class Schede
                                         EscapeDoubleApex = True
                                     End If
                                 Case "DATE"
-                                    Dim MyDate As Date = rowDetails("ValoreCampo")
-                                    Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=CONVERT(datetime, '" & MyDate.Year.ToString & "-" & MyDate.Month.ToString & "-" & MyDate.Day.ToString & "', 120)"
+                                    If rowDetails("ValoreCampo") = "" Then
+                                        Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=null"
+                                    Else
+                                        Dim MyDate As Date = rowDetails("ValoreCampo")
+                                        Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=CONVERT(datetime, '" & MyDate.Year.ToString & "-" & MyDate.Month.ToString & "-" & MyDate.Day.ToString & "', 120)"
+                                    End If
                                 Case "DATETIME"
-                                    Dim MyDate As Date = rowDetails("ValoreCampo")
-                                    Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=CONVERT(datetime, '" & MyDate.Year.ToString & "-" & MyDate.Month.ToString & "-" & MyDate.Day.ToString & " " & MyDate.Hour.ToString & ":" & MyDate.Minute.ToString & ":" & MyDate.Second.ToString & "', 120)"
+                                    If rowDetails("ValoreCampo") = "" Then
+                                        Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=null"
+                                    Else
+                                        Dim MyDate As Date = rowDetails("ValoreCampo")
+                                        Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "=CONVERT(datetime, '" & MyDate.Year.ToString & "-" & MyDate.Month.ToString & "-" & MyDate.Day.ToString & " " & MyDate.Hour.ToString & ":" & MyDate.Minute.ToString & ":" & MyDate.Second.ToString & "', 120)"
+                                    End If
                                 Case Else
 
                                     tmpValore = Left(rowDetails("ValoreCampo").Replace("'", "''"), Colonne.Item(rowDetails("NomeCampo").ToString))
@@ -820,7 +828,7 @@ Public Class Schede
         End If
         For Each ambito In ambitiList
             If ambitiDaSalvare.ContainsKey(ambito.Ambito) Then
-                Dim myChiave As String = saveDataField(ambito.Ambito, WcfUtility.getModuloByAmbito(ambito.Ambito, "", "", ""), IIf(myKeys.Where(Function(k) k.Key.StartsWith(ambito.Ambito & ".")).Count > 0, String.Join("|", myKeys.Where(Function(k) k.Key.StartsWith(ambito.Ambito & ".")).ToList), chiave), ambitiDaSalvare(ambito.Ambito).ToArray(), UserSID, "", True)
+                Dim myChiave As String = saveDataField(ambito.Ambito, WcfUtility.getModuloByAmbito(ambito.Ambito, "", "", ""), IIf(myKeys.Where(Function(k) k.Key.StartsWith(ambito.Ambito & ".")).Count > 0, String.Join(",", myKeys.Where(Function(k) k.Key.StartsWith(ambito.Ambito & ".")).Select(Function(k) k.Value)), chiave), ambitiDaSalvare(ambito.Ambito).ToArray(), UserSID, "", True)
             End If
 
         Next

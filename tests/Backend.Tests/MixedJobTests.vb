@@ -48,6 +48,11 @@ Public Class MixedJobTests
         Dim read = Rows("WcfDatiInLingua", "GetDatiByFieldsJson", """Ambito"":""MXMISTO"",""Fields"":[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""],""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":"""",""lingua"":""""")
         Assert.Equal("Assistenza", read.Single(Function(r) CStr(r("CRM_CHIAVETAB")) = "MX2___OR3")("MXORDINI$MXORDINI$DESCRIZIONE"))
         Assert.Empty(Rows("WcfDatiInLingua", "GetDatiByFieldsJson", """Ambito"":""MXMISTO"",""Fields"":[""MXCLIENTI.MXCLIENTI.RAGSOC"",""MXORDINI.MXORDINI.DESCRIZIONE""],""Filter"":"""",""Page"":0,""PageSize"":0,""Key"":""999"",""lingua"":"""""))
+        'a save of a joined row edits the customer of its key
+        Result("WcfDatiInLingua", "SaveData", """Ambito"":""MXMISTO"",""Modulo"":""MXMISTO"",""Chiave"":""MX2___OR3"",""DataToSave"":[[""MXCLIENTI.MXCLIENTI.CITTA"",""Como""]],""SessionID"":""t""")
+        Dim saved = Customers()
+        Assert.Equal("Como", saved("MX2")("CITTA"))
+        Assert.DoesNotContain(saved.Keys, Function(k) k.Contains("MX2") AndAlso k <> "MX2")
     End Sub
 
     'DuplicateDetection of the records given (JSON list, keys as the scope's fields) on MXCLIENTI:

@@ -53,6 +53,10 @@ Public Class RecordJobTests
         Dim other As String = CStr(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|Vittorio|"",""SessionID"":""t"""))
         Assert.True(CInt(other) > CInt(key))
         Assert.Equal("Vittorio", Record(other, "RUBRICA.NOME")("NOME"))
+        'a cleared date is saved empty
+        Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":[[""RUBRICA.NOME"",""Ugo""],[""RUBRICA.NASCITA"",""""]],""SessionID"":""t""")
+        Dim cleared = Record(key, "RUBRICA.NOME,RUBRICA.NASCITA")
+        Assert.Equal({"Ugo", ""}, {cleared("NOME"), cleared("NASCITA")})
     End Sub
 
     <Fact>
