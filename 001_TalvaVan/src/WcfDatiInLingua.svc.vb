@@ -473,6 +473,7 @@ Public Class WcfDatiInLingua
         request.ContentLength = 0
 
         Dim responseBody1 As WebResponse = request.GetResponse()
+        responseBody1.Close()
 
         'here get the real page
         Dim request2 As HttpWebRequest = WebRequest.Create(GridSettings.GUIAppURL + "GeneraSchedaPortale.aspx?Row=13&TB=TabEventi&TP=EVENTIMOD&KY=CRM_CHIAVETAB&GR=2&VisuaSkd=EVENTIMOD&VisuaTab=EVENTI&WMODE=2")
@@ -491,6 +492,8 @@ Public Class WcfDatiInLingua
         Dim sr = New StreamReader(stream, Encoding.Default)
 
         Dim out As String = sr.ReadToEnd()
+        sr.Close()
+        responseBody2.Close()
 
         Return out
     End Function
@@ -812,7 +815,7 @@ Public Class WcfDatiInLingua
                 Dim MyCultureInfo As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-US")
 
                 If sortItem("dir") = "asc" Then
-                    If da("TIPO") = "DATETIME" OrElse da("TIPO") = "DATE" Then
+                    If da IsNot Nothing AndAlso (da("TIPO") = "DATETIME" OrElse da("TIPO") = "DATE") Then
                         If i = 0 Then
                             listOrdinata = listOrdinata.OrderBy(
                             Function(r)
@@ -850,7 +853,7 @@ Public Class WcfDatiInLingua
                         End If
                     End If
                 Else
-                    If da("TIPO") = "DATETIME" OrElse da("TIPO") = "DATE" Then
+                    If da IsNot Nothing AndAlso (da("TIPO") = "DATETIME" OrElse da("TIPO") = "DATE") Then
                         If i = 0 Then
                             listOrdinata = listOrdinata.OrderByDescending(
                             Function(r)

@@ -182,7 +182,7 @@ Partial Public Class WcfUXManager
 
             End If
         Else
-            dtgetCampiMail = dtgetCampiMail.Select("FORMAT='EML'").CopyToDataTable()
+            dtgetCampiMail = If(dtgetCampiMail.Select("FORMAT='EML'").Length > 0, dtgetCampiMail.Select("FORMAT='EML'").CopyToDataTable(), dtgetCampiMail.Clone())
             Dim CampoMail As String = "'' AS Empty"
             For Each dr As DataRow In dtgetCampiMail.Rows
                 CampoMail &= "," & dr("fieldName").replace("[", "").replace("]", "") & " AS [" & dr("Etichetta") & "]"

@@ -238,9 +238,8 @@ Partial Public Class WcfUtil
 
                                                                   Dim json As String = JsonConvert.SerializeObject(ds)
 
-                                                                  ' Reading Rows(0) requires at least one table with
-                                                                  ' at least one row in ds.
-                                                                  Dim dato As String = ds.Tables(0).Rows(0).Item(0).ToString
+                                                                  ' With no table or no row in ds, dato keeps resultQuery.
+                                                                  Dim dato As String = If(ds Is Nothing OrElse ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, resultQuery, ds.Tables(0).Rows(0).Item(0).ToString)
 
                                                                   'Return a list of DrakeTipoVisua with the result of the query
                                                                   Dim ListaVisua As List(Of DrakeTipoVisua) = New TipoVisuaLoader(Nothing) With {.owner = Me, .aliasDb = ""}.CaricaTipiVisua()

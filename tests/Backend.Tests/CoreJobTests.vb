@@ -206,6 +206,9 @@ Public Class CoreJobTests
         Assert.Equal(2, view("total"))
         Assert.Equal({"Giuseppe", "Mario"}, Values(view("data"), "CONTATTI.NOME"))
         Assert.Equal({"C;#Cessato", "A;#Attivo"}, Values(view("data"), "CONTATTI.STATO"))
+        'a sort on a column that is no attribute of the scope
+        Dim byKey = CType(Json("WcfDatiInLingua", "GetDatiByAclJsonUX", Page("""IdAcl"":0", "", own, "[{""field"":""CRM_CHIAVETAB"",""dir"":""desc""}]", 0, 0)), Dictionary(Of String, Object))
+        Assert.Equal({"Giuseppe", "Laura", "Mario"}, Values(byKey("data"), "CONTATTI.NOME"))
     End Sub
 
     <Fact>

@@ -62,6 +62,8 @@ Public Class NewsletterJobTests
         Assert.Equal("<p>l'offerta</p>", Ux("GetNewsletterTemplateCode", "{""UserSID"":""" & AdminSid & """,""IdTemplate"":""" & id & """}"))
         Assert.Equal(id, Ux("InsertNewsletterTemplate", "{""UserSID"":""" & AdminSid & """,""Id"":" & id & ",""Nome"":""NL test"",""Estendi"":0,""Html"":""<p>v2</p>""}"))
         Assert.Equal("<p>v2</p>", Ux("GetNewsletterTemplateCode", "{""UserSID"":""" & AdminSid & """,""IdTemplate"":""" & id & """}"))
+        'a record of a scope with no mail field has none
+        Assert.Equal("[]", Ux("GetNewsletterCampiMail", "{""UserSID"":""" & AdminSid & """,""Ambito"":""CONTATTI"",""OnlyMailFields"":true,""CrmChiavetab"":""1""}"))
     End Sub
 
     <Fact>
