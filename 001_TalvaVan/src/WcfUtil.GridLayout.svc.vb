@@ -125,6 +125,10 @@ Partial Public Class WcfUtil
                 Dim offset As Integer
                 Dim tableAlias As String
                 Dim codiceCampo As String
+                classe = String.Empty
+                tooltip = String.Empty
+                tipologia = String.Empty
+                speciale = String.Empty
 
                 If row("campodb").ToString().Contains(".") Then
                     offset = CInt(IIf(row("campodb").split(".").length = 2, 0, 1))

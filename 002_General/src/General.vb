@@ -281,17 +281,18 @@ Public Class General
 
     Public Function ChangeQueryStringValue(ByVal oldUrl As String, ByVal qsName As String, ByVal qsValue As String, Optional ByVal del As Integer = 0) As String
         Dim newUrl As String = ""
-        If (InStr(oldUrl.ToUpper(), qsName.ToUpper & "=") <> 0) Then
+        Dim upperUrl As String = ("&" & oldUrl).ToUpper().Replace("?", "&")
+        If (InStr(upperUrl, "&" & qsName.ToUpper & "=") <> 0) Then
             oldUrl = oldUrl & "&"
 
             Dim startPos As Integer
             Dim endPos As Integer
 
             If del = 1 Then
-                startPos = oldUrl.ToUpper().IndexOf(qsName.ToUpper + "=")
+                startPos = upperUrl.IndexOf("&" + qsName.ToUpper + "=")
                 endPos = oldUrl.IndexOf("&", startPos) + 1
             Else
-                startPos = oldUrl.ToUpper().IndexOf(qsName.ToUpper + "=") + qsName.Length + 1
+                startPos = upperUrl.IndexOf("&" + qsName.ToUpper + "=") + qsName.Length + 1
                 endPos = oldUrl.IndexOf("&", startPos)
             End If
 

@@ -180,7 +180,7 @@ Public Class ImportAmbito
                     End If
                     arrCampi.Add(dtExport.Rows(ii)("campodb").ToString())
 
-                    dtTmp.Dispose()
+                    If dtTmp IsNot Nothing Then dtTmp.Dispose()
                 End If
             Next
             Try 'cerco se ci sono campi matriciali da esportare

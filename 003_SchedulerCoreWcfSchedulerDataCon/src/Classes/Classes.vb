@@ -45,7 +45,9 @@ Namespace Classes
             For Each drUF As DataRow In dsUF.Tables(3).Rows
                 idResourceList.Add(CInt(drUF("ID_RESOURCE")))
             Next
-            filter = filter & " AND ANA_RESOURCES.ID IN (" & String.Join(",", idResourceList) & ") "
+            If Not (idResourceList.Count > 0 AndAlso idResourceList(0) = 0) Then
+                filter = filter & " AND ANA_RESOURCES.ID IN (" & If(idResourceList.Count > 0, String.Join(",", idResourceList), "NULL") & ") "
+            End If
 
             If filter.Trim.ToLower.StartsWith("and ") Then
                 filter = "1=1 " & filter
@@ -164,7 +166,7 @@ Namespace Classes
                 res.ANA_RESOURCES___ID_ROLE = dr.Item("ID_ROLE").ToString
             End If
 
-            If Not dr.Item("UTENTE_ASSOC") Is Nothing Then
+            If Not IsDBNull(dr.Item("UTENTE_ASSOC")) Then
                 res.ANA_RESOURCES___ID_USER = CInt(dr.Item("UTENTE_ASSOC"))
             End If
 
