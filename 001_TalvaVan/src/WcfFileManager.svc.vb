@@ -25,7 +25,7 @@ Public Class WcfFileManager
     Dim WcfLogin As New WcfLogin
     Dim errore As String
 
-    Private Const Visibile As String = "(IdUtente = @IdUtente OR Publ = 1 OR (Priv = 0 AND IdDominio = @IdDominio))"
+    Friend Const Visibile As String = "(IdUtente = @IdUtente OR Publ = 1 OR (Priv = 0 AND IdDominio = @IdDominio))"
     Private Const Colonne As String = "Id, FileName, FileType, IdFolder, Ambito, IdDominio, IdUtente, Priv, Publ, DataInserimento"
 
     <WebInvoke(UriTemplate:="/getVersion", Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Wrapped)>

@@ -215,7 +215,7 @@ Partial Public Class WcfUXManager
                 ' imposta il tipo di Command
                 command.CommandType = CommandType.Text
                 command.CommandText = "SELECT FileContent FROM OBJ_UPLOADEDFILES "
-                command.CommandText &= "WHERE Id = @Id AND (IdUtente = @IdUtente OR Publ = 1 OR (Priv = 0 AND IdDominio = @IdDominio))"
+                command.CommandText &= "WHERE Id = @Id AND " & WcfFileManager.Visibile
                 command.Parameters.AddWithValue("@Id", IdFile.ToString)
                 command.Parameters.AddWithValue("@IdUtente", theUtente.USER_ID)
                 command.Parameters.AddWithValue("@IdDominio", theUtente.USER_DOMINIO)
@@ -236,7 +236,7 @@ Partial Public Class WcfUXManager
                     If Long.TryParse(sId.Trim, nId) Then ids.Add(nId.ToString)
                 Next
                 Dim SQL As String = "SELECT FileContent AS FC, '' AS FileContent FROM OBJ_UPLOADEDFILES "
-                SQL &= "WHERE Id IN(" & String.Join(",", ids) & ") AND (IdUtente = " & theUtente.USER_ID & " OR Publ = 1 OR (Priv = 0 AND IdDominio = " & theUtente.USER_DOMINIO & "))"
+                SQL &= "WHERE Id IN(" & String.Join(",", ids) & ") AND " & WcfFileManager.Visibile.Replace("@IdUtente", theUtente.USER_ID.ToString).Replace("@IdDominio", theUtente.USER_DOMINIO.ToString)
                 Dim tabellaFoto As DataTable = MyUtil.getDataTable(CommandType.Text, SQL, "dtFiles", "WcfFileManager r163", "", "")
                 Try
                     For Each r As DataRow In tabellaFoto.Rows
