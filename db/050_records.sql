@@ -104,6 +104,7 @@ CREATE TABLE RUBRICA (
     COGNOME nvarchar(100) NULL,
     NASCITA datetime NULL,
     FIGLI int NULL,
+    NOTE nvarchar(max) NULL,
     ELIMINATO int NOT NULL DEFAULT 0,
     UTENTEMODIFICA nvarchar(50) NULL,
     DATAMODIFICA datetime NULL
@@ -140,6 +141,10 @@ VALUES (1003, N'RUBRICA', N'NASCITA', 2, N'Data di nascita', N'Nascita', N'DATET
 GO
 INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
 VALUES (1004, N'RUBRICA', N'FIGLI', 2, N'Numero di figli', N'Figli', N'INT', 0, N'TEXTBOX', 60)
+GO
+-- Notes of any length (nvarchar(max)); the field's code, Note, differs in case from the column NOTE.
+INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ETICHETTA, TIPO, LUNGHEZZA, CONTROLLO, WIDTH)
+VALUES (1007, N'RUBRICA', N'Note', 2, N'Note', N'Note', N'NVARCHAR', 0, N'TEXTAREA', 300)
 GO
 -- A custom field (its values in CRM_ATTRIBUTIVALORE, keyed by CHIAVETAB).
 INSERT INTO CRM_DEF_TABELLE_MODULI (NomeTabella, GruppiModulo, OrderGruppiModulo, editablegruppimodulo, CampiChiave, IsEstesa, isFullText)

@@ -2,7 +2,7 @@
 -- (stubs/MongoDB on MONGO_PORT), database crm, one collection per scope named as the scope's main table.
 -- The chat's messages UXCHATMESSAGES and their recipients UXCHATMEXRECIP (the fields DrakeChat reads), and
 -- the demo scope SEGNALAZIONI (reports), whose field _Collegata (a related report) is a drop-down filled from
--- the same collection. A grid's sqlgriglia holds three lines; the third, FILTER:, gives the read's filter in
+-- the open reports (_Stato Aperta) of the same collection. A grid's sqlgriglia holds three lines; the third, FILTER:, gives the read's filter in
 -- the document store's form ("&&§field§op§value§…"). Field ids 15000-15099.
 
 -- The chat's messages and their recipients (saved by SendChatMessage, read by GetChats, marked by SetChatRead),
@@ -114,7 +114,7 @@ INSERT INTO CRM_DEF_STANDARD_FIELD (id, TABELLA, CODICE, CLASSE, DESCRIZIONE, ET
 GO
 
 INSERT INTO crm_daticombo (ID_ATTRIBUTO, TIPOCONN, CONNECTION_STRING, TIPODB, [SQL], DOMINI) VALUES (15056, N'N', N'mongodb://127.0.0.1:$(MONGO_PORT)/crm', 0,
-    N'{"TABELLA":"SEGNALAZIONI","TESTO":"_Titolo","VALORE":"CRM_CHIAVETAB","FILTRO":""}', N'*')
+    N'{"TABELLA":"SEGNALAZIONI","TESTO":"_Titolo","VALORE":"CRM_CHIAVETAB","FILTRO":"&&§_Stato§=§Aperta"}', N'*')
 GO
 
 -- The standard view of the reports' grid, which the grid read (GetDatiByAclJsonUX) takes with a saved search.

@@ -197,6 +197,7 @@ Public Class Schede
 
         ' prima di tutto verifico se la chiave è vuota
         If String.IsNullOrEmpty(chiave) Then IsAutoKey = True
+        If chiave Is Nothing Then chiave = ""
         ' quindi recupero le chiavi della tabella principale per determinare se è un UPDATE o un INSERT
 
         Dim MyDsGriglia As DataSet = wsGriglie.getDatiGrigliaByCodAndMenu("mygriglia", _ambito)
@@ -456,7 +457,7 @@ Public Class Schede
                     'aggiunto conteggio dei campi prima di concatenare
                     Dim contatoreColonneDB = 0
                     Dim contatoreColonneScheda = 0
-                    Dim Colonne = New Hashtable
+                    Dim Colonne = New Hashtable(StringComparer.OrdinalIgnoreCase)
                     Dim rsDatiCamp As DataSet = MyUtil.getDataSet(CommandType.Text, "EXEC sys.sp_help @objname='" & EscapeSql(NomeTabellaPrincipaleLoop) & "'", "Len", "Scheda.vb R.570", SessionID, UserID)
                     For Each rigadati As DataRowView In myView
                         For h = 0 To rsDatiCamp.Tables(1).Rows.Count - 1
@@ -538,7 +539,11 @@ Public Class Schede
                                     End If
                                 Case Else
 
-                                    tmpValore = Left(rowDetails("ValoreCampo").Replace("'", "''"), Colonne.Item(rowDetails("NomeCampo").ToString))
+                                    If Colonne.Item(rowDetails("NomeCampo").ToString) = "-1" Then
+                                        tmpValore = rowDetails("ValoreCampo").Replace("'", "''")
+                                    Else
+                                        tmpValore = Left(rowDetails("ValoreCampo").Replace("'", "''"), Colonne.Item(rowDetails("NomeCampo").ToString))
+                                    End If
                                     Valori &= QuoteColumn(rowDetails("NomeCampo").ToString & rowDetails("Lingua").ToString) & "='" & tmpValore & "'"
                             End Select
                             If Not EscapeDoubleApex Then

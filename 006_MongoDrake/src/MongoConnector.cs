@@ -588,7 +588,7 @@ namespace MongoDrake
 			string myNullText = "#NULL#";
 			var dataType = dtFields.AsEnumerable().Where(f => f["CODICE"].ToString().ToUpper() == field.ToUpper()).FirstOrDefault();
 			bool result = true;
-			switch (dataType["TIPO"].ToString().ToUpper())
+			switch (dataType?["TIPO"].ToString().ToUpper())
 			{
 				case "VARCHAR":
 					return (value == myNullText ? null : value.ToString());
@@ -632,7 +632,7 @@ namespace MongoDrake
 		{
 			var dataType = dtFields.AsEnumerable().Where(f => f["CODICE"].ToString().ToUpper() == field.ToUpper()).FirstOrDefault();
 			bool result = true;
-			switch (dataType["TIPO"].ToString().ToUpper())
+			switch (dataType?["TIPO"].ToString().ToUpper())
 			{
 				case "VARCHAR":
 					return value.Split(';').Select(s => (object)s.ToString()).ToList();

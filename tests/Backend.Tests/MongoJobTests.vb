@@ -58,6 +58,9 @@ Public Class MongoJobTests
         'an "or" condition keeps the domain: a report of domain 2 stays out
         Save("", "vSEGNALAZIONI._Titolo|" & tag & " altrui|vSEGNALAZIONI._Stato|Aperta|vSEGNALAZIONI._Priorita|1|vSEGNALAZIONI.CRM_DOMINIO|2")
         Assert.Equal({a, b, c}, Keys(Read(mine & "§||§vSEGNALAZIONI._Titolo§=§" & tag & " altrui", 0, 0)))
+        'no key at all is a new report too
+        Dim d As String = CStr(Result("WcfDataManager", "SaveData", """Ambito"":""SEGNALAZIONI"",""Modulo"":""SEGNALAZIONIMOD"",""DataToSave"":""vSEGNALAZIONI._Titolo|senza chiave " & tag & "|vSEGNALAZIONI._Stato|Aperta|vSEGNALAZIONI._Priorita|1|vSEGNALAZIONI.CRM_DOMINIO|1"",""SessionID"":"""""))
+        Assert.Equal({d}, Keys(Read("&&§vSEGNALAZIONI._Titolo§=§senza chiave " & tag, 0, 0)))
     End Sub
 
     Private Shared Function Keys(rows As IEnumerable(Of Dictionary(Of String, Object))) As String()
@@ -80,8 +83,11 @@ Public Class MongoJobTests
     Public Sub J13_DropDownFilledFromTheCollection()
         Dim title As String = Guid.NewGuid.ToString("N") & " collegata"
         Dim key As String = SaveNew(title, "Aperta", 1)
+        SaveNew(title & " chiusa", "Chiusa", 1)
         Dim items = Rows("WcfUXManager", "GetDropDownValues", """Ambito"":""SEGNALAZIONI"",""tabella"":""SEGNALAZIONI"",""campo"":""_Collegata"",""lingua"":""""")
         Assert.Equal(key, CStr(items.Single(Function(i) CStr(i("TESTO")) = title)("VALORE")))
+        'only the open reports (the drop-down's filter on _Stato)
+        Assert.DoesNotContain(items, Function(i) CStr(i("TESTO")) = title & " chiusa")
     End Sub
 
     <Fact>

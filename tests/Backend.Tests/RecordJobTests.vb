@@ -42,9 +42,9 @@ Public Class RecordJobTests
 
     <Fact>
     Public Sub J25_SaveNewRecordsThenEditOne()
-        Dim key As String = SaveNew("NOME", "Ugo", "COGNOME", "Tognazzi", "NASCITA", "1922-03-23", "FIGLI", "3", "SOPRANNOME", "Il Colonnello")
-        Dim saved = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME,RUBRICA.NASCITA,RUBRICA.FIGLI")
-        Assert.Equal({"Ugo", "Tognazzi", "3", "1"}, {saved("NOME"), saved("COGNOME"), saved("FIGLI"), saved("CRM_DOMINIO")})
+        Dim key As String = SaveNew("NOME", "Ugo", "COGNOME", "Tognazzi", "NASCITA", "1922-03-23", "FIGLI", "3", "SOPRANNOME", "Il Colonnello", "Note", "Attore e regista")
+        Dim saved = Record(key, "RUBRICA.NOME,RUBRICA.COGNOME,RUBRICA.NASCITA,RUBRICA.FIGLI,RUBRICA.Note")
+        Assert.Equal({"Ugo", "Tognazzi", "3", "1", "Attore e regista"}, {saved("NOME"), saved("COGNOME"), saved("FIGLI"), saved("CRM_DOMINIO"), saved("Note")})
         Assert.Contains("1922", CStr(saved("NASCITA")))
         'DataManager: "field|value|…"; an edit answers "" and changes only the fields given
         Assert.Equal("", Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":""RUBRICA.COGNOME|Tognazzi Jr|"",""SessionID"":""t"""))
@@ -53,6 +53,9 @@ Public Class RecordJobTests
         Dim other As String = CStr(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":"""",""DataToSave"":""RUBRICA.NOME|Vittorio|"",""SessionID"":""t"""))
         Assert.True(CInt(other) > CInt(key))
         Assert.Equal("Vittorio", Record(other, "RUBRICA.NOME")("NOME"))
+        'no key at all is a new record too
+        Dim unkeyed As String = CStr(Result("WcfDataManager", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""DataToSave"":""RUBRICA.NOME|Senza chiave|"",""SessionID"":""t"""))
+        Assert.Equal("Senza chiave", Record(unkeyed, "RUBRICA.NOME")("NOME"))
         'a cleared date is saved empty
         Result("WcfDatiInLingua", "SaveData", """Ambito"":""RUBRICA"",""Modulo"":""RUBRICA"",""Chiave"":""" & key & """,""DataToSave"":[[""RUBRICA.NOME"",""Ugo""],[""RUBRICA.NASCITA"",""""]],""SessionID"":""t""")
         Dim cleared = Record(key, "RUBRICA.NOME,RUBRICA.NASCITA")
