@@ -522,7 +522,7 @@ ByVal Provincia As String
                                ,NULL /*UTENTEELIMINA*/
                                ,NULL /*DATAELIMINA*/
                                ,0 /*NEWSLETTER_ALTRI_DOM*/
-                               ); SELECT MAX(DOMINIO_ID) FROM CRM_DOMINI;"
+                               ); SELECT SCOPE_IDENTITY();"
 
 
             Dim res = MyUtil.QueryScalar(CommandType.Text, InsertDomini, "WcfLogin.svc 528", "", "")
@@ -647,17 +647,21 @@ ByVal Provincia As String
 
             If (res2) Then
                 'invio mail di benvenuto
-                Dim Mail As DataSet = MyUtil.getDataSet(CommandType.Text, "SELECT * FROM vDRKMAIL WHERE _Code = 'REGISTRATION'", "Mail", "", "", "")
-                Dim Oggetto As String = Mail.Tables(0).Rows(0).Item("_Subject").ToString
-                Dim Corpo As String = Mail.Tables(0).Rows(0).Item("_Message").ToString
-                Corpo = Corpo.Replace("{USER_NOME}", Nome)
-                Corpo = Corpo.Replace("{USER_COGNOME}", Cognome)
-                Corpo = Corpo.Replace("{USER_EMAIL}", Email)
-                Corpo = Corpo.Replace("{USER_PIVA}", PartitaIva)
-                Corpo = Corpo.Replace("{USER_CODFISCALE}", CodFiscale)
-                Corpo = Corpo.Replace("{USER_RAGSOC}", RagioneSociale)
+                Try
+                    Dim Mail As DataSet = MyUtil.getDataSet(CommandType.Text, "SELECT * FROM vDRKMAIL WHERE _Code = 'REGISTRATION'", "Mail", "", "", "")
+                    Dim Oggetto As String = Mail.Tables(0).Rows(0).Item("_Subject").ToString
+                    Dim Corpo As String = Mail.Tables(0).Rows(0).Item("_Message").ToString
+                    Corpo = Corpo.Replace("{USER_NOME}", Nome)
+                    Corpo = Corpo.Replace("{USER_COGNOME}", Cognome)
+                    Corpo = Corpo.Replace("{USER_EMAIL}", Email)
+                    Corpo = Corpo.Replace("{USER_PIVA}", PartitaIva)
+                    Corpo = Corpo.Replace("{USER_CODFISCALE}", CodFiscale)
+                    Corpo = Corpo.Replace("{USER_RAGSOC}", RagioneSociale)
 
-                MyUtil.InviaEmail(MyUtil.RecoverAppSetting("SMTP", "WcfUtil.svc.vb r44a", ""), MyUtil.RecoverAppSetting("MailFrom", "WcfUtil.svc.vb r44a", ""), Email, "", "", Oggetto, Corpo, "", "", "", "", False, "", "", MyUtil.RecoverAppSetting("UserSmtp", "WcfUtil.svc.vb r44c", ""), MyUtil.RecoverAppSetting("PswSmtp", "WcfUtil.svc.vb r44d", ""))
+                    MyUtil.InviaEmail(MyUtil.RecoverAppSetting("SMTP", "WcfUtil.svc.vb r44a", ""), MyUtil.RecoverAppSetting("MailFrom", "WcfUtil.svc.vb r44a", ""), Email, "", "", Oggetto, Corpo, "", "", "", "", False, "", "", MyUtil.RecoverAppSetting("UserSmtp", "WcfUtil.svc.vb r44c", ""), MyUtil.RecoverAppSetting("PswSmtp", "WcfUtil.svc.vb r44d", ""))
+                Catch ex As Exception
+                    MyUtil.ScriviLog(General.General.MessageType.Exception, "SignUp", ex.Message, "WcfLogin.svc", "", "", "")
+                End Try
 
                 Return UserSid
             Else
@@ -765,8 +769,7 @@ ByVal Provincia As String
             Dim _proxyAuth As String = ConfigurationManager.AppSettings("ProxyUsername").ToString() & ":" & ConfigurationManager.AppSettings("ProxyPassword")
             If _proxyAuth.Length > 1 Then
                 MyUtil.ScriviLog(General.General.MessageType.Info, "RegisterTotp", "Use Auth = " & ConfigurationManager.AppSettings("ProxyUsername"), "WcfLogin.svc", "", "", "")
-                Dim authHeader() As Byte = Encoding.Unicode.GetBytes(_proxyAuth)
-                _twilioHttpClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(authHeader))
+                _httpClientHandler.Proxy.Credentials = New System.Net.NetworkCredential(ConfigurationManager.AppSettings("ProxyUsername"), ConfigurationManager.AppSettings("ProxyPassword"))
             End If
             Dim restClient As New Clients.TwilioRestClient(CStr(TwilioAccountSid), CStr(TwilioAuthToken), Nothing, Nothing,
              New Twilio.Http.SystemNetHttpClient(_twilioHttpClient), Nothing)
